@@ -1,0 +1,3 @@
+Partial Module Mdl_Tipos_Clf
+
+End Module
