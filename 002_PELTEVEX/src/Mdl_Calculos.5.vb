@@ -324,7 +324,7 @@ Partial Module Mdl_Calculos
         GetRivalesGrupo = szEquipos
     End Function
 
-    Public Sub CalcularCocienteGeneralPartidos(ByVal szTabla As String)
+    Public Sub CalcularCocienteGeneral(ByVal szTabla As String)
         Dim n As Short
         Dim nNumPartidos As Long = 0
         Dim sSql As String

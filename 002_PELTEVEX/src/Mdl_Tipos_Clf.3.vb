@@ -1,7 +1,7 @@
 Imports System.Data
 Imports OE_DLL_DATOS_GENERALES
 Imports System.Linq
-Module Mdl_Tipos_Clf
+Partial Module Mdl_Tipos_Clf
     Public Function ClasificacionTipo20(ByVal szTabla As String) As Integer
         Dim i As Integer
         Dim vlError As Integer = 0

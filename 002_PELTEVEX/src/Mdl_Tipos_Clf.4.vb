@@ -1,4 +1,4 @@
-Module Mdl_Tipos_Clf
+Partial Module Mdl_Tipos_Clf
 	''' <summary>
 	''' Clasificacion por: 1 = Puntos, 2 = GA, 3 = GF. No divide en grupos
     ''' Rugby 

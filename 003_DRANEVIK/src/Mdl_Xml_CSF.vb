@@ -935,8 +935,8 @@ CSF_FIN:
         strDatosEnvio.FN = sFichero_XML
         ' Competition id and jornada are joined with no separator, so 123 with 5 gives "1235", as
         ' does 12 with 35.
-        strDatosEnvio.EvtetiaGameId = Trim(Datos_Compe.idCompe) & Trim(Datos_JOR.idJor)
-        strDatosEnvio.EvtetiaMatchDay = Trim(Datos_Compe.idCompe) & Trim(Datos_JOR.idJor)
+        strDatosEnvio.ValdeGameId = Trim(Datos_Compe.idCompe) & Trim(Datos_JOR.idJor)
+        strDatosEnvio.ValdeMatchDay = Trim(Datos_Compe.idCompe) & Trim(Datos_JOR.idJor)
 
     End Sub
 

@@ -482,6 +482,26 @@ Module Variables_Globales
   Public Const ALIAS_CIU As Short = 4
   Public Const ALIAS_GPs As Short = 15
 
+  Public Enum eTipoAlias
+    Competicion = ALIAS_COM
+    Equipo = ALIAS_EQU
+    Equipo_Torneo_Liga = ALIAS_GPs
+  End Enum
+
+  ' Tipos de TCM
+  Public Const XML_TIPO_TCM As String = "TCM"
+  Public Const XML_TIPO_TCMF As String = "TCMF"
+  Public Const XML_TIPO_TCMT As String = "TCMT"
+  Public Const XML_TIPO_TC1 As String = "TC1"
+  Public Const DEPORTE_FUTBOL As Short = 1
+  Public Const DEPORTE_FUTSAL As Short = 101
+
+  ' Deportes de Mdl_Xml_PRF
+  Public Enum Ex_Tag
+    Piratas
+    Fight
+  End Enum
+
   ' Tratamiento a las Compeciones
   Public Const ESTADO_COMPE_NO_FINALIZADO As Short = 0
 

@@ -84,7 +84,13 @@ Public Class OE_Server_Processes
     End Structure
 
     Public strServiceStatus As SERVICE_STATUS
-    Public Declare Function SetServiceStatus Lib "advapi32.dll" (ByVal hServiceStatus As IntPtr, ByRef lpServiceStatus As SERVICE_STATUS) As Integer
+    Public Declare Function SetServiceStatusWin32 Lib "advapi32.dll" Alias "SetServiceStatus" (ByVal hServiceStatus As IntPtr, ByRef lpServiceStatus As SERVICE_STATUS) As Integer
+
+    ' Outside Windows (mono-service) the host keeps the service status itself.
+    Public Function SetServiceStatus(ByVal hServiceStatus As IntPtr, ByRef lpServiceStatus As SERVICE_STATUS) As Integer
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return 1
+        Return SetServiceStatusWin32(hServiceStatus, lpServiceStatus)
+    End Function
 
     Protected Overrides Sub OnStart(ByVal args() As String)
 
@@ -253,11 +259,10 @@ Public Class OE_Server_Processes
                 End If
             End If
 
-            tmrTime.Enabled = True
-
         Catch ex As Exception
             WriteLog("ElapsedTimer, ERR: " & ex.ToString())
         End Try
+        tmrTime.Enabled = True
     End Sub
 
 End Class

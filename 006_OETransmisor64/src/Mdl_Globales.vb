@@ -234,6 +234,48 @@ Module Mdl_Globales
     Public Const TIPO_ENVIO_HTTP_PRISA As Int16 = 6
     Public Const TIPO_ENVIO_HTTP_COMO_EVTETIA As Int16 = 7
 
+    ' Tipos de envio de Clientes.idTipoEnvio, para el hilo de cada cliente y Envios_Envios.
+    Public Enum TipoProto
+        FTP_PUSH = TIPO_ENVIO_FTP
+        HTTP_COPA_SIMPLE = TIPO_ENVIO_HTTP
+        SFTP = TIPO_ENVIO_SFTP
+        HTTP_EVTETIA_XML = TIPO_ENVIO_HTTP_EVTETIA
+        HTTP_PRISA_XML = TIPO_ENVIO_HTTP_PRISA
+        HTTP_EVTETIA_FILE = TIPO_ENVIO_HTTP_COMO_EVTETIA
+    End Enum
+    Public Enum TipoTransmision
+        FTP_PUSH = TIPO_ENVIO_FTP
+        HTTP_COPA_SIMPLE = TIPO_ENVIO_HTTP
+        SFTP = TIPO_ENVIO_SFTP
+        HTTP_EVTETIA_XML = TIPO_ENVIO_HTTP_EVTETIA
+        HTTP_PRISA_XML = TIPO_ENVIO_HTTP_PRISA
+        HTTP_EVTETIA_FILE = TIPO_ENVIO_HTTP_COMO_EVTETIA
+    End Enum
+    Public Const TipoTransmision_Drasara_Ftp As Int16 = TIPO_ENVIO_FTP
+    Public Const TipoTransmision_Drasara_Http As Int16 = TIPO_ENVIO_HTTP
+
+    ' Estado de cada servicio (idEstadoTrs).
+    Public Enum EstadoTrs
+        TERMINADO = SERVICIO_TRANSMITIDO
+        PEND_DE_TRANSMITIR = SERVICIO_PENDIENTE_TRANSMITIR
+        [ERROR] = SERVICIO_RETRASADO_POR_ERROR
+        TERMINADO_ERROR = SERVICIO_FINALIZADO_POR_REINTENTOS
+    End Enum
+
+    ' Estado de cada cliente.
+    Public Enum Estado
+        BUSY = ESTADO_TRS_TRANSMITIENOD
+    End Enum
+
+    ' Resultado de un envio (Envios_Envios.Resultado): EXITO es 0.
+    Public Enum Resultados
+        EXITO = 0
+        MAL_FICHERO = 1
+        MAL_MENSAJE_200_EN_CUERPO = 2
+    End Enum
+
+    Public Const NumeroMaximoThreadsParaTransmitir As Integer = NUMERO_INICIAL_SERVICIOS
+
 
     ''' <summary>
     ''' Multipart separator used by EnviarAPrisa. The request's Content-Type header must name the
@@ -319,8 +361,8 @@ Module Mdl_Globales
         Dim ClaveArchivo As String  'Pasada a https
 
         ' Datos para ElvitraEvtetia
-        Dim EvtetiaGameId As String
-        Dim EvtetiaMatchDay As String
+        Dim ValdeGameId As String
+        Dim ValdeMatchDay As String
 
     End Structure
 

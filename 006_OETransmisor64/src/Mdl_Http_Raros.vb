@@ -72,12 +72,12 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
 
         strDatosAEnviar = strDatosAEnviar & "&productionServerTimeStamp=" & sTS
 
-        If Not arrServicios(indiceElemento).EvtetiaMatchDay = "" Then
-            strDatosAEnviar = strDatosAEnviar & "&matchday=" & Trim(arrServicios(indiceElemento).EvtetiaMatchDay)
+        If Not arrServicios(indiceElemento).ValdeMatchDay = "" Then
+            strDatosAEnviar = strDatosAEnviar & "&matchday=" & Trim(arrServicios(indiceElemento).ValdeMatchDay)
         End If
 
-        If Not arrServicios(indiceElemento).EvtetiaGameId = "" Then
-            strDatosAEnviar = strDatosAEnviar & "&gameId=" & Trim(arrServicios(indiceElemento).EvtetiaGameId)
+        If Not arrServicios(indiceElemento).ValdeGameId = "" Then
+            strDatosAEnviar = strDatosAEnviar & "&gameId=" & Trim(arrServicios(indiceElemento).ValdeGameId)
         End If
 
 
@@ -425,12 +425,12 @@ Siguiente:
         strDatosAEnviar = strDatosAEnviar & "#x-meta-competition-id:" & Trim(arrServicios(indiceElemento).idCompeUnico)
         strDatosAEnviar = strDatosAEnviar & "#x-meta-season-id:" & Trim(arrServicios(indiceElemento).idTemp)
 
-        If Not arrServicios(indiceElemento).EvtetiaMatchDay = "" Then
-            strDatosAEnviar = strDatosAEnviar & "#x-meta-matchday:" & Trim(arrServicios(indiceElemento).EvtetiaMatchDay)
+        If Not arrServicios(indiceElemento).ValdeMatchDay = "" Then
+            strDatosAEnviar = strDatosAEnviar & "#x-meta-matchday:" & Trim(arrServicios(indiceElemento).ValdeMatchDay)
         End If
 
-        If Not arrServicios(indiceElemento).EvtetiaGameId = "" Then
-            strDatosAEnviar = strDatosAEnviar & "#x-meta-game-id:" & Trim(arrServicios(indiceElemento).EvtetiaGameId)
+        If Not arrServicios(indiceElemento).ValdeGameId = "" Then
+            strDatosAEnviar = strDatosAEnviar & "#x-meta-game-id:" & Trim(arrServicios(indiceElemento).ValdeGameId)
         End If
 
         strDatosAEnviar = strDatosAEnviar & "#x-meta-default-filename:" & arrServicios(indiceElemento).nbServicio

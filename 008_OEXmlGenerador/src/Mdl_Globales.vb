@@ -162,11 +162,11 @@ Module Mdl_Globales
         Dim idCmpElvitra As Integer
         Dim Competicion As String
         Dim nbCompeElvitra As String
-        Dim idCmpGarbeto As Integer
+        Dim idCmpGeca As Integer
         Dim iCat As Short
         Dim idDep As Short
         Dim nRondasStats As Short
-        Dim nRondasGarbeto As Short
+        Dim nRondasGeca As Short
     End Structure
 
     Public strCompe As STR_COMPETICION

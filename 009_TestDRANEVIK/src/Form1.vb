@@ -1108,8 +1108,8 @@ Public Class Form1
         ' overload of DownloadFile does not overwrite, so it throws if the target file already
         ' exists.
         My.Computer.Network.DownloadFile(
-            "http://203.0.113.10/widgets/motos/widgets-elvitra-motos.html",
-            "C:\Infofutbol\WineList.txt")
+            My.Settings.UrlWidgetsMotos,
+            RutaLocal("C:\Infofutbol\WineList.txt"))
 
 
     End Sub

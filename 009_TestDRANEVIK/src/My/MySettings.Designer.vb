@@ -43,5 +43,28 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        ' Page that the hidden Button2 downloads (the stub server on this machine).
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8099/widgets/motos/widgets-elvitra-motos.html")>  _
+        Public ReadOnly Property UrlWidgetsMotos() As String
+            Get
+                Return CType(Me("UrlWidgetsMotos"),String)
+            End Get
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.Test_DRANEVIK.My.MySettings
+            Get
+                Return Global.Test_DRANEVIK.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
