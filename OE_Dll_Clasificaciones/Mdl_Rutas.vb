@@ -9,10 +9,10 @@ Public Module Mdl_Rutas
     ''' En Windows devuelve la ruta tal cual. En otro sistema la \ pasa a ser /, una ruta que
     ''' empieza por \ o por la unidad (c:) queda dentro del directorio de trabajo (ruta completa,
     ''' para que "c:" no se lea como esquema de una URI), y cada parte que ya existe con otras
-    ''' mayusculas se toma como existe.
+    ''' mayusculas se toma como existe. Una URL (con "://") se devuelve tal cual.
     ''' </summary>
     Public Function RutaLocal(ByVal sRuta As String) As String
-        If sRuta Is Nothing OrElse Path.DirectorySeparatorChar = "\"c OrElse sRuta = "" Then Return sRuta
+        If sRuta Is Nothing OrElse Path.DirectorySeparatorChar = "\"c OrElse sRuta = "" OrElse sRuta.Contains("://") Then Return sRuta
         Dim sNueva As String = sRuta.Replace("\", "/")
         Dim sPartes() As String = sNueva.Split("/"c)
         Dim sResultado As String = If(sNueva.StartsWith("/") AndAlso Not sRuta.StartsWith("\"), "", Directory.GetCurrentDirectory().TrimEnd("/"c))

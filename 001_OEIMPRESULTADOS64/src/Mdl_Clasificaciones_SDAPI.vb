@@ -275,7 +275,7 @@ Module Mdl_Clasificaciones_SDAPI
         sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
         dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-        If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+        If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
         strSDAPI_URL_CLF = Mdl_Globales.strSDAPI.SDAPI_URL_CLF
         ' The three placeholders are replaced in this order by a case-sensitive Replace. Because
@@ -297,10 +297,10 @@ Module Mdl_Clasificaciones_SDAPI
             XmlFileEv = New Xml.XmlDocument()
             ' Load fetches and parses the feed in one step. A network or XML error throws before
             ' anything is saved, so no file is written or moved and the catch only logs.
-            XmlFileEv.Load(strSDAPI_URL_CLF)
+            XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
             ' The raw feed is saved before any parsing, so a copy exists even when team matching
             ' or the inserts fail.
-            XmlFileEv.Save(file)
+            XmlFileEv.Save(RutaLocal(file))
 
 
             ' Nothing is written unless the feed has a league node under a stage.
@@ -694,7 +694,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
             file = dir & "\file_clf_" & strSDAPIClf.nbCompe & "_" & sEpoch & ".xml"
 
@@ -710,8 +710,8 @@ Module Mdl_Clasificaciones_SDAPI
                 file = Replace(file, " ", "_")
 
                 XmlFileEv = New Xml.XmlDocument()
-                XmlFileEv.Load(strSDAPI_URL_CLF)
-                XmlFileEv.Save(file)
+                XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                XmlFileEv.Save(RutaLocal(file))
 
 
                 ' This only checks that at least one stage exists; the stage ids to load come from
@@ -973,7 +973,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
             file = dir & "\file_clf_" & strSDAPIClf.nbCompe & "_" & sEpoch & ".xml"
             file = Replace(file, " ", "_")
@@ -1011,8 +1011,8 @@ Module Mdl_Clasificaciones_SDAPI
                     file = dir & "\file_clf_" & sEpoch & ".xml"
 
                     XmlFileEv = New Xml.XmlDocument()
-                    XmlFileEv.Load(strSDAPI_URL_CLF)
-                    XmlFileEv.Save(file)
+                    XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                    XmlFileEv.Save(RutaLocal(file))
 
 
                     XmlEvents = XmlFileEv.SelectNodes("teamStandings/stages/stage")
@@ -1242,7 +1242,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
 
             'obtengo el estagesdapi
@@ -1279,8 +1279,8 @@ Module Mdl_Clasificaciones_SDAPI
                     file = Replace(file, " ", "_")
 
                     XmlFileEv = New Xml.XmlDocument()
-                    XmlFileEv.Load(strSDAPI_URL_CLF)
-                    XmlFileEv.Save(file)
+                    XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                    XmlFileEv.Save(RutaLocal(file))
 
                     XmlEvents = XmlFileEv.SelectNodes("teamStandings/stages/stage")
                     If XmlEvents.Count <> 0 Then
@@ -1353,7 +1353,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
             file_clf = dir & "\handball_file_clf_" & strSDAPIClf.nbCompe & "_" & sEpoch & ".xml"
             file_clf = Replace(file_clf, " ", "_")
@@ -1367,8 +1367,8 @@ Module Mdl_Clasificaciones_SDAPI
             Try
 
                 XmlFileEv = New Xml.XmlDocument()
-                XmlFileEv.Load(strSDAPI_URL_CLF)
-                XmlFileEv.Save(file_clf)
+                XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                XmlFileEv.Save(RutaLocal(file_clf))
 
                 XmlEvents = XmlFileEv.SelectNodes("standings/rounds/round")
                 If XmlEvents.Count <> 0 Then
@@ -1664,7 +1664,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
             Dim strSDAPI_URL_CLF As String = Mdl_Globales.strSDAPI.SDAPI_URL_CLF
 
@@ -1680,8 +1680,8 @@ Module Mdl_Clasificaciones_SDAPI
 
 
                 XmlFileEv = New Xml.XmlDocument()
-                XmlFileEv.Load(strSDAPI_URL_CLF)
-                XmlFileEv.Save(file_clf)
+                XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                XmlFileEv.Save(RutaLocal(file_clf))
 
                 XmlEvents = XmlFileEv.SelectNodes("standings/rounds/round")
 
@@ -1949,7 +1949,7 @@ Module Mdl_Clasificaciones_SDAPI
             sEpoch = sEpoch + "-" & sHora & sMinuto & sSegundo
 
             dir = (Mdl_Globales.DiscoLocal & "\Drasara\perform")
-            If Not My.Computer.FileSystem.DirectoryExists(dir) Then My.Computer.FileSystem.CreateDirectory(dir)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(dir)) Then My.Computer.FileSystem.CreateDirectory(RutaLocal(dir))
 
             Dim strSDAPI_URL_CLF As String = Mdl_Globales.strSDAPI.SDAPI_URL_CLF
 
@@ -1963,8 +1963,8 @@ Module Mdl_Clasificaciones_SDAPI
                 file_clf = Replace(file_clf, " ", "_")
 
                 XmlFileEv = New Xml.XmlDocument()
-                XmlFileEv.Load(strSDAPI_URL_CLF)
-                XmlFileEv.Save(file_clf)
+                XmlFileEv.Load(RutaLocal(strSDAPI_URL_CLF))
+                XmlFileEv.Save(RutaLocal(file_clf))
 
                 XmlEvents = XmlFileEv.SelectNodes("standings/rounds/round")
                 If XmlEvents.Count <> 0 Then

@@ -27,7 +27,7 @@ Module Mdl_Elvitra
         Dim szLineaCsv As String = ""
 
         Try
-            fInfo = Directory.GetFiles(szDir, "srml*.xml", SearchOption.TopDirectoryOnly)
+            fInfo = Directory.GetFiles(RutaLocal(szDir), "srml*.xml", SearchOption.TopDirectoryOnly)
 
             ' An empty folder gives UBound = -1, so the loop does not run. The Short index
             ' overflows past 32767 files.

@@ -17,7 +17,7 @@ Module Mdl_Elvitra2
         '--------------------------------------------------------------------------+
         Try
             XmlFileEv = New Xml.XmlDocument
-            XmlFileEv.Load(szElvitraF1)
+            XmlFileEv.Load(RutaLocal(szElvitraF1))
         Catch ex As Exception
             WriteLog("Error, ImportarResultadosCalendarioFutbol, Err: " & ex.ToString)
             Call Enviarcorreo(odbcMySQL, szElvitraF1, "Importador de Resultados , Error importando calendario", "Error importando el archivo: " & szElvitraF1 & ". ERR: " & ex.ToString, 50002)
@@ -358,7 +358,7 @@ Module Mdl_Elvitra2
         szTmp = DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & szTmp
 
         Try
-            My.Computer.FileSystem.MoveFile(CStr(szFile), szTmp, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(CStr(szFile)), RutaLocal(szTmp), True)
             Return szTmp
         Catch ex As Exception
             WriteLog("RenombrarMoverArchivoF13, err: " & ex.ToString)
@@ -387,7 +387,7 @@ Module Mdl_Elvitra2
         szTmp = DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & szTmp
 
         Try
-            My.Computer.FileSystem.MoveFile(CStr(szFile), szTmp, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(CStr(szFile)), RutaLocal(szTmp), True)
             Return szTmp
         Catch ex As Exception
             WriteLog("RenombrarMoverArchivoF13, err: " & ex.ToString)
@@ -407,12 +407,12 @@ Module Mdl_Elvitra2
                 szFileName = CStr(szFile)
             End If
 
-            If My.Computer.FileSystem.DirectoryExists(DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & Trim(strF1.idCompeElvitra)) = False Then
-                My.Computer.FileSystem.CreateDirectory(DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & Trim(strF1.idCompeElvitra))
+            If My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & Trim(strF1.idCompeElvitra))) = False Then
+                My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & Trim(strF1.idCompeElvitra)))
             End If
             szTmp = DiscoLocal & "\Drasara\Elvitra\Procesados\F1\" & Trim(strF1.idCompeElvitra) & "\"
             Try
-                My.Computer.FileSystem.MoveFile(CStr(szFile), szTmp & szFileName, True)
+                My.Computer.FileSystem.MoveFile(RutaLocal(CStr(szFile)), RutaLocal(szTmp & szFileName), True)
             Catch ex As Exception
                 WriteLog("MoverArchivoDirectorioProcesadosF1, err: " & ex.ToString)
             End Try
@@ -432,12 +432,12 @@ Module Mdl_Elvitra2
             szFileName = CStr(szFile)
         End If
 
-        If My.Computer.FileSystem.DirectoryExists(DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & Trim(strPartidoF1_F3.idCmpElviTra)) = False Then
-            My.Computer.FileSystem.CreateDirectory(DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & Trim(strPartidoF1_F3.idCmpElviTra))
+        If My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & Trim(strPartidoF1_F3.idCmpElviTra))) = False Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & Trim(strPartidoF1_F3.idCmpElviTra)))
         End If
         szTmp = DiscoLocal & "\Drasara\Elvitra\Procesados\F3\" & Trim(strPartidoF1_F3.idCmpElviTra) & "\"
         Try
-            My.Computer.FileSystem.MoveFile(CStr(szFile), szTmp & szFileName, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(CStr(szFile)), RutaLocal(szTmp & szFileName), True)
         Catch ex As Exception
             WriteLog("MoverArchivoDirectorioProcesadosF3, err: " & ex.ToString)
         End Try

@@ -14,7 +14,7 @@ Module Mdl_Elvitra_F26
         Dim szFileNameMv As String
         Try
             ' Obtenemos el listado de archivos con el subdirectorio
-            myFiles = System.IO.Directory.GetFiles(szRuta, "football_results*.xml", IO.SearchOption.TopDirectoryOnly)
+            myFiles = System.IO.Directory.GetFiles(RutaLocal(szRuta), "football_results*.xml", IO.SearchOption.TopDirectoryOnly)
 
             ' GetFiles returns an empty array when nothing matches, so UBound is -1 and the loop
             ' does not run. Each file is moved out of the inbox first, then imported, then filed
@@ -57,7 +57,7 @@ Module Mdl_Elvitra_F26
 
         Try
             ' Overwrite is True, so a same-named file already in the folder is replaced.
-            My.Computer.FileSystem.MoveFile(szFile, szFileNewName, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(szFile), RutaLocal(szFileNewName), True)
             RenombrarMoverArchivoF26 = szFileNewName
         Catch ex As Exception
             WriteLog("RenombrarMoverArchivoF26, err: " & ex.ToString)
@@ -82,7 +82,7 @@ Module Mdl_Elvitra_F26
         CrearDirectoriosNecesarios(DiscoLocal, "\Drasara\Elvitra\Procesados\F26\" & Trim(strF1.idCompeElvitra))
         newFile = DiscoLocal & "\Drasara\Elvitra\Procesados\F26\" & Trim(strF1.idCompeElvitra) & "\"
         Try
-            My.Computer.FileSystem.MoveFile(szFile, newFile & szNombreArchivo, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(szFile), RutaLocal(newFile & szNombreArchivo), True)
         Catch ex As Exception
             WriteLog(" MoverArchivoDirectorioProcesadosF26, err: " & ex.ToString)
         End Try
@@ -100,7 +100,7 @@ Module Mdl_Elvitra_F26
             XmlFileEv = New Xml.XmlDocument
             ' With no resolver, external resources referenced by the document are not fetched.
             XmlFileEv.XmlResolver = Nothing
-            XmlFileEv.Load(szElvitraF26)
+            XmlFileEv.Load(RutaLocal(szElvitraF26))
         Catch ex As Exception
             WriteLog("Error, ImportarF26, Err: " & ex.ToString)
             ImportarF26 = 1000

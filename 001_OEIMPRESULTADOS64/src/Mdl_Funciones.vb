@@ -73,7 +73,7 @@ Module Mdl_Funciones
         Dim XMLNodesOMO As Xml.XmlNodeList
         Dim XmlNodeChilds As Xml.XmlNodeList
         Try
-            XMLConfig.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+            XMLConfig.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
         Catch ex As Exception
             WriteLog("ERROR AL CARGAR EL FICHERO DE CONFIGURACIÓN" & vbCr & vbCr & "C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
             Exit Sub
@@ -208,7 +208,7 @@ Module Mdl_Funciones
         Dim XmlNodePassword As Xml.XmlNodeList
         Dim XmlNode As Xml.XmlNodeList
         Try
-            XMLConfig.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+            XMLConfig.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
         Catch ex As Exception
             WriteLog("ERROR AL CARGAR EL FICHERO DE CONFIGURACIÓN" & vbCr & vbCr & "C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml err: " & ex.ToString)
             GoTo SalirDeCorrero_Leer_Configuracion

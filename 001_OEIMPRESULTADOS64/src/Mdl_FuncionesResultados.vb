@@ -340,10 +340,10 @@ Module Mdl_FuncionesResultados
             Call CrearDirectoriosNecesarios("C:", "\Drasara\PERFORM\Procesados\" & sTipoActualizacion & "\" & sFechaDia & "\" & sport & "\" & Trim(scompe))
             stmp2 = "C:\Drasara\PERFORM\Procesados\" & sTipoActualizacion & "\" & sFechaDia & "\" & sport & "\" & Trim(scompe) & "\"
             ' A file that no longer exists is skipped without a log entry.
-            If My.Computer.FileSystem.FileExists(szFile) Then
+            If My.Computer.FileSystem.FileExists(RutaLocal(szFile)) Then
                 Try
                     ' True overwrites a file of the same name already archived that day.
-                    My.Computer.FileSystem.MoveFile(szFile, stmp2 & sfile, True)
+                    My.Computer.FileSystem.MoveFile(RutaLocal(szFile), RutaLocal(stmp2 & sfile), True)
                 Catch ex As Exception
                     WriteLog("MoverArchivoDirectorioProcesadosPerform, err: " & ex.ToString())
                 End Try

@@ -100,7 +100,7 @@ Module Mdl_Funciones_Comunes
             nbFichLog = GetnbFicheroLog()
             ' True only when today's log file does not exist yet, that is on the first call of a
             ' run or after the local date changes.
-            If Not My.Computer.FileSystem.FileExists(nbFichLog) Then
+            If Not My.Computer.FileSystem.FileExists(RutaLocal(nbFichLog)) Then
                 ComprobarSiCambioDeLog = True
                 WriteLog("**********  " & My.Computer.Name & "  *************   Version = " & Version)
             End If
@@ -123,7 +123,7 @@ Module Mdl_Funciones_Comunes
         Try
             ' File number 10 is fixed. Two overlapping calls collide: the second open throws and
             ' its line is dropped without notice, as is any line whose file cannot be opened.
-            FileOpen(10, FicheroLog, OpenMode.Append)
+            FileOpen(10, RutaLocal(FicheroLog), OpenMode.Append)
             PrintLine(10, Trim(FechaLog) + ": " + Texto)
             FileClose(10)
         Catch ex As Exception
@@ -156,11 +156,11 @@ Module Mdl_Funciones_Comunes
                 If Not Trim(ixaDir(i)) = "" Then
 
                     sFich = sFich & ixaDir(i)
-                    If Not My.Computer.FileSystem.DirectoryExists(sFich) Then
+                    If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sFich)) Then
                         Try
                             ' A failed create is ignored, and the loop still tries the deeper
                             ' levels.
-                            My.Computer.FileSystem.CreateDirectory(sFich)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sFich))
                         Catch ex As Exception
 
                         End Try
@@ -219,21 +219,21 @@ Module Mdl_Funciones_Comunes
         dbIni = String.Format("{0:0000}", anioCompara) & String.Format("{0:00}", mesCompara) & String.Format("{0:00}", diaCompara)
 
         Try
-            direcSubfichero = My.Computer.FileSystem.GetDirectories(sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories)
+            direcSubfichero = My.Computer.FileSystem.GetDirectories(RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories)
             For Each nbDirectorio In direcSubfichero
                 ' The recursive call purges each subdirectory's own subtree before its files are
                 ' counted, so children emptied there can be removed first.
                 BorrarRecorriendoDirectorios(nbDirectorio, iDiasADejar)
                 salvar = 0
-                For Each nbFich In My.Computer.FileSystem.GetFiles(nbDirectorio, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                    testFecha_mod = My.Computer.FileSystem.GetFileInfo(nbFich).LastWriteTime
+                For Each nbFich In My.Computer.FileSystem.GetFiles(RutaLocal(nbDirectorio), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                    testFecha_mod = My.Computer.FileSystem.GetFileInfo(RutaLocal(nbFich)).LastWriteTime
                     anio = String.Format("{0:0000}", testFecha_mod.Year)
                     Mes = String.Format("{0:00}", testFecha_mod.Month)
                     Dia = String.Format("{0:00}", testFecha_mod.Day)
                     FechaFicheroMod = anio & Mes & Dia
                     If FechaFicheroMod < dbIni Then
                         Try
-                            My.Computer.FileSystem.DeleteFile(nbFich)
+                            My.Computer.FileSystem.DeleteFile(RutaLocal(nbFich))
                         Catch ex As Exception
                         End Try
                     Else
@@ -248,7 +248,7 @@ Module Mdl_Funciones_Comunes
 
 
                     Try
-                        My.Computer.FileSystem.DeleteDirectory(nbDirectorio, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+                        My.Computer.FileSystem.DeleteDirectory(RutaLocal(nbDirectorio), FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
                     Catch ex As Exception
                     End Try
 
@@ -262,15 +262,15 @@ Module Mdl_Funciones_Comunes
         'Trabajamos con los ficheros del directorio que nos han pasado
         Try
             ' The directory passed in is only emptied of old files; it is never deleted itself.
-            For Each nbFich In My.Computer.FileSystem.GetFiles(sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                testFecha_mod = My.Computer.FileSystem.GetFileInfo(nbFich).LastWriteTime
+            For Each nbFich In My.Computer.FileSystem.GetFiles(RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                testFecha_mod = My.Computer.FileSystem.GetFileInfo(RutaLocal(nbFich)).LastWriteTime
                 anio = String.Format("{0:0000}", testFecha_mod.Year)
                 Mes = String.Format("{0:00}", testFecha_mod.Month)
                 Dia = String.Format("{0:00}", testFecha_mod.Day)
                 FechaFicheroMod = anio & Mes & Dia
                 If FechaFicheroMod < dbIni Then
                     Try
-                        My.Computer.FileSystem.DeleteFile(nbFich)
+                        My.Computer.FileSystem.DeleteFile(RutaLocal(nbFich))
                     Catch ex As Exception
                     End Try
                 Else
@@ -908,7 +908,7 @@ Module Mdl_Funciones_Comunes
 
             ' Only the file's presence counts; its contents are not read. An error while checking
             ' is treated as absent.
-            If My.Computer.FileSystem.FileExists("c:\drasara\config\dockerplatform.txt") Then
+            If My.Computer.FileSystem.FileExists(RutaLocal("c:\drasara\config\dockerplatform.txt")) Then
                 BUsandoDocker = True
             Else
             End If

@@ -152,8 +152,8 @@ Module Mdl_GSM
         ' DiscoLocal\Drasara\perform\Gsm\20240310\soccer\123\file_123_20240310-142501.xml. The
         ' first 8 characters of FechaDescarga give the day folder.
         OutputPath = DiscoLocal & "\Drasara\perform\Gsm\" & Mid(FechaDescarga, 1, 8) & "\" & strCompeSDAPI.nbDeporte & "\" & Trim(strCompeSDAPI.idCompe)
-        If My.Computer.FileSystem.DirectoryExists(OutputPath) = False Then
-            My.Computer.FileSystem.CreateDirectory(OutputPath)
+        If My.Computer.FileSystem.DirectoryExists(RutaLocal(OutputPath)) = False Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(OutputPath))
         End If
 
         OutputFilename = OutputPath & "\file_" & Trim(strCompeSDAPI.idCompe) & "_" & FechaDescarga & ".xml"
@@ -172,11 +172,11 @@ Module Mdl_GSM
             XmlFileEv = New XmlDocument
             ' With no resolver, DTDs or entities referenced inside the document are not fetched.
             XmlFileEv.XmlResolver = Nothing
-            XmlFileEv.Load(urlPar)
+            XmlFileEv.Load(RutaLocal(urlPar))
             ' The download is saved first and then reloaded from disk by
             ' GSM_CargarCalendarioDesdeGsm, so every run leaves a copy of what was processed. Two
             ' runs in the same second for the same competition write the same file name.
-            XmlFileEv.Save(OutputFilename)
+            XmlFileEv.Save(RutaLocal(OutputFilename))
             GSM_CargarCalendarioDesdeGsm(OutputFilename, szFechaini, szFechaFin)
         Catch ex As Exception
             Call WriteLog("Error, GSM_ActualizarCalendarioDesdeGsm , Err: " & ex.ToString)
@@ -194,7 +194,7 @@ Module Mdl_GSM
         Try
             XmlFileEv = New XmlDocument
             XmlFileEv.XmlResolver = Nothing
-            XmlFileEv.Load(szFile)
+            XmlFileEv.Load(RutaLocal(szFile))
         Catch ex As Exception
             Call WriteLog("Error, Gsm_CargarCalendarioDesdeGsm, Err: " & ex.ToString)
             Exit Sub
@@ -777,8 +777,8 @@ Module Mdl_GSM
         ' Same folder and file naming as the calendar download, so calendar and results files for
         ' a competition share one day folder.
         OutputPath = DiscoLocal & "\Drasara\perform\Gsm\" & Mid(FechaDescarga, 1, 8) & "\" & strCompeSDAPI.nbDeporte & "\" & Trim(strCompeSDAPI.idCompe)
-        If My.Computer.FileSystem.DirectoryExists(OutputPath) = False Then
-            My.Computer.FileSystem.CreateDirectory(OutputPath)
+        If My.Computer.FileSystem.DirectoryExists(RutaLocal(OutputPath)) = False Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(OutputPath))
         End If
 
         OutputFilename = OutputPath & "\file_" & Trim(strCompeSDAPI.idCompe) & "_" & FechaDescarga & ".xml"
@@ -793,8 +793,8 @@ Module Mdl_GSM
         Try
             XmlFileEv = New XmlDocument
             XmlFileEv.XmlResolver = Nothing
-            XmlFileEv.Load(urlPar)
-            XmlFileEv.Save(OutputFilename)
+            XmlFileEv.Load(RutaLocal(urlPar))
+            XmlFileEv.Save(RutaLocal(OutputFilename))
             Gsm_ActualizarResultados(OutputFilename, szFechaini, szFechaFin)
         Catch ex As Exception
             Call WriteLog("Error, GSM_ActualizarResultadoRonda , Err: " & ex.ToString)
@@ -811,7 +811,7 @@ Module Mdl_GSM
         Try
             XmlFileEv = New XmlDocument
             XmlFileEv.XmlResolver = Nothing
-            XmlFileEv.Load(szFile)
+            XmlFileEv.Load(RutaLocal(szFile))
         Catch ex As Exception
             Call WriteLog("Error, Gsm_ActualizarResultados, Err: " & ex.ToString)
             Exit Sub

@@ -309,7 +309,7 @@ Module Mdl_OMO
         Try
             ' Save overwrites a file of the same name, so for every type except F26 only the
             ' latest download is kept.
-            XmlFileEv.Save(LocalFolder1)
+            XmlFileEv.Save(RutaLocal(LocalFolder1))
             XmlFileEv = Nothing
         Catch ex As Exception
             err = ex

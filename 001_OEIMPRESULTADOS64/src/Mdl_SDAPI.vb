@@ -344,7 +344,7 @@ Module Mdl_SDAPI
                     Try
                         ' Each page is saved before it is parsed, then moved to the processed
                         ' folder. The move happens even when parsing failed.
-                        XmlFileEv.Save(szFile)
+                        XmlFileEv.Save(RutaLocal(szFile))
                         Try
                             XmlEvents = XmlFileEv.SelectNodes("matches/match")
 
@@ -1166,8 +1166,8 @@ Module Mdl_SDAPI
         ' missing.
         path = DiscoLocal & "\Infofutbol\perform"
 
-        If My.Computer.FileSystem.DirectoryExists(path) = False Then
-            My.Computer.FileSystem.CreateDirectory(path)
+        If My.Computer.FileSystem.DirectoryExists(RutaLocal(path)) = False Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(path))
         End If
 
         szUrl = strSDAPI.SDAPI_URL_FIX
@@ -1256,7 +1256,7 @@ Module Mdl_SDAPI
                 ' still saved and moved before paging stops.
                 If bFinCarga = False Then
                     'Guardando el fichero Xml
-                    XmlFileEv.Save(szFile)
+                    XmlFileEv.Save(RutaLocal(szFile))
 
                     XmlEvents = XmlFileEv.SelectNodes("matches/match")
                     'Tratando el tema del evento a nivel de fase--------------------------

@@ -224,8 +224,8 @@ Module Mdl_Stats
                 ' The raw feed is saved before it is parsed, so the copy exists even when
                 ' processing fails. Any load, save or parse error is swallowed and the loop moves
                 ' on to the next day.
-                XmlFileEv.Load(strlink)
-                XmlFileEv.Save(strFichero)
+                XmlFileEv.Load(RutaLocal(strlink))
+                XmlFileEv.Save(RutaLocal(strFichero))
                 XmlEvents = XmlFileEv.SelectNodes("//event")
                 If XmlEvents.Count <> 0 Then
                     Call CargarGrupoDePartidosSTATS(idDeporte, XmlFileEv, iTipoAct)
@@ -254,8 +254,8 @@ Module Mdl_Stats
 
                 XmlFileEv = New System.Xml.XmlDocument()
                 Try
-                    XmlFileEv.Load(strlink)
-                    XmlFileEv.Save(strFichero)
+                    XmlFileEv.Load(RutaLocal(strlink))
+                    XmlFileEv.Save(RutaLocal(strFichero))
                     XmlEvents = XmlFileEv.SelectNodes("//event")
                     If XmlEvents.Count <> 0 Then
                         bPasa = CargarGrupoDePartidosSTATS(idDeporte, XmlFileEv, iTipoAct)

@@ -146,12 +146,12 @@ Module Mdl_Dataset
                 ' For table "ClasificacionTmp" and nbFuncion "Calc", this gives
                 ' DiscoLocal\infofutbol\clf\ClasificacionTmp_Calc.txt.
                 strNbFichero = DiscoLocal & "\infofutbol\clf\" & szTable & "_" & nbFuncion & ".txt"
-                If My.Computer.FileSystem.DirectoryExists(DiscoLocal & "\infofutbol\clf") = False Then
-                    MkDir(DiscoLocal & "\infofutbol\clf")
+                If My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & "\infofutbol\clf")) = False Then
+                    MkDir(RutaLocal(DiscoLocal & "\infofutbol\clf"))
                 End If
 
                 'Escribir Cabecera
-                FileOpen(10, strNbFichero, OpenMode.Output)
+                FileOpen(10, RutaLocal(strNbFichero), OpenMode.Output)
 
                 Dim tableTmp1 As DataTable
 

@@ -50,8 +50,8 @@ Module Mdl_Stats_NBA
             XmlFileEv = New XmlDocument()
             ' The URL is fetched and parsed directly, and a copy is saved only after it parses.
             ' Any failure here or below is logged and ends the whole load.
-            XmlFileEv.Load(UrlStats1)
-            XmlFileEv.Save(fichXML1)
+            XmlFileEv.Load(RutaLocal(UrlStats1))
+            XmlFileEv.Save(RutaLocal(fichXML1))
             '-----------------------------------
             '----------------------------------- Equipos
 

@@ -130,7 +130,7 @@ Module Modulos_Generales
         Try
             h = TimeOfDay
             ' File number 1 is fixed, and Append creates the file when it does not exist.
-            FileOpen(1, DatosGenerales.FicheroLogGeneral, OpenMode.Append)
+            FileOpen(1, RutaLocal(DatosGenerales.FicheroLogGeneral), OpenMode.Append)
             PrintLine(1, Trim(h) & " " & Texto)
             FileClose(1)
 
@@ -175,8 +175,8 @@ Module Modulos_Generales
             ' Each level has its own Try, so one failure is logged and the deeper levels are still
             ' attempted.
             Try
-                If Not My.Computer.FileSystem.DirectoryExists(sNewPath) Then
-                    My.Computer.FileSystem.CreateDirectory(sNewPath)
+                If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sNewPath)) Then
+                    My.Computer.FileSystem.CreateDirectory(RutaLocal(sNewPath))
                 End If
             Catch ex As Exception
                 WriteLog("Error, no se ha podido crear el directorio: " & sNewPath & ", Err: " & ex.ToString)
@@ -225,7 +225,7 @@ Module Modulos_Generales
             DatosGenerales.FicheroLogGeneral = pathFicheroLog
             ' A missing file means this is the first write of the day. The header line creates the
             ' file, so later calls return False.
-            If Not My.Computer.FileSystem.FileExists(pathFicheroLog) Then
+            If Not My.Computer.FileSystem.FileExists(RutaLocal(pathFicheroLog)) Then
                 ComprobarSiCambioDeLog = True
                 WriteLog("**********  " + My.Computer.Name + "  *************   Version = " + DatosGenerales.version)
 
@@ -258,11 +258,11 @@ Module Modulos_Generales
             For i = 0 To vDir.Length - 1
                 If Trim(vDir(i)) <> "" Then
                     sNewPath = sNewPath + vDir(i)
-                    If Not My.Computer.FileSystem.DirectoryExists(sNewPath) Then
+                    If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sNewPath)) Then
                         ' A failed creation here is ignored and the loop moves on to the next
                         ' level.
                         Try
-                            My.Computer.FileSystem.CreateDirectory(sNewPath)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sNewPath))
                         Catch ex As Exception
                         End Try
                         sNewPath = sNewPath & "\"

@@ -182,7 +182,7 @@ Module Mdl_Envios
     Private Function GetFileInString2(szfile As String) As String
         Dim aEncoding As System.Text.Encoding = System.Text.Encoding.Default
 
-        Dim bContents As Byte() = My.Computer.FileSystem.ReadAllBytes(szfile)
+        Dim bContents As Byte() = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         Dim strContents As String = ""
         strContents = aEncoding.GetString(bContents)
         Return strContents
@@ -192,7 +192,7 @@ Module Mdl_Envios
         Dim aEncoding As System.Text.Encoding = System.Text.Encoding.UTF8
 
 
-        Dim bContents As Byte() = My.Computer.FileSystem.ReadAllBytes(szfile)
+        Dim bContents As Byte() = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         Dim strContents As String
 
         strContents = New String(aEncoding.GetChars(bContents))

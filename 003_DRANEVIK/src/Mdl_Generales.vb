@@ -36,9 +36,9 @@ Module Mdl_Generales
             ' creating an odd path.
             If Trim(aDir(i)) <> "" Then
                 DUnidad = DUnidad & "\" & aDir(i)
-                If Not My.Computer.FileSystem.DirectoryExists(DUnidad) Then
+                If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(DUnidad)) Then
                     Try
-                        Directory.CreateDirectory(DUnidad)
+                        Directory.CreateDirectory(RutaLocal(DUnidad))
                     Catch ex As Exception
                         sCreacionDir = "ERROR AL CREAR DIRECTORIO!!!! " & ex.Message.ToString
                     End Try
@@ -323,7 +323,7 @@ Module Mdl_Generales
 
         ' The whole file is read into one string. The reader follows a byte order mark if one is
         ' present and otherwise reads UTF-8.
-        Lectura_Archivo = New StreamReader(sFic, System.Text.Encoding.UTF8, True)
+        Lectura_Archivo = New StreamReader(RutaLocal(sFic), System.Text.Encoding.UTF8, True)
         sLinea = Lectura_Archivo.ReadToEnd()
         Lectura_Archivo.Close()
 
@@ -393,7 +393,7 @@ Module Mdl_Generales
         clkStr = TimeOfDay
 
         Try
-            FileOpen(10, FicheroLog, OpenMode.Append)
+            FileOpen(10, RutaLocal(FicheroLog), OpenMode.Append)
             PrintLine(10, Trim(clkStr) & ": " & Texto)
             FileClose(10)
         Catch ex As Exception
@@ -1404,7 +1404,7 @@ Module Mdl_Generales
             ' The day's log file is created by the header line below, so only the first call of
             ' each day returns True. FicheroLog is set before WriteLog is called because WriteLog
             ' appends to that path.
-            If Not My.Computer.FileSystem.FileExists(FicheroLogTemporal) Then
+            If Not My.Computer.FileSystem.FileExists(RutaLocal(FicheroLogTemporal)) Then
                 ComprobarSiCambioDeLog = True
                 WriteLog("**********  " + My.Computer.Name + "  *************   Version = " + version)
 
@@ -1437,11 +1437,11 @@ Module Mdl_Generales
                 If Trim(s(i)) <> "" Then
                     sDir = sDir & s(i)
 
-                    If Not My.Computer.FileSystem.DirectoryExists(sDir) Then
+                    If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sDir)) Then
                         ' A folder that cannot be created is ignored, and the loop still tries the
                         ' deeper levels.
                         Try
-                            My.Computer.FileSystem.CreateDirectory(sDir)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sDir))
                         Catch ex As Exception
 
                         End Try
@@ -1588,7 +1588,7 @@ Module Mdl_Generales
 
         ' The target file is overwritten and written as UTF-8 with a byte order mark. The content
         ' is trimmed first.
-        Lectura_Archivo = New StreamWriter(pathArchivo, False, System.Text.Encoding.UTF8)
+        Lectura_Archivo = New StreamWriter(RutaLocal(pathArchivo), False, System.Text.Encoding.UTF8)
         Lectura_Archivo.Write(Trim(nbTmp))
 
         Lectura_Archivo.Close()
@@ -1614,7 +1614,7 @@ Module Mdl_Generales
 
         Dim DatosSalidaUniverso2 As String = "c:\drasara\log\20221011\prb_utf8_write.Xml"
 
-        Dim objWriter As New System.IO.StreamWriter(DatosSalidaUniverso, False, System.Text.Encoding.UTF8)
+        Dim objWriter As New System.IO.StreamWriter(RutaLocal(DatosSalidaUniverso), False, System.Text.Encoding.UTF8)
         Dim objWriterDefault As System.IO.StreamWriter
         Dim objWriter2 As System.IO.StreamWriter
 
@@ -1634,7 +1634,7 @@ Module Mdl_Generales
         objWriter.Close()
         objWriter = Nothing
 
-        objWriter2 = New System.IO.StreamWriter(DatosSalidaUniverso2, False, System.Text.Encoding.UTF8)
+        objWriter2 = New System.IO.StreamWriter(RutaLocal(DatosSalidaUniverso2), False, System.Text.Encoding.UTF8)
         sqlSent = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>"
         sqlSent = sqlSent & "<Calendario>"
         'Escribiendo utf8
@@ -1645,7 +1645,7 @@ Module Mdl_Generales
         objWriter2 = Nothing
 
         'ESCRIBIR EN DEFAULT
-        objWriterDefault = New System.IO.StreamWriter(DatosSalidaUniversoDefault, False, System.Text.Encoding.Default)
+        objWriterDefault = New System.IO.StreamWriter(RutaLocal(DatosSalidaUniversoDefault), False, System.Text.Encoding.Default)
         sqlSent = "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>"
         objWriterDefault.WriteLine(sqlSent)
         sqlSent = "<Calendario>"

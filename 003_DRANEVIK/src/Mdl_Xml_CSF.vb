@@ -113,7 +113,7 @@ Module Mdl_Xml_CSF
                         ' With append False, an existing file of the same name is overwritten, and
                         ' Encoding.UTF8 writes a byte order mark. StreamWriter does not create
                         ' folders, so a missing folder ends in the catch with -7777.
-                        streamWriter = New IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML, False, System.Text.Encoding.UTF8)
+                        streamWriter = New IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML), False, System.Text.Encoding.UTF8)
 
                     Catch Ex As Exception
                         sMensaje = "ERROR. Nose puede abrir para escritura el archivo: " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML & ". " & Ex.ToString
@@ -227,7 +227,7 @@ Module Mdl_Xml_CSF
                         Try
                             ' Offline mode copies straight into the online folder, overwriting any
                             ' earlier file of the same name.
-                            IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML, True)
+                            IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML), True)
                             bErrorGenerando = False
 
                             sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine
@@ -249,7 +249,7 @@ Module Mdl_Xml_CSF
                     Try
                         ' The generic file is a byte-for-byte copy of the main file, so its DG
                         ' node still names both FN and FG.
-                        IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML, Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML_FG, True)
+                        IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML), RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML_FG), True)
 
                     Catch Ex As Exception
                         sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML & " AL GENÉRICO " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML_FG
@@ -295,7 +295,7 @@ Module Mdl_Xml_CSF
                         Try
                             ' Offline, the online generic file is copied from the main file rather
                             ' than from the local generic copy, and both hold the same content.
-                            IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG, True)
+                            IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG), True)
                         Catch Ex As Exception
                             sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG
                             sMensaje = sMensaje & vbCrLf & "(" & Ex.Message.ToString & ")"
@@ -318,7 +318,7 @@ Module Mdl_Xml_CSF
                             ' because the name was built ending in ".Xml" exactly. With TipoXml T,
                             ' "T_00123_03.Xml" at jornada 7 becomes "T_00123_03_07.Xml". This copy
                             ' stays in the storage folder and is neither copied online nor queued.
-                            IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML, Datos_DLL.Unidad_Almacen & sDirectorio_XML & Replace(sFichero_XML, ".Xml", "_" & String.Format("{0:00}", Datos_JOR.idJor) & ".Xml", 1, -1), True)
+                            IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML), RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio_XML & Replace(sFichero_XML, ".Xml", "_" & String.Format("{0:00}", Datos_JOR.idJor) & ".Xml", 1, -1)), True)
 
                         Catch Ex As Exception
                             sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_Almacen & sDirectorio_XML & sFichero_XML_FG

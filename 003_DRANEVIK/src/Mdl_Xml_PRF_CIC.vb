@@ -58,7 +58,7 @@ Module Mdl_Xml_PRF_CIC
         'GENERAR FICHERO XML
         'PASOS
         '1.- GENERAR FICHERO XML
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDirEnvio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirEnvio & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         ' The StreamWriter is opened above this Try, so a missing or locked store folder throws to
         ' the caller instead of returning -3000. Passing False overwrites an existing file of the
@@ -124,7 +124,7 @@ Module Mdl_Xml_PRF_CIC
                 Try
                     ' This has its own Try, so a failed copy returns -2003 and does not reach the
                     ' outer -3000 handler.
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDirEnvio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirEnvio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
                     sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine
                 Catch ex As Exception

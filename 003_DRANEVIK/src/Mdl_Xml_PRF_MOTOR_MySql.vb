@@ -64,7 +64,7 @@ Module Mdl_Xml_PRF_MOTOR_MySql
         ' This is outside the Try, so a failure to create the file goes straight to the caller
         ' instead of returning -3000. Append is False, so an earlier file with the same name is
         ' overwritten. Encoding.UTF8 also writes a byte-order mark.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDe_Dnde & sFichero_XML, False, Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDe_Dnde & sFichero_XML), False, Encoding.UTF8)
 
         Try
             ' The declared encoding must match the UTF-8 writer above.
@@ -126,7 +126,7 @@ Module Mdl_Xml_PRF_MOTOR_MySql
                 'GENERAR EL FICHERO EN LOCAL
                 Try
                     'COPIAR FICHERO A SU DESTINO
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDe_Dnde & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDe_Dnde & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
 
                     ' INDICAR QUE EL FICHERO SE HA GENERADO BIEN 
                     bErrorGenerando = False

@@ -34,10 +34,10 @@ Module Mdl_Generales
         For i = 0 To arDirs.Length - 1
             If Trim(arDirs(i)) <> "" Then
                 sSecDir = sSecDir & "\" & arDirs(i)
-                bOk = My.Computer.FileSystem.DirectoryExists(sSecDir)
+                bOk = My.Computer.FileSystem.DirectoryExists(RutaLocal(sSecDir))
                 If Not bOk Then
                     Try
-                        Directory.CreateDirectory(sSecDir)
+                        Directory.CreateDirectory(RutaLocal(sSecDir))
                     Catch ex As Exception
                         Crear_Directorios = "ERROR AL CREAR DIRECTORIO!!!! " & ex.Message.ToString
                     End Try
@@ -295,7 +295,7 @@ Module Mdl_Generales
         ReDim iNroNodMd(nbNodosMd.Length)
 
         ' The third argument lets a byte order mark override the UTF-8 default.
-        sr = New StreamReader(sFic, System.Text.Encoding.UTF8, True)
+        sr = New StreamReader(RutaLocal(sFic), System.Text.Encoding.UTF8, True)
         sCadXml = sr.ReadToEnd
         sr.Close()
 
@@ -352,7 +352,7 @@ Module Mdl_Generales
         Try
             ' File number 10 is fixed, and every error is swallowed so logging never throws.
             ' FicheroLog must already be set, as ComprobarSiCambioDeLog does.
-            FileOpen(10, FicheroLog, OpenMode.Append)
+            FileOpen(10, RutaLocal(FicheroLog), OpenMode.Append)
             PrintLine(10, Trim(time) & ": " & Texto)
             FileClose(10)
         Catch ex As Exception
@@ -1339,7 +1339,7 @@ Module Mdl_Generales
             sFic = GetnbFicheroLog()
             ' FicheroLog is set before WriteLog so the header lands in the new day's file.
             FicheroLog = sFic
-            If Not My.Computer.FileSystem.FileExists(sFic) Then
+            If Not My.Computer.FileSystem.FileExists(RutaLocal(sFic)) Then
                 ComprobarSiCambioDeLog = True
                 WriteLog("**********  " & My.Computer.Name & "  *************" & "   Version = " & version)
             End If
@@ -1367,9 +1367,9 @@ Module Mdl_Generales
             For i = 0 To s.Length - 1
                 If Trim(s(i)) <> "" Then
                     sAux = sAux & s(i)
-                    If Not My.Computer.FileSystem.DirectoryExists(sAux) Then
+                    If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sAux)) Then
                         Try
-                            My.Computer.FileSystem.CreateDirectory(sAux)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sAux))
                         Catch ex As Exception
                         End Try
                         sAux = sAux & "\"

@@ -32,7 +32,7 @@ Module Mdl_Txt
         ' The writer is opened before the Try, so a missing folder or locked file throws out of
         ' this function instead of returning an error code. False overwrites any earlier export,
         ' and Encoding.Unicode writes UTF-16 with a byte order mark.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, False, System.Text.Encoding.Unicode)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), False, System.Text.Encoding.Unicode)
 
         Try
             'TEMPORADA

@@ -22,7 +22,7 @@ Module Mdl_Xml_URL
         sDirectorioFinal = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
         ' False overwrites any earlier file of the same name. The competition folder must already
         ' exist, or StreamWriter throws.
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorioFinal & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioFinal & sFichero_XML), False, System.Text.Encoding.UTF8)
 
 
         ' The declared encoding matches the writer's UTF8 encoding.
@@ -88,7 +88,7 @@ Module Mdl_Xml_URL
             Try
                 'Copiar ese fichero al path OnLine
 
-                FileCopy(Datos_DLL.Unidad_Almacen & sDirectorioFinal & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioFinal & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
 
                 bErrorGenerando = False
                 sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine

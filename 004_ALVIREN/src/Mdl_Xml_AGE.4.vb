@@ -23,10 +23,10 @@ Partial Module Mdl_Xml_AGE
             Dim szFileName As String = "c:\drasara\age\" & szTable & "_" & nbFuncion & ".txt"
 
             '*** Ya existe el Directorio
-            If Not My.Computer.FileSystem.DirectoryExists("c:\drasara\age") Then MkDir("c:\drasara\age")
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal("c:\drasara\age")) Then MkDir(RutaLocal("c:\drasara\age"))
 
             ' File number 10 is fixed, and Output mode replaces any earlier file of the same name.
-            FileOpen(10, szFileName, OpenMode.Output)
+            FileOpen(10, RutaLocal(szFileName), OpenMode.Output)
 
             dt = ds1.Tables(szTable)
 

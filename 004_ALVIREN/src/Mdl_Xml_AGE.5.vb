@@ -398,7 +398,7 @@ Partial Module Mdl_Xml_AGE
             ' With XmlResolver set to Nothing, Load does not fetch any external DTD or entity the
             ' file refers to.
             xmlCnfMySql.XmlResolver = Nothing
-            xmlCnfMySql.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+            xmlCnfMySql.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
         Catch eError
             ' If the file is missing or not well-formed, strOMO is left exactly as it was.
             Exit Sub

@@ -25,7 +25,7 @@ Partial Module Mdl_Xml_AGE
         sFecha = nAno & Format(My.Computer.Clock.LocalTime.Month, "00") & Format(My.Computer.Clock.LocalTime.Day, "00")
         sHora = Format(My.Computer.Clock.LocalTime.Hour, "00") & Format(My.Computer.Clock.LocalTime.Minute, "00") & Format(My.Computer.Clock.LocalTime.Second, "00")
 
-        My.Computer.FileSystem.CreateDirectory(Unidad_Servidor & "\Drasara\elvitra\recibidos")
+        My.Computer.FileSystem.CreateDirectory(RutaLocal(Unidad_Servidor & "\Drasara\elvitra\recibidos"))
         carpetaRecibidos = Unidad_Servidor & "\Drasara\elvitra\recibidos\"
 
 
@@ -63,14 +63,14 @@ Partial Module Mdl_Xml_AGE
             ' XmlFileEv is shared by the whole module, so each call replaces the document loaded
             ' by the previous call.
             XmlFileEv = New XmlDocument
-            XmlFileEv.Load(strGet)
+            XmlFileEv.Load(RutaLocal(strGet))
         Catch ex
             ' A failed download returns an empty string and writes no file.
             Return lres
         End Try
 
         Try
-            XmlFileEv.Save(sFicheroDestinoXML)
+            XmlFileEv.Save(RutaLocal(sFicheroDestinoXML))
             lres = sFicheroDestinoXML
         Catch ex
         End Try

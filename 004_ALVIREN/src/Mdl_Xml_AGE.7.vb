@@ -20,7 +20,7 @@ Partial Module Mdl_Xml_AGE
 
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(szElvitraF1)
+            XmlFileEv.Load(RutaLocal(szElvitraF1))
 
         Catch ex As Exception
             Exit Function
@@ -420,7 +420,7 @@ Partial Module Mdl_Xml_AGE
         GetEquiposFromF1 = ""
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(szElvitraF1)
+            XmlFileEv.Load(RutaLocal(szElvitraF1))
 
 
         Catch ex As Exception

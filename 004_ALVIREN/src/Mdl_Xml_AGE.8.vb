@@ -16,7 +16,7 @@ Partial Module Mdl_Xml_AGE
 
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(szElvitraF45)
+            XmlFileEv.Load(RutaLocal(szElvitraF45))
         Catch ex As Exception
             Return vRespuesta
         End Try

@@ -36,7 +36,7 @@ Module Mdl_Xml_ALI
         ' separators added, so Directorio_Almacen must end in a backslash and the folder must
         ' already exist. A file with the same name is overwritten, and Encoding.UTF8 writes a byte
         ' order mark.
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sCarpetaCompeticion & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sCarpetaCompeticion & sFichero_XML), False, System.Text.Encoding.UTF8)
         streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=""yes""" & "?>")
         streamWriter.WriteLine("<Competicion>")
         '
@@ -89,7 +89,7 @@ Module Mdl_Xml_ALI
             bErrorGenerando = False
         Else
             Try
-                FileCopy(Datos_DLL.Unidad_Almacen & sCarpetaCompeticion & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sCarpetaCompeticion & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                 bErrorGenerando = False
                 sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine
             Catch ex As Exception

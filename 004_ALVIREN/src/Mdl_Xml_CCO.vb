@@ -67,7 +67,7 @@ Module Mdl_Xml_CCO
         ' False overwrites any earlier file of the same name. Encoding.UTF8 writes a byte-order
         ' mark before the declaration. The per-iCom folder must already exist, because
         ' StreamWriter does not create directories.
-        streamWriter = New IO.StreamWriter(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         '****************************************************************************
         '*** GENERAR EL CONTENIDO DEL FICHERO
@@ -132,7 +132,7 @@ Module Mdl_Xml_CCO
                 Try
                     ' The paths are plain concatenation, so Directorio_Almacen and
                     ' Directorio_OnLine must end with a path separator.
-                    FileCopy(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
                 Catch ex As Exception
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML

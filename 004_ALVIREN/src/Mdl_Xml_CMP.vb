@@ -32,7 +32,7 @@ Module Mdl_Xml_CMP
         ' The file is overwritten, not appended. Encoding.UTF8 writes a byte-order mark first. The
         ' store folder must already exist. Nothing here catches the exception thrown when it does
         ' not, so it reaches the caller.
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         'Version
         streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
@@ -121,7 +121,7 @@ Module Mdl_Xml_CMP
             bErrorGenerando = False
         Else
             Try
-                FileCopy(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                 ' bErrorGenerando is cleared only on a successful publish. Every failure path
                 ' leaves its earlier value.
                 bErrorGenerando = False
@@ -138,7 +138,7 @@ Module Mdl_Xml_CMP
             ' -2003 even though the file has already been published or queued.
             sDir = "\Drasara\CMP\"
             Crear_Directorios(Datos_DLL.Unidad_Almacen, sDir)
-            FileCopy(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML, Datos_DLL.Unidad_Almacen & sDir & sFichero_XML)
+            FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML), RutaLocal(Datos_DLL.Unidad_Almacen & sDir & sFichero_XML))
         Catch ex As Exception
             sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_Almacen & Datos_DLL.Directorio_OnLine & sFichero_XML
             iRes = -2003

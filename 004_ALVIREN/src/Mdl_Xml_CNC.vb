@@ -218,7 +218,7 @@ Module Mdl_Xml_CNC
 
             ' False overwrites any previous file. Encoding.UTF8 writes a byte order mark, which
             ' the reader at 1797 detects.
-            streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF, False, System.Text.Encoding.UTF8)
+            streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF), False, System.Text.Encoding.UTF8)
 
         Catch Err
             sMensaje = "ERROR. No se puede abrir para escritura el archivo: " & Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF & _
@@ -322,8 +322,8 @@ Module Mdl_Xml_CNC
             Else
 
                 Try
-                    File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF, _
-                              Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_CNF, True)
+                    File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF), _
+                              RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_CNF), True)
 
                     bErrorGenerando = False
 
@@ -351,8 +351,8 @@ Module Mdl_Xml_CNC
                 sFichero_CNC = sCopiarFic & "_" & String.Format("{0:00000}", Datos_Compe.idCompe) & ".Xml"
 
                 Try
-                    File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF, _
-                              Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC, True)
+                    File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNF), _
+                              RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC), True)
 
                 Catch Err
 
@@ -403,8 +403,8 @@ Module Mdl_Xml_CNC
                 Else
 
                     Try
-                        File.Copy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC, _
-                                  Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_CNC, True)
+                        File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_CNC), _
+                                  RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_CNC), True)
 
                     Catch Err
 
@@ -1895,7 +1895,7 @@ Module Mdl_Xml_CNC
         db.XmlResolver = Nothing
 
         Try
-            db.Load(sDirectorio & sFichero)
+            db.Load(RutaLocal(sDirectorio & sFichero))
         Catch Err
             sMensaje = "ERROR al leer el fichero " & sDirectorio & sFichero & " para cambiar los atributos FN y FG"
             CNC_Cambiar_Atributos_FN_FG = -2005
@@ -1918,7 +1918,7 @@ Module Mdl_Xml_CNC
         Next
 
         Try
-            db.Save(sDirectorio & sFichero)
+            db.Save(RutaLocal(sDirectorio & sFichero))
 
         Catch Err
             sMensaje = "ERROR al grabar el fichero " & sDirectorio & sFichero & " después de cambiar los atributos FN y FG"
@@ -1953,7 +1953,7 @@ Module Mdl_Xml_CNC
         ReDim arrVeces1(arrNodosIni.Length)
         ReDim arrVeces2(arrNodosFin.Length)
 
-        sw = New IO.StreamReader(sFic, System.Text.Encoding.UTF8, True)
+        sw = New IO.StreamReader(RutaLocal(sFic), System.Text.Encoding.UTF8, True)
         sBlq = sw.ReadToEnd
         sw.Close()
 

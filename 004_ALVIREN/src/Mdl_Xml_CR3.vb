@@ -61,7 +61,7 @@ Module Mdl_Xml_CR3
         ' The writer is opened before the Try, so a missing folder or a locked file raises an
         ' exception to the caller rather than returning -3000. Passing False overwrites any
         ' earlier file of the same name.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & DirectorioEnAlmacen & sFichero_XML, False, Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & DirectorioEnAlmacen & sFichero_XML), False, Encoding.UTF8)
 
         Try
 
@@ -140,8 +140,8 @@ Module Mdl_Xml_CR3
                 '----------------------------------------------------------------------------------------
                 Try
 
-                    FileCopy(Datos_DLL.Unidad_Almacen & DirectorioEnAlmacen & sFichero_XML _
-                            , Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & DirectorioEnAlmacen & sFichero_XML) _
+                            , RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
                     sMensaje = "FICHEROS GENERADOS EN" _
                              & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine

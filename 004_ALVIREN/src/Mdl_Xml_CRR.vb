@@ -53,7 +53,7 @@ Module Mdl_Xml_CRR
         ' The file is overwritten (append False) and written as UTF-8. The store folder must
         ' already exist. This constructor is outside the Try, so a failure here reaches the caller
         ' as an exception.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         Try
             '...Cabecera del Fichero
@@ -109,7 +109,7 @@ Module Mdl_Xml_CRR
                 bErrorGenerando = False
             Else        '...Directorio ONLINE = Copia a la carpeta del directorio ONLINE
                 Try
-                    My.Computer.FileSystem.CopyFile(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML, True)
+                    My.Computer.FileSystem.CopyFile(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML), True)
                     bErrorGenerando = False
                     sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine
                 Catch ex As Exception
@@ -145,7 +145,7 @@ Module Mdl_Xml_CRR
                     Try
                         ' The same stored file is copied under the CR1 name, overwriting any
                         ' earlier copy.
-                        My.Computer.FileSystem.CopyFile(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG, True)
+                        My.Computer.FileSystem.CopyFile(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG), True)
                     Catch ex As Exception
                         sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG
                         Return -2003

@@ -105,7 +105,7 @@ Module Mdl_Xml_CSF
                 ' Encoding.UTF8 writes a byte-order mark, and False overwrites any existing file.
                 ' The section writers all use this module-level writer, so it must be open before
                 ' they run.
-                streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML, False, System.Text.Encoding.UTF8)
+                streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML), False, System.Text.Encoding.UTF8)
 
             Catch ex As Exception
                 sMensaje = "ERROR. Nose puede abrir para escritura el archivo: " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML & ". " & ex.ToString
@@ -204,7 +204,7 @@ Module Mdl_Xml_CSF
             Else
 
                 Try
-                    System.IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML, True)
+                    System.IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML), True)
 
                     bErrorGenerando = False
 
@@ -221,7 +221,7 @@ Module Mdl_Xml_CSF
             Try
                 ' The generic copy is made from the round file after it has been published. A copy
                 ' failure here returns -2003.
-                System.IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML, Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML_FG, True)
+                System.IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML), RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML_FG), True)
 
             Catch ioe As Exception
                 sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML & " AL GENÉRICO " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML_FG
@@ -260,7 +260,7 @@ Module Mdl_Xml_CSF
                 Try
                     ' The round file is copied under the generic name. Its content equals the
                     ' generic copy made at 195.
-                    System.IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG, True)
+                    System.IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG), True)
 
                 Catch ioe As Exception
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG
@@ -275,7 +275,7 @@ Module Mdl_Xml_CSF
                     ' With a phase, an extra copy keeps the round suffix: X_00042_03.Xml for round
                     ' 5 becomes X_00042_03_05.Xml. The replace relies on the literal ".Xml"
                     ' appended at 81.
-                    System.IO.File.Copy(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML, Datos_DLL.Unidad_Almacen & sDirectorioDestino & Replace(sFichero_XML, ".Xml", "_" & String.Format("{0:00}", Datos_JOR.idJor) & ".Xml"), True)
+                    System.IO.File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML), RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioDestino & Replace(sFichero_XML, ".Xml", "_" & String.Format("{0:00}", Datos_JOR.idJor) & ".Xml")), True)
 
                 Catch ioe As Exception
                     sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_Almacen & sDirectorioDestino & sFichero_XML_FG

@@ -21,7 +21,7 @@ Module Mdl_Xml_DCG
         Directorio_Work = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
 
         'CREA EL ARCHIVO
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & Directorio_Work & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio_Work & sFichero_XML), False, System.Text.Encoding.UTF8)
         ' The writer is created outside this Try, so an error opening the file goes to the caller
         ' rather than becoming -3000.
         Try
@@ -82,7 +82,7 @@ Module Mdl_Xml_DCG
             Else
                 'Pasar a carpeta exportar
                 Try
-                    FileCopy(Datos_DLL.Unidad_Almacen & Directorio_Work & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio_Work & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
                     sMensaje = "FICHEROS GENERADOS EN" & vbCr & vbCr & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine
                 Catch ex As Exception

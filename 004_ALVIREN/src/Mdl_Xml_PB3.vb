@@ -78,7 +78,7 @@ Module Mdl_Xml_PB3
         sDirectorio = Datos_DLL.Directorio_Almacen & String.Format("{0:00000}", Datos_Param.iCom) & "\"
         ' Append is False, so a file with the same name is overwritten. Encoding.UTF8 writes a
         ' byte order mark.
-        streamWriter = New IO.StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML), False, System.Text.Encoding.UTF8)
         Try
 
             streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
@@ -423,7 +423,7 @@ Module Mdl_Xml_PB3
             Else
                 ' --- Copiar el .XML ON-LINE
                 Try
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
 
                 Catch ex As Exception

@@ -62,7 +62,7 @@ Module Mdl_Xml_QUI
         ' Opened outside the inner Try, so a missing storage folder throws to QUI_Preparar's
         ' handler and returns -1000. Encoding.UTF8 writes a byte order mark at the start of the
         ' file.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML), False, Encoding.UTF8)
 
         Try
 
@@ -179,8 +179,8 @@ Module Mdl_Xml_QUI
 
                     ' For QUJ the file is copied twice: once under its own name and once under the
                     ' FG name without the jornada suffix.
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML,
-                             Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML),
+                             RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
 
                     bErrorGenerando = False
 
@@ -192,8 +192,8 @@ Module Mdl_Xml_QUI
 
                             Try
 
-                                FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML,
-                                         Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG)
+                                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML),
+                                         RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML_FG))
 
                                 bErrorGenerando = False
 

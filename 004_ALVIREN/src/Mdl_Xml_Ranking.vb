@@ -370,7 +370,7 @@ Module Mdl_Xml_Ranking
 
         ' An existing file is overwritten. Encoding.UTF8 writes a byte order mark before the
         ' declaration.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sPath & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sPath & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<CLF>")
@@ -406,7 +406,7 @@ Module Mdl_Xml_Ranking
             bErrorGenerando = False
         Else
             Try
-                FileCopy(Datos_DLL.Unidad_Almacen & sPath & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sPath & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                 bErrorGenerando = False
             Catch ex As Exception
                 sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sPath & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML

@@ -52,7 +52,7 @@ Module Mdl_Xml_TCM
         '------------------------------
         'Abrimos en archivo
         '------------------------------
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         '------------------------------
         'Formamos la cabecera
@@ -134,8 +134,8 @@ Module Mdl_Xml_TCM
 
             'Directamente en el mismo servidor en el que aON
             Try
-                FileCopy(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML,
-                         Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML),
+                         RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                 bErrorGenerando = False
 
             Catch ex As Exception
@@ -172,7 +172,7 @@ Module Mdl_Xml_TCM
         '------------------------------
         'Abrimos en archivo
         '------------------------------
-        streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML), False, System.Text.Encoding.UTF8)
 
         '------------------------------
         'Formamos la cabecera

@@ -34,7 +34,7 @@ Module Mdl_Xml_TPA
 
         ' False overwrites any earlier file of the same name. The encoding matches the UTF-8
         ' declaration written next.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & Sfichero_XML, False, System.Text.Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & Sfichero_XML), False, System.Text.Encoding.UTF8)
         Try
 
             streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
@@ -268,7 +268,7 @@ Module Mdl_Xml_TPA
                 '* COPIA DE FICHERO EN LOCAL, NO ES REMOTO
                 '*********************************************************************************************
                 Try
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & Sfichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Sfichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & Sfichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & Sfichero_XML))
                     bErrorGenerando = False
 
                 Catch ex As Exception

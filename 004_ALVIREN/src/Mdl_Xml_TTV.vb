@@ -25,7 +25,7 @@ Module Mdl_Xml_TTV
 
         ' This is outside the Try, so a missing store folder or a locked file propagates to the
         ' caller instead of returning -3000. False overwrites any earlier file with the same name.
-        streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, False, Encoding.UTF8)
+        streamWriter = New StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML), False, Encoding.UTF8)
 
         Try
             streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
@@ -111,7 +111,7 @@ Module Mdl_Xml_TTV
             Else
 
                 Try
-                    FileCopy(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML, Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML)
+                    FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
                     bErrorGenerando = False
 
                 Catch ex As Exception

@@ -20,7 +20,7 @@ Module Mdl_EnviarLogs
             Dim nodexml As Xml.XmlNodeList
 
             Try
-                archivoxml.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+                archivoxml.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
             Catch ex As Exception
                 WriteLog("Leer_Configuracion_EnvioLogs, ERROR AL CARGAR EL FICHERO DE CONFIGURACIÓN" & vbCr & _
                          vbCr & "C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml err: " & ex.ToString)
@@ -109,7 +109,7 @@ Module Mdl_EnviarLogs
                         strFullDirectorio = "c:\drasara\log\" & Replace(strFechaCopia(0), "-", "")
                         WriteLog("ComprobarSiEnvioLogs: voy a comprimir directorio " & strFullDirectorio)
 
-                        Dim d As New DirectoryInfo(strFullDirectorio)
+                        Dim d As New DirectoryInfo(RutaLocal(strFullDirectorio))
 
                         ' A missing folder makes GetFiles throw inside Compress, which logs it
                         ' there, so the loop goes on to the next order.
@@ -163,9 +163,9 @@ Module Mdl_EnviarLogs
                         ' Hidden files and existing .gz files are skipped so archives left from
                         ' earlier runs are not compressed again. File.Create overwrites an
                         ' existing archive.
-                        If ((File.GetAttributes(fileToCompress.FullName) And FileAttributes.Hidden) _
+                        If ((File.GetAttributes(RutaLocal(fileToCompress.FullName)) And FileAttributes.Hidden) _
                         <> FileAttributes.Hidden) And fileToCompress.Extension <> ".gz" Then
-                            Using compressedFileStream As FileStream = File.Create(fileToCompress.FullName & ".gz")
+                            Using compressedFileStream As FileStream = File.Create(RutaLocal(fileToCompress.FullName & ".gz"))
 
                                 ' The compression stream must be disposed before the upload so the
                                 ' gzip footer is written and the archive is complete.
@@ -189,7 +189,7 @@ Module Mdl_EnviarLogs
                             Try
                                 ' The archive is deleted even when the upload threw, so temporary
                                 ' .gz files do not pile up in the log folder.
-                                My.Computer.FileSystem.DeleteFile(fileToCompress.FullName & ".gz")
+                                My.Computer.FileSystem.DeleteFile(RutaLocal(fileToCompress.FullName & ".gz"))
                             Catch ex As Exception
                                 WriteLog("Compress, Err: " & ex.ToString)
                             End Try

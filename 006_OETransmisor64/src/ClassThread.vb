@@ -190,7 +190,7 @@ Public Class ClassThread
 
                 ' The new date folder is created on the first lap after the date changes, before
                 ' anything is written into it.
-                If Not My.Computer.FileSystem.FileExists(FicheroLog) Then
+                If Not My.Computer.FileSystem.FileExists(RutaLocal(FicheroLog)) Then
                     CrearDirectoriosNecesarios(DiscoBase, "\Drasara\log\" & sFechaHoyLog)
                 End If
                 WriteLogThread(Me.FicheroLog, "Comienza  vuelta", 1, NivelTrace)
@@ -290,7 +290,7 @@ Public Class ClassThread
             Try
                 Dim oHora As Object = TimeOfDay
                 oHora = GetFechaHoy_yyyy_mm_dd_hh_mm_ss("Z")
-                System.IO.File.AppendAllText(sLogFile, Trim(oHora) & ": " & sTexto & vbCrLf)
+                System.IO.File.AppendAllText(RutaLocal(sLogFile), Trim(oHora) & ": " & sTexto & vbCrLf)
             Catch ex As Exception
 
             End Try
@@ -1061,7 +1061,7 @@ Public Class ClassThread
         Dim bRetorno As Boolean
         bRetorno = False
         Try
-            My.Computer.FileSystem.CopyFile(arrServicios(indiceElementoEnviar).Archivo, Me.DirectorioTransmision & arrServicios(indiceElementoEnviar).nbServicio, True)
+            My.Computer.FileSystem.CopyFile(RutaLocal(arrServicios(indiceElementoEnviar).Archivo), RutaLocal(Me.DirectorioTransmision & arrServicios(indiceElementoEnviar).nbServicio), True)
             arrTransmisiones(indiceCliente, indiceElementoEnviar).bActualizado = False
             bRetorno = True
         Catch ex As Exception
@@ -1174,7 +1174,7 @@ Public Class ClassThread
     Private Function subirFichero(ByVal fichero As String, ByVal ftpAdd As String, ByVal sport As String, ByVal sdir As String, ByVal ficheroDestino As String, ByRef sMensaje As String) As Integer
 
         Dim reqFTP As System.Net.FtpWebRequest
-        Dim fShort As System.IO.FileInfo = New System.IO.FileInfo(fichero)
+        Dim fShort As System.IO.FileInfo = New System.IO.FileInfo(RutaLocal(fichero))
         Dim fShortStream As System.IO.FileStream = Nothing
         Dim packetSize As Integer
         Dim chunk() As Byte
@@ -1356,15 +1356,15 @@ Public Class ClassThread
         Dim PassPhrase As String
         KeyFile = "C:\drasara\private.pem"
         PassPhrase = "<PASSPHRASE>"
-        Dim key As New PrivateKeyFile(KeyFile, PassPhrase)
+        Dim key As New PrivateKeyFile(RutaLocal(KeyFile), PassPhrase)
         Dim cn As New PrivateKeyConnectionInfo("203.0.113.10", "usuario_sftp", ProxyTypes.Socks5, "", 0, "", "", key)
         Dim sftp As New SftpClient(cn)
         Dim mistreamwriter, mistream As System.IO.Stream
         sftp.Connect()
-        mistreamwriter = New System.IO.FileStream("c:archivo.txt", IO.FileMode.Create)
+        mistreamwriter = New System.IO.FileStream(RutaLocal("c:archivo.txt"), IO.FileMode.Create)
 
         System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-        mistream = System.IO.File.OpenRead("c:\drasara\srml-23-2016-results.xml")
+        mistream = System.IO.File.OpenRead(RutaLocal("c:\drasara\srml-23-2016-results.xml"))
         sftp.UploadFile(mistream, "srml-23-2016-results.xml", True)
         mistream.Close()
         sftp.Disconnect()
@@ -1380,7 +1380,7 @@ Public Class ClassThread
 
         Try
 
-            System.IO.File.WriteAllText(sCertificateFile, sTexto)
+            System.IO.File.WriteAllText(RutaLocal(sCertificateFile), sTexto)
 
         Catch ex As Exception
 
@@ -1425,7 +1425,7 @@ Public Class ClassThread
                 End Try
             Else
                 'con certificado
-                File_priv_key = New PrivateKeyFile(DiscoBase & "\drasara\keys\" & Trim(arrClientes(indiceCliente).idCliente) & ".ppk")
+                File_priv_key = New PrivateKeyFile(RutaLocal(DiscoBase & "\drasara\keys\" & Trim(arrClientes(indiceCliente).idCliente) & ".ppk"))
                 connectionmethod = New PrivateKeyAuthenticationMethod(arrClientes(indiceCliente).FtpData.User, File_priv_key)
                 If Trim(port) <> "" Then
                     coninfo = New Renci.SshNet.ConnectionInfo(ftpAdd, port, arrClientes(indiceCliente).FtpData.User, connectionmethod)
@@ -1469,7 +1469,7 @@ Public Class ClassThread
                 Return iErrResult
             End Try
 
-            Dim mistream As System.IO.Stream = System.IO.File.OpenRead(fichero)
+            Dim mistream As System.IO.Stream = System.IO.File.OpenRead(RutaLocal(fichero))
             Try
                 ' True overwrites any remote file with the same name.
                 sftp.UploadFile(mistream, myUriFicheroDestinoFtp, True)
@@ -1511,7 +1511,7 @@ Public Class ClassThread
         ' minute appends to the same file.
         sNombreFicheroResultados = DiscoBase & "\Drasara\log\" & sFechaHoy & "\RES_CLI_" & sminutos & ".txt"
         Try
-            System.IO.File.AppendAllText(sNombreFicheroResultados, SqlSentence & vbCrLf)
+            System.IO.File.AppendAllText(RutaLocal(sNombreFicheroResultados), SqlSentence & vbCrLf)
         Catch ex As Exception
             WriteLogThread(sLogfile, "No se puede salvar el resultado en el archivo " & sNombreFicheroResultados & Err.ToString & " SentenciaSQL = " & SqlSentence, 0, Me.NivelTrace)
         End Try
@@ -1529,12 +1529,12 @@ Public Class ClassThread
             Dim bError As Boolean
             Dim vectorSentencia() As String
             Dim i As Integer
-            If System.IO.File.Exists(sFicheroResultados) Then
+            If System.IO.File.Exists(RutaLocal(sFicheroResultados)) Then
                 ' Without the database connection flag the file is left untouched for a later
                 ' call.
                 If bConexionMySqlTH Then
                     bError = False
-                    vectorSentencia = System.IO.File.ReadAllLines(sFicheroResultados)
+                    vectorSentencia = System.IO.File.ReadAllLines(RutaLocal(sFicheroResultados))
                     For i = 0 To UBound(vectorSentencia)
                         odbcCommand = New OdbcCommand(vectorSentencia(i), odbcMySqlTH)
                         Try
@@ -1553,7 +1553,7 @@ Public Class ClassThread
                     ' deleted.
                     If Not bError Then
                         Try
-                            System.IO.File.Delete(sFicheroResultados)
+                            System.IO.File.Delete(RutaLocal(sFicheroResultados))
                         Catch ex As Exception
 
                         End Try

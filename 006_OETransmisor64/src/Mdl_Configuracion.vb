@@ -32,7 +32,7 @@ Module Mdl_Configuracion
 
             Dim xmlDocRes = New Xml.XmlDocument()
             Try
-                xmlDocRes.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+                xmlDocRes.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
 
             Catch exc As Exception
                 Call WriteLog("Correo_Leer_Configuracion, ERROR AL CARGAR EL FICHERO DE CONFIGURACIÓN" & vbCr & vbCr & "C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml. Err: " & exc.ToString, 0)
@@ -88,10 +88,10 @@ Module Mdl_Configuracion
 
         ListaDireccionesCorreo = ""
 
-        If My.Computer.FileSystem.FileExists("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml") = True Then
+        If My.Computer.FileSystem.FileExists(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")) = True Then
             xmlDocDest = New Xml.XmlDocument()
             Try
-                xmlDocDest.Load("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml")
+                xmlDocDest.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
             Catch exc As Exception
                 Call WriteLog("Correo_ListaUsuariosReceptoresTrsDesatendido,Correo_ListaUsuariosReceptoresTrsDesatendido, ERROR AL CARGAR EL FICHERO DE CONFIGURACIÓN" & vbCr & vbCr & "C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml. Err: " & exc.ToString, 0)
                 Exit Sub

@@ -223,7 +223,7 @@ Module Mdl_EnviosRemotos
         Try
             Dim sw As System.IO.StreamWriter
             ' False overwrites any existing file. Encoding.UTF8 writes a byte order mark first.
-            sw = New System.IO.StreamWriter(pathArchivo, False, System.Text.Encoding.UTF8)
+            sw = New System.IO.StreamWriter(RutaLocal(pathArchivo), False, System.Text.Encoding.UTF8)
 
             ' Leading and trailing whitespace of the stored content is dropped.
             sw.Write(Trim(ficheroEnviado))

@@ -201,7 +201,7 @@ Module Mdl_FuncionesBaseDatos
         '
         objEncoding = System.Text.Encoding.Default
 
-        bFilein = My.Computer.FileSystem.ReadAllBytes(szfile)
+        bFilein = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         Dim szTmp As String = ""
         szTmp = objEncoding.GetString(bFilein)
         GetFileInString2 = szTmp
@@ -212,7 +212,7 @@ Module Mdl_FuncionesBaseDatos
         Dim encoding As System.Text.Encoding
         Dim bFilein() As Byte
         encoding = System.Text.Encoding.UTF8
-        bFilein = My.Computer.FileSystem.ReadAllBytes(szfile)
+        bFilein = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         GetFileInString3 = encoding.GetChars(bFilein)
         If bFilein(0) = 239 Then
             GetFileInString3 = Mid(GetFileInString3, 2)
@@ -221,7 +221,7 @@ Module Mdl_FuncionesBaseDatos
 
     Public Function GetFileInBytes(ByVal szfile As String) As Byte()
         Dim stm As System.IO.Stream
-        stm = (System.IO.File.OpenRead(szfile))
+        stm = (System.IO.File.OpenRead(RutaLocal(szfile)))
         GetFileInBytes = (New Byte(stm.Length - 1) {})
         Dim iCharactersRead As Int32
         iCharactersRead = stm.Read(GetFileInBytes, 0, CInt(stm.Length))
@@ -625,7 +625,7 @@ Module Mdl_FuncionesBaseDatos
         '
         Try
             For Each sRs In My.Computer.FileSystem.GetFiles( _
-                DiscoBase & "\Drasara\log\", Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "RES_CLI_*.txt")
+                RutaLocal(DiscoBase & "\Drasara\log\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "RES_CLI_*.txt")
                 '
                 If sRs <> DiscoBase & "\Drasara\log\" & sFechaHoy & "\RES_CLI_" & sHoraMin & ".txt" Then
                     '
@@ -640,7 +640,7 @@ Module Mdl_FuncionesBaseDatos
         Dim arrData() As String
         '
         Try
-            If System.IO.File.Exists(sFicheroResultados) = True Then
+            If System.IO.File.Exists(RutaLocal(sFicheroResultados)) = True Then
                 '
                 If bConexionMySql Then
                     Dim odbcComand As System.Data.Odbc.OdbcCommand
@@ -649,7 +649,7 @@ Module Mdl_FuncionesBaseDatos
                     Dim bNoEliminar As Boolean
                     bNoEliminar = False
                     '
-                    arrData = System.IO.File.ReadAllLines(sFicheroResultados)
+                    arrData = System.IO.File.ReadAllLines(RutaLocal(sFicheroResultados))
                     '
                     For i = 0 To UBound(arrData)
                         odbcComand = New System.Data.Odbc.OdbcCommand(arrData(i), odbcMySql)
@@ -665,7 +665,7 @@ Module Mdl_FuncionesBaseDatos
                     Next
                     If bNoEliminar = False Then
                         Try
-                            System.IO.File.Delete(sFicheroResultados)
+                            System.IO.File.Delete(RutaLocal(sFicheroResultados))
                         Catch ex As Exception
 
                         End Try
@@ -694,7 +694,7 @@ Module Mdl_FuncionesBaseDatos
         '
         Try
             For Each sRs In My.Computer.FileSystem.GetFiles( _
-                DiscoBase & "\Drasara\log\", Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "MAIL_CLI_*.txt")
+                RutaLocal(DiscoBase & "\Drasara\log\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "MAIL_CLI_*.txt")
                 '
                 If sRs <> DiscoBase & "\Drasara\log\" & sFechaHoy & "\MAIL_CLI_" & sHoraMin & ".txt" Then
                     '
@@ -709,7 +709,7 @@ Module Mdl_FuncionesBaseDatos
         Dim arrData() As String
         '
         Try
-            If System.IO.File.Exists(sFicheroCorroeos) = True Then
+            If System.IO.File.Exists(RutaLocal(sFicheroCorroeos)) = True Then
                 '
                 If bConexionMySql Then
                     Dim odbcComand As System.Data.Odbc.OdbcCommand
@@ -718,7 +718,7 @@ Module Mdl_FuncionesBaseDatos
                     Dim bNoEliminar As Boolean
                     bNoEliminar = False
                     '
-                    arrData = System.IO.File.ReadAllLines(sFicheroCorroeos)
+                    arrData = System.IO.File.ReadAllLines(RutaLocal(sFicheroCorroeos))
                     '
                     For i = 0 To UBound(arrData)
                         odbcComand = New System.Data.Odbc.OdbcCommand(arrData(i), odbcMySql)
@@ -733,7 +733,7 @@ Module Mdl_FuncionesBaseDatos
                     Next
                     If bNoEliminar = False Then
                         Try
-                            System.IO.File.Delete(sFicheroCorroeos)
+                            System.IO.File.Delete(RutaLocal(sFicheroCorroeos))
                         Catch ex As Exception
 
                         End Try

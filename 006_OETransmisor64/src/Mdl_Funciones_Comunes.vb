@@ -147,7 +147,7 @@ Module Mdl_Funciones_Comunes
         Try
             Resultados = False
             sFicheroLogTemporal = GetnbFicheroLog()
-            If My.Computer.FileSystem.FileExists(sFicheroLogTemporal) = False Then
+            If My.Computer.FileSystem.FileExists(RutaLocal(sFicheroLogTemporal)) = False Then
                 Resultados = True
                 ' At this point FicheroLog still names the previous file, so the banner goes
                 ' there. The new day's file is created by the first WriteLog after the assignment
@@ -181,7 +181,7 @@ Module Mdl_Funciones_Comunes
 
             ' Logging never throws. File number 10 is opened and closed within this call, and any
             ' failure loses only this line.
-            FileOpen(10, FicheroLog, OpenMode.Append)
+            FileOpen(10, RutaLocal(FicheroLog), OpenMode.Append)
             PrintLine(10, Trim(Fecha) + ": " & Texto)
             FileClose(10)
         Catch ex As Exception
@@ -212,11 +212,11 @@ Module Mdl_Funciones_Comunes
             For i = 0 To ArrayDirectorios.Length - 1
                 If Trim(ArrayDirectorios(i)) <> "" Then
                     sDirectorio = sDirectorio & ArrayDirectorios(i)
-                    If My.Computer.FileSystem.DirectoryExists(sDirectorio) = False Then
+                    If My.Computer.FileSystem.DirectoryExists(RutaLocal(sDirectorio)) = False Then
                         Try
                             ' A failed creation is ignored, and the loop still goes on to the
                             ' deeper segments.
-                            My.Computer.FileSystem.CreateDirectory(sDirectorio)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sDirectorio))
                         Catch ex As Exception
                         End Try
                         sDirectorio = sDirectorio & "\"
@@ -264,12 +264,12 @@ Module Mdl_Funciones_Comunes
 
         Try
             For Each sDirectorio In My.Computer.FileSystem.GetDirectories( _
-                            sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories)
+                            RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories)
                 BorrarRecorriendoDirectorios(sDirectorio, iDiasADejar)
                 iDiasFicheros = 0
 
-                For Each sFichero In My.Computer.FileSystem.GetFiles(sDirectorio, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                    dFechaFichero = My.Computer.FileSystem.GetFileInfo(sFichero).LastWriteTime
+                For Each sFichero In My.Computer.FileSystem.GetFiles(RutaLocal(sDirectorio), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                    dFechaFichero = My.Computer.FileSystem.GetFileInfo(RutaLocal(sFichero)).LastWriteTime
                     sAnyo = String.Format("{0:0000}", dFechaFichero.Year)
                     sMes = String.Format("{0:00}", dFechaFichero.Month)
                     sDia = String.Format("{0:00}", dFechaFichero.Day)
@@ -279,7 +279,7 @@ Module Mdl_Funciones_Comunes
                     ' order. A file written on the cutoff day itself is kept.
                     If sFechaFichero < sFechaComparar Then
                         Try
-                            My.Computer.FileSystem.DeleteFile(sFichero)
+                            My.Computer.FileSystem.DeleteFile(RutaLocal(sFichero))
                         Catch ex As Exception
                         End Try
                     Else
@@ -293,7 +293,7 @@ Module Mdl_Funciones_Comunes
                 If iDiasFicheros = 0 Then
                     Try
                         My.Computer.FileSystem.DeleteDirectory( _
-                                    sDirectorio, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+                                    RutaLocal(sDirectorio), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
                     Catch ex As Exception
                     End Try
                 End If
@@ -305,8 +305,8 @@ Module Mdl_Funciones_Comunes
         Try
             ' Files directly under the root are aged the same way, but the root folder itself is
             ' never deleted.
-            For Each sFichero In My.Computer.FileSystem.GetFiles(sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                dFechaFichero = My.Computer.FileSystem.GetFileInfo(sFichero).LastWriteTime
+            For Each sFichero In My.Computer.FileSystem.GetFiles(RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                dFechaFichero = My.Computer.FileSystem.GetFileInfo(RutaLocal(sFichero)).LastWriteTime
                 sAnyo = String.Format("{0:0000}", dFechaFichero.Year)
                 sMes = String.Format("{0:00}", dFechaFichero.Month)
                 sDia = String.Format("{0:00}", dFechaFichero.Day)
@@ -314,7 +314,7 @@ Module Mdl_Funciones_Comunes
 
                 If sFechaFichero < sFechaComparar Then
                     Try
-                        My.Computer.FileSystem.DeleteFile(sFichero)
+                        My.Computer.FileSystem.DeleteFile(RutaLocal(sFichero))
                     Catch ex As Exception
                     End Try
                 Else
@@ -450,7 +450,7 @@ Module Mdl_Funciones_Comunes
         nbFichero = DiscoBase + "\Drasara\log\" & sFechaHoy & "\MAIL_CLI_" + FechaHoy + ".txt"
 
         Try
-            System.IO.File.AppendAllText(nbFichero, sCorreo & vbCrLf)
+            System.IO.File.AppendAllText(RutaLocal(nbFichero), sCorreo & vbCrLf)
         Catch ex As Exception
             WriteLog("GuardarCorreoEnFichero. No se puede salvar el correo en el fichero" & nbFichero & Err.ToString & ", Correo = " & sCorreo, 0)
             Exit Sub
@@ -471,11 +471,11 @@ Module Mdl_Funciones_Comunes
         If ContadorBusquedasEnvioRemotos >= IntervaloBusquedaEnviosRemotos Then
             Result = True
         Else
-            n = My.Computer.FileSystem.GetFiles(DiscoBase & "\Drasara\log\", FileIO.SearchOption.SearchAllSubDirectories, "RES_CLI_*.txt").Count
+            n = My.Computer.FileSystem.GetFiles(RutaLocal(DiscoBase & "\Drasara\log\"), FileIO.SearchOption.SearchAllSubDirectories, "RES_CLI_*.txt").Count
             If n <> 0 Then
                 Result = True
             Else
-                n = My.Computer.FileSystem.GetFiles(DirectorioOnLineGs, FileIO.SearchOption.SearchTopLevelOnly, "*.*").Count
+                n = My.Computer.FileSystem.GetFiles(RutaLocal(DirectorioOnLineGs), FileIO.SearchOption.SearchTopLevelOnly, "*.*").Count
                 If n <> 0 Then
                     Result = True
                 End If
@@ -554,7 +554,7 @@ Module Mdl_Funciones_Comunes
         Try
             ' True only when the marker file exists. Any error reading the file system counts as
             ' False.
-            If My.Computer.FileSystem.FileExists("c:\drasara\config\dockerplatform.txt") = True Then
+            If My.Computer.FileSystem.FileExists(RutaLocal("c:\drasara\config\dockerplatform.txt")) = True Then
                 bResultadoComprobacion = True
             Else
 

@@ -205,7 +205,7 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
         Dim bSource() As Byte
         Dim sResult As String
 
-        bSource = My.Computer.FileSystem.ReadAllBytes(szfile)
+        bSource = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
 
         sResult = ""
 
@@ -227,7 +227,7 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
 
         Dim enc As System.Text.Encoding = System.Text.Encoding.Default
         ' Encodes the raw bytes, so the file's own character encoding is kept. Spaces become "+".
-        Dim content As String = HttpUtility.UrlEncode(My.Computer.FileSystem.ReadAllBytes(szfile))
+        Dim content As String = HttpUtility.UrlEncode(My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile)))
 
         Return content
 

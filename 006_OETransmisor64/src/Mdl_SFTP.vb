@@ -18,12 +18,12 @@ Module Mdl_SFTP
             ' The old key is removed first, so a stale key never survives a missing row or a
             ' failed query. If it cannot be deleted, it is overwritten with a single line. All
             ' errors are ignored.
-            If My.Computer.FileSystem.FileExists(FicheroKey) = True Then
+            If My.Computer.FileSystem.FileExists(RutaLocal(FicheroKey)) = True Then
                 Try
-                    My.Computer.FileSystem.DeleteFile(FicheroKey)
+                    My.Computer.FileSystem.DeleteFile(RutaLocal(FicheroKey))
                 Catch ex2 As Exception
                     Try
-                        Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(FicheroKey, False)
+                        Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(RutaLocal(FicheroKey), False)
                         sw.WriteLine("a")
                         sw.Close()
                     Catch ex3 As Exception
@@ -50,7 +50,7 @@ Module Mdl_SFTP
             If sSs.Rows.Count > 0 Then
                 ' File.OpenWrite does not truncate, which is why the file was emptied above. Only
                 ' the first row is used, written in the system's ANSI code page.
-                Dim TextStream As System.IO.Stream = IO.File.OpenWrite(FicheroKey)
+                Dim TextStream As System.IO.Stream = IO.File.OpenWrite(RutaLocal(FicheroKey))
                 Dim Ascii As New StreamWriter(TextStream, System.Text.Encoding.Default)
                 Dim strStream As String = sSs.Rows(0)("Noticia")
                 Ascii.Write(strStream)

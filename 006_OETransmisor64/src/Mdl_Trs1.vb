@@ -17,7 +17,7 @@ Module Mdl_Trs1
         Dim intIndiceSrv As Integer
         Dim ficheroOriginal As String
 
-        For Each foundFile As String In My.Computer.FileSystem.GetFiles(DirectorioOnLineGs, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
+        For Each foundFile As String In My.Computer.FileSystem.GetFiles(RutaLocal(DirectorioOnLineGs), FileIO.SearchOption.SearchTopLevelOnly, "*.*")
 
             ' Needed because ObtenerDatosArchivoGS sets only some fields, depending on how many
             ' name parts there are. Without the reset, values from the previous file would carry
@@ -109,7 +109,7 @@ Module Mdl_Trs1
             ' Overwrite is on, so a file of the same name already waiting in Transmitir is
             ' replaced. If the move fails, False is returned and the file stays in the incoming
             ' folder.
-            My.Computer.FileSystem.MoveFile(strArchivoEncontrado.Archivo, DiscoBase & "\Drasara\Transmitir\" & strArchivoEncontrado.nbServicio, True)
+            My.Computer.FileSystem.MoveFile(RutaLocal(strArchivoEncontrado.Archivo), RutaLocal(DiscoBase & "\Drasara\Transmitir\" & strArchivoEncontrado.nbServicio), True)
             strArchivoEncontrado.Archivo = DiscoBase & "\Drasara\Transmitir\" & strArchivoEncontrado.nbServicio
             bResult = True
         Catch ex As Exception
@@ -344,7 +344,7 @@ Module Mdl_Trs1
         Try
             xmlDoc = New XmlDocument
 
-            xmlDoc.Load(sXmlFile)
+            xmlDoc.Load(RutaLocal(sXmlFile))
 
             xmlNodeList = xmlDoc.SelectNodes("*/DG")
 
@@ -449,7 +449,7 @@ Module Mdl_Trs1
         Try
             ' Overwrite is off. If a file of the same name has already arrived, the move fails, an
             ' error is logged and emailed, and the file stays in Transmitir.
-            My.Computer.FileSystem.MoveFile(strArchivoEncontrado.Archivo, pathOrigen, False)
+            My.Computer.FileSystem.MoveFile(RutaLocal(strArchivoEncontrado.Archivo), RutaLocal(pathOrigen), False)
         Catch ex As Exception
 
             WriteLog("ERROR: No se puede copiar el archivo : " & strArchivoEncontrado.Archivo & " a " & pathOrigen & ". ERROR: " & ex.ToString(), 0)
@@ -654,22 +654,22 @@ Module Mdl_Trs1
         Dim actualTime As DateTime
 
         Try
-            If My.Computer.FileSystem.DirectoryExists(szDir) = True Then
+            If My.Computer.FileSystem.DirectoryExists(RutaLocal(szDir)) = True Then
 
                 strMsg = ""
 
-                For Each foundFile As String In My.Computer.FileSystem.GetFiles(szDir, FileIO.SearchOption.SearchTopLevelOnly, "*.*")
+                For Each foundFile As String In My.Computer.FileSystem.GetFiles(RutaLocal(szDir), FileIO.SearchOption.SearchTopLevelOnly, "*.*")
 
                     actualTime = My.Computer.Clock.LocalTime
 
-                    FileTime = My.Computer.FileSystem.GetFileInfo(foundFile).LastWriteTime()
+                    FileTime = My.Computer.FileSystem.GetFileInfo(RutaLocal(foundFile)).LastWriteTime()
 
                     res = DateDiff(DateInterval.Minute, FileTime, actualTime)
 
                     If res > 15 Then
 
                         Try
-                            My.Computer.FileSystem.DeleteFile(foundFile)
+                            My.Computer.FileSystem.DeleteFile(RutaLocal(foundFile))
                             strMsg = strMsg & vbTab & foundFile & "," & vbCrLf
                         Catch ex As Exception
 

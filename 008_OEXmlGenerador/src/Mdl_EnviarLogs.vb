@@ -18,8 +18,8 @@ Module Mdl_EnviarLogs
       For Each fileToCompress As FileInfo In directorySelected.GetFiles()
         Try
           Using originalFileStream As FileStream = fileToCompress.OpenRead()
-            If (File.GetAttributes(fileToCompress.FullName) And FileAttributes.Hidden) <> FileAttributes.Hidden And fileToCompress.Extension <> ".gz" Then
-              Using compressedFileStream As FileStream = File.Create(fileToCompress.FullName & ".gz")
+            If (File.GetAttributes(RutaLocal(fileToCompress.FullName)) And FileAttributes.Hidden) <> FileAttributes.Hidden And fileToCompress.Extension <> ".gz" Then
+              Using compressedFileStream As FileStream = File.Create(RutaLocal(fileToCompress.FullName & ".gz"))
                 Using compressionStream As GZipStream = New GZipStream(compressedFileStream, CompressionMode.Compress)
                   originalFileStream.CopyTo(compressionStream)
                 End Using
@@ -38,7 +38,7 @@ Module Mdl_EnviarLogs
 
               Try
                 ' Runs whatever the upload result, since iRes and errMsg are never checked.
-                My.Computer.FileSystem.DeleteFile(fileToCompress.FullName & ".gz")
+                My.Computer.FileSystem.DeleteFile(RutaLocal(fileToCompress.FullName & ".gz"))
               Catch ex As Exception
               End Try
 

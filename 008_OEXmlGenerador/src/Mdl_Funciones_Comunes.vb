@@ -115,7 +115,7 @@ Module Mdl_Funciones_Comunes
             Dim sDir As String
             sDir = GetnbFicheroLog()
 
-            If My.Computer.FileSystem.FileExists(sDir) = False Then
+            If My.Computer.FileSystem.FileExists(RutaLocal(sDir)) = False Then
 
                 ComprobarSiCambioDeLog = True
 
@@ -153,7 +153,7 @@ Module Mdl_Funciones_Comunes
         Try
 
             ' Open the file.
-            FileOpen(iFile, FicheroLog, OpenMode.Append)
+            FileOpen(iFile, RutaLocal(FicheroLog), OpenMode.Append)
             ' Send a string to be printed.
             PrintLine(iFile, txt)
 
@@ -182,7 +182,7 @@ Module Mdl_Funciones_Comunes
         Try
 
             ' Open the file.
-            FileOpen(iFile, FicheroLogTenis, OpenMode.Append)
+            FileOpen(iFile, RutaLocal(FicheroLogTenis), OpenMode.Append)
             ' Send a string to be printed.
             PrintLine(iFile, txt)
 
@@ -226,11 +226,11 @@ Module Mdl_Funciones_Comunes
 
                 If s <> "" Then
                     sDirectorioACrear = sDirectorioACrear & Dirs(i)
-                    If Not My.Computer.FileSystem.DirectoryExists(sDirectorioACrear) Then
+                    If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(sDirectorioACrear)) Then
                         ' If one level fails to create, the loop goes on, and the deeper levels
                         ' will then fail as well.
                         Try
-                            My.Computer.FileSystem.CreateDirectory(sDirectorioACrear)
+                            My.Computer.FileSystem.CreateDirectory(RutaLocal(sDirectorioACrear))
                         Catch ex As Exception
                         End Try
 
@@ -278,13 +278,13 @@ Module Mdl_Funciones_Comunes
 
         Try
 
-            For Each sDirectoriosABorrar In My.Computer.FileSystem.GetDirectories(sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories)
+            For Each sDirectoriosABorrar In My.Computer.FileSystem.GetDirectories(RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories)
 
                 BorrarRecorriendoDirectorios(sDirectoriosABorrar, iDiasADejar)
                 iHayFicherosActuales = 0
 
-                For Each sFichero In My.Computer.FileSystem.GetFiles(sDirectoriosABorrar, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                    dHoy = My.Computer.FileSystem.GetFileInfo(sFichero).LastWriteTime
+                For Each sFichero In My.Computer.FileSystem.GetFiles(RutaLocal(sDirectoriosABorrar), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                    dHoy = My.Computer.FileSystem.GetFileInfo(RutaLocal(sFichero)).LastWriteTime
                     sAnyo = String.Format("{0:0000}", dHoy.Year)
                     sMes = String.Format("{0:00}", dHoy.Month)
                     sDia = String.Format("{0:00}", dHoy.Day)
@@ -294,7 +294,7 @@ Module Mdl_Funciones_Comunes
                     ' string comparison gives chronological order.
                     If sFecha < sFechaLimite Then
                         Try
-                            My.Computer.FileSystem.DeleteFile(sFichero)
+                            My.Computer.FileSystem.DeleteFile(RutaLocal(sFichero))
                         Catch ex As Exception
                         End Try
 
@@ -308,7 +308,7 @@ Module Mdl_Funciones_Comunes
                 ' ThrowIfDirectoryNonEmpty still keeps it if any file survived a failed delete.
                 If iHayFicherosActuales = 0 Then
                     Try
-                        My.Computer.FileSystem.DeleteDirectory(sDirectoriosABorrar, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+                        My.Computer.FileSystem.DeleteDirectory(RutaLocal(sDirectoriosABorrar), FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
                     Catch ex As Exception
                     End Try
                 End If
@@ -322,8 +322,8 @@ Module Mdl_Funciones_Comunes
 
             ' This pass covers files lying directly under the starting folder, which the subfolder
             ' loop above never lists.
-            For Each sFichero In My.Computer.FileSystem.GetFiles(sDirectorioABorrar, FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-                dHoy = My.Computer.FileSystem.GetFileInfo(sFichero).LastWriteTime
+            For Each sFichero In My.Computer.FileSystem.GetFiles(RutaLocal(sDirectorioABorrar), FileIO.SearchOption.SearchAllSubDirectories, "*.*")
+                dHoy = My.Computer.FileSystem.GetFileInfo(RutaLocal(sFichero)).LastWriteTime
                 sAnyo = String.Format("{0:0000}", dHoy.Year)
                 sMes = String.Format("{0:00}", dHoy.Month)
                 sDia = String.Format("{0:00}", dHoy.Day)
@@ -331,7 +331,7 @@ Module Mdl_Funciones_Comunes
 
                 If sFecha < sFechaLimite Then
                     Try
-                        My.Computer.FileSystem.DeleteFile(sFichero)
+                        My.Computer.FileSystem.DeleteFile(RutaLocal(sFichero))
                     Catch ex As Exception
                     End Try
 
@@ -638,7 +638,7 @@ Module Mdl_Funciones_Comunes
 
                         sDir = "c:\infofutbol\log\" & Replace(sFecha(0), "-", "")
 
-                        myDir = New DirectoryInfo(sDir)
+                        myDir = New DirectoryInfo(RutaLocal(sDir))
                         Compress(myDir)
 
                     Catch ex As Exception
@@ -676,7 +676,7 @@ Module Mdl_Funciones_Comunes
         Try
 
             'Verifico si Docker gestionado por GEX
-            If My.Computer.FileSystem.FileExists("c:\infofutbol\config\dockerplatform.txt") = True Then
+            If My.Computer.FileSystem.FileExists(RutaLocal("c:\infofutbol\config\dockerplatform.txt")) = True Then
                 'Estoy en una plaforma dockerizada
                 ComprobarPlataformaEjecucion = True
             Else

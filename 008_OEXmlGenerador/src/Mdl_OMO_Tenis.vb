@@ -69,7 +69,7 @@ Module Mdl_OMO_Tenis
     Public Sub ProcesarTorneos(ByVal sFileTorneos As String, ByVal idTemporada As Integer)
         Try
             XmlSeason = New XmlDocument()
-            XmlSeason.Load(sFileTorneos)
+            XmlSeason.Load(RutaLocal(sFileTorneos))
         Catch ex As Exception
             WriteLogTenis("Error,  ProcesarTorneos, Err: " + ex.ToString)
             Exit Sub
@@ -211,7 +211,7 @@ Module Mdl_OMO_Tenis
     Public Sub ProcesarCalendarioTorneo(ByVal sFicheroTorneo As String, ByVal idTemporada As Integer, ByVal idTorneo As Integer, ByVal bTodos As Boolean)
         Try
             XmlFileTor = New XmlDocument()
-            XmlFileTor.Load(sFicheroTorneo)
+            XmlFileTor.Load(RutaLocal(sFicheroTorneo))
         Catch ex As Exception
             WriteLogTenis("Tenis Error, ProcesarCalendarioTorneo, Err: " & ex.ToString)
             Exit Sub
@@ -285,8 +285,8 @@ Module Mdl_OMO_Tenis
         Dim sDirectorio As String
 
         Try
-            If Not My.Computer.FileSystem.DirectoryExists(DiscoLocal & DIRECTORIO_TENIS) Then
-                My.Computer.FileSystem.CreateDirectory(DiscoLocal & DIRECTORIO_TENIS)
+            If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & DIRECTORIO_TENIS)) Then
+                My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & DIRECTORIO_TENIS))
             End If
 
         Catch ex As Exception
@@ -310,7 +310,7 @@ Module Mdl_OMO_Tenis
 
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(sOMO_URL)
+            XmlFileEv.Load(RutaLocal(sOMO_URL))
         Catch ex As Exception
             WriteLogTenis("Tenis Error, BajarCalendarioTemporada, Err: " & ex.ToString)
             Exit Function
@@ -318,7 +318,7 @@ Module Mdl_OMO_Tenis
 
 
         Try
-            XmlFileEv.Save(sFullpath)
+            XmlFileEv.Save(RutaLocal(sFullpath))
             XmlFileEv = Nothing
             ' TenisTipoFeed decides which id column the UPDATEs in GuardarNumeroRondas and
             ' ActualizarFechasTorneos match on. Those only use the right column after this has
@@ -337,8 +337,8 @@ Module Mdl_OMO_Tenis
         ' Bajar Calendario Torneo
         Dim sOMO_URL As String
         Dim sDirectorio As String
-        If Not My.Computer.FileSystem.DirectoryExists(DiscoLocal & DIRECTORIO_TENIS) Then
-            My.Computer.FileSystem.CreateDirectory(DiscoLocal & DIRECTORIO_TENIS)
+        If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & DIRECTORIO_TENIS)) Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & DIRECTORIO_TENIS))
         End If
 
         sDirectorio = DiscoLocal & "\Infofutbol\Tenis\"
@@ -361,7 +361,7 @@ Module Mdl_OMO_Tenis
 
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(sOMO_URL)
+            XmlFileEv.Load(RutaLocal(sOMO_URL))
         Catch ex As Exception
             WriteLogTenis("Tenis Error, BajarCalendarioTorneo, Err: " & ex.ToString)
             Exit Function
@@ -369,7 +369,7 @@ Module Mdl_OMO_Tenis
 
 
         Try
-            XmlFileEv.Save(sFullpath)
+            XmlFileEv.Save(RutaLocal(sFullpath))
             XmlFileEv = Nothing
         Catch ex As Exception
             WriteLogTenis("Tenis Error, BajarCalendarioTorneo, Err: " & ex.ToString)
@@ -389,8 +389,8 @@ Module Mdl_OMO_Tenis
         Dim sOMO_URL As String
         Dim sDirectorio As String
 
-        If Not My.Computer.FileSystem.DirectoryExists(DiscoLocal & DIRECTORIO_TENIS) Then
-            My.Computer.FileSystem.CreateDirectory(DiscoLocal & DIRECTORIO_TENIS)
+        If Not My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & DIRECTORIO_TENIS)) Then
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & DIRECTORIO_TENIS))
         End If
 
         sDirectorio = DiscoLocal & "\Infofutbol\Tenis\"
@@ -409,7 +409,7 @@ Module Mdl_OMO_Tenis
 
         Try
             XmlFileEv = New XmlDocument()
-            XmlFileEv.Load(sOMO_URL)
+            XmlFileEv.Load(RutaLocal(sOMO_URL))
 
 
         Catch ex As Exception
@@ -419,7 +419,7 @@ Module Mdl_OMO_Tenis
 
 
         Try
-            XmlFileEv.Save(sFullpath)
+            XmlFileEv.Save(RutaLocal(sFullpath))
             XmlFileEv = Nothing
             BajarPartidoTenis = sFullpath
         Catch ex As Exception
@@ -452,11 +452,11 @@ Module Mdl_OMO_Tenis
         sFileName = Replace(sFileName, "_SSSS", "-" & Trim$(idTemporada))
         sFileName = "c:\infofutbol\tenis\" & sFileName
 
-        If My.Computer.FileSystem.FileExists(sFileName) Then
+        If My.Computer.FileSystem.FileExists(RutaLocal(sFileName)) Then
 
             Try
                 XmlSeason = New XmlDocument()
-                XmlSeason.Load(sFileName)
+                XmlSeason.Load(RutaLocal(sFileName))
 
             Catch ex As Exception
                 WriteLogTenis("Error,  ProcesarTorneos, Err: " + ex.ToString)
@@ -537,7 +537,7 @@ Module Mdl_OMO_Tenis
     Public Sub ProcesarCalendarioTorneoStats(ByVal sFicheroTorneo As String, ByVal idTemporada As Integer, ByVal idTorneo As Integer, ByVal bTodos As Boolean)
         Try
             XmlFileTor = New XmlDocument()
-            XmlFileTor.Load(sFicheroTorneo)
+            XmlFileTor.Load(RutaLocal(sFicheroTorneo))
         Catch ex As Exception
             WriteLogTenis("Tenis Error, ProcesarCalendarioTorneo, Err: " & ex.ToString)
             Exit Sub
@@ -603,7 +603,7 @@ Module Mdl_OMO_Tenis
                                         If sFullname <> "" Then
                                             CargarFicheroPartido(odbcMySQL, sFullname)
                                             Try
-                                                My.Computer.FileSystem.DeleteFile(sFullname)
+                                                My.Computer.FileSystem.DeleteFile(RutaLocal(sFullname))
                                             Catch ex As Exception
 
                                             End Try
@@ -625,7 +625,7 @@ Module Mdl_OMO_Tenis
                                             ' If the move fails the error is swallowed and the
                                             ' file stays in the Tenis folder. An existing target
                                             ' is overwritten.
-                                            My.Computer.FileSystem.MoveFile(sFullname, sPath, True)
+                                            My.Computer.FileSystem.MoveFile(RutaLocal(sFullname), RutaLocal(sPath), True)
                                         Catch ex As Exception
 
                                         End Try

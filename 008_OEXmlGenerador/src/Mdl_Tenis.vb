@@ -32,7 +32,7 @@ Module Mdl_Tenis
             NProcesados = 0
 
             WriteLogTenis("Inicio proceso ImportarFicherosTenis")
-            a_Files = Directory.GetFiles("c:\drasara\tenis\", "tenis_partido*.xml", System.IO.SearchOption.TopDirectoryOnly)
+            a_Files = Directory.GetFiles(RutaLocal("c:\drasara\tenis\"), "tenis_partido*.xml", System.IO.SearchOption.TopDirectoryOnly)
 
             ' With no files UBound is -1 and the loop does not run.
             For I = 0 To UBound(a_Files)
@@ -42,7 +42,7 @@ Module Mdl_Tenis
                 ' retried from the same file. A failed delete is ignored and leaves the file to be
                 ' processed again on the next run.
                 CargarFicheroPartido(odbcMysqlTmp, a_Files(I))
-                Try : My.Computer.FileSystem.DeleteFile(a_Files(I)) : Catch ex As Exception : End Try
+                Try : My.Computer.FileSystem.DeleteFile(RutaLocal(a_Files(I))) : Catch ex As Exception : End Try
             Next
             ' The stale-match check runs on every 16th run: the counter reaches 16 and is reset to
             ' 0. The counter advances only when listing and processing did not throw.
@@ -116,7 +116,7 @@ Module Mdl_Tenis
 
         Try
             XmlFileEv = New XmlDocument
-            XmlFileEv.Load(szFileXmlPartido)
+            XmlFileEv.Load(RutaLocal(szFileXmlPartido))
         Catch ex As Exception
             Mensaje = "Error cargando el archivo: " & szFileXmlPartido & ". Err: " & ex.ToString
             WriteLogTenis("Error, CargarFicheroPartido, Err: " + ex.ToString())
@@ -2008,7 +2008,7 @@ Module Mdl_Tenis
 
         Try
             XmlFileEv = New XmlDocument
-            XmlFileEv.Load(szNombreXmlTorneos)
+            XmlFileEv.Load(RutaLocal(szNombreXmlTorneos))
         Catch ex As Exception
             WriteLogTenis("AdivinarTipoFeed: No se ha podido cargar el archivo: " + szNombreXmlTorneos + " Err:" + ex.ToString())
             Return ret

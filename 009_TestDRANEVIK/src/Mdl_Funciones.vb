@@ -290,7 +290,7 @@ Module Mdl_Funciones
     ''' </summary>
     Public Function GetFileInString3(ByVal szfile As String) As String
         Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-        Dim rbuffer() As Byte = My.Computer.FileSystem.ReadAllBytes(szfile)
+        Dim rbuffer() As Byte = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         Dim strResult As String = encoding.GetChars(rbuffer)
         If rbuffer(0) = 239 Then
             strResult = Mid(strResult, 2)
@@ -302,7 +302,7 @@ Module Mdl_Funciones
     ''' </summary>
     Private Function GetFileInString2(ByVal szfile As String) As String
         Dim encoding As System.Text.Encoding = System.Text.Encoding.Default
-        Dim rbuffer() As Byte = My.Computer.FileSystem.ReadAllBytes(szfile)
+        Dim rbuffer() As Byte = My.Computer.FileSystem.ReadAllBytes(RutaLocal(szfile))
         Dim strResult As String = ""
         strResult = encoding.GetString(rbuffer)
         Return strResult
