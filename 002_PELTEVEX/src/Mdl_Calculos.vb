@@ -184,7 +184,8 @@ Partial Module Mdl_Calculos
         End If
 
         'Comprobar el valor de la jornada inicial
-        If Datos_Param.iJorIni > Datos_Param.iJorFin Then
+        strClf.iJorIni = Datos_Param.iJorIni
+        If strClf.iJorIni > strClf.iJorFin Then
             Return 100
         End If
 

@@ -78,6 +78,7 @@ Module Mdl_Calculos_Ds
                     sSQL = sSQL & "SELECT DISTINCT CAL.idVis as idEq, EQ.Grupo as Gr, 0 as idDobles  FROM Calendario CAL, Equipos EQ"
                     sSQL = sSQL & " WHERE idCompe =" & Trim(DatosGenerales.strCompe.idCompe)
                     sSQL = sSQL & " AND idVis > 0"
+                    sSQL = sSQL & " AND idEstado <> 100"
                     sSQL = sSQL & " AND CodFase = " & Trim(iCodFase)
                     sSQL = sSQL & " AND EQ.idEquipo = CAL.idVis"
 
@@ -544,9 +545,9 @@ salir:
                     ' count.
                     If DatosGenerales.Datos_Param.iClfFin = 0 Then
 
-                        ' This always reads Calendario, even when the totals above came from
-                        ' CalendarioDavis.
-                        szSQL = "SELECT  IFNULL(COUNT(*), 0) AS NPST FROM Calendario"
+                        ' The same calendar table as the totals above (Calendario or
+                        ' CalendarioDavis).
+                        szSQL = "SELECT  IFNULL(COUNT(*), 0) AS NPST FROM " & szTablaCalendario
                         szSQL = szSQL & " WHERE idCompe = " & Trim(DatosGenerales.strCompe.idCompe)
                         szSQL = szSQL & " AND CodFase = " & Trim(CStr(DatosGenerales.strClf.iCodFase))
                         szSQL = szSQL & " AND Jornada >= " & Trim(CStr(DatosGenerales.strClf.iJorIni))

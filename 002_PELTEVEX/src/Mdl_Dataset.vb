@@ -147,7 +147,7 @@ Module Mdl_Dataset
                 ' DiscoLocal\infofutbol\clf\ClasificacionTmp_Calc.txt.
                 strNbFichero = DiscoLocal & "\infofutbol\clf\" & szTable & "_" & nbFuncion & ".txt"
                 If My.Computer.FileSystem.DirectoryExists(RutaLocal(DiscoLocal & "\infofutbol\clf")) = False Then
-                    MkDir(RutaLocal(DiscoLocal & "\infofutbol\clf"))
+                    My.Computer.FileSystem.CreateDirectory(RutaLocal(DiscoLocal & "\infofutbol\clf"))
                 End If
 
                 'Escribir Cabecera

@@ -34,9 +34,8 @@ Module Mdl_Stats_NBA
 
 
         Dim tmpJornada As Integer
-        ' This is the highest round with matches in idEstado 7, or 0 when there are none or the
-        ' query fails; ranks are then written to that round.
-        tmpJornada = AdivinarJoranadaClf(idCompe)
+        ' Ranks are written to the round the standings were just saved for.
+        tmpJornada = strClf.iJorFin
 
         Dim fichXML1 As String
         '---------------------------------------------------------------------
@@ -291,11 +290,18 @@ salir1:
         '--- Donde hay que cambiar "DEPORTE","COMPE" , "STATSKEY" , "CRIPTOSECRET"
         '---------------------------------
         Dim sRet As String
-        With StatsAccess
-            .url = "http://api.stats.com/v1/stats/DEPORTE/COMPE/?accept=xml&api_key=STATSKEY&sig=CRIPTOSECRET"
-            .key = "YOUR_STATS_API_KEY"
-            .secret = "YOUR_STATS_API_SECRET"
-        End With
+        ' URL template, key and secret come from the STATS node of the configuration file.
+        Dim XMLConfig As New XmlDocument
+        Try
+            XMLConfig.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
+            With StatsAccess
+                .url = Trim(XMLConfig.SelectSingleNode("Configuracion/STATS/@URL").Value)
+                .key = Trim(XMLConfig.SelectSingleNode("Configuracion/STATS/@KEY").Value)
+                .secret = Trim(XMLConfig.SelectSingleNode("Configuracion/STATS/@SECRET").Value)
+            End With
+        Catch ex As Exception
+            WriteLog("StatsCrearURLDescarga, Configuracion/STATS, ERR: " & ex.ToString)
+        End Try
         ' The signature is SHA-256 over key, secret and the current Unix seconds, so it changes
         ' every second and is rebuilt on each call.
         Dim sCripto = SHA.GenerateSHA256String(StatsAccess.key & StatsAccess.secret & SecondsFrom1970())

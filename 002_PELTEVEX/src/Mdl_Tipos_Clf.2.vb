@@ -59,7 +59,7 @@ Partial Module Mdl_Tipos_Clf
                     Next
                 Catch ex As Exception
                     ' A group that fails is logged and the loop carries on with the next group.
-                    MensajeError = "ClasificacionTipo9, " & ex.ToString
+                    MensajeError = "ClasificacionTipo12, " & ex.ToString
                     WriteLog(ex.ToString)
                     ClasificacionTipo12 = 10000
                 End Try
@@ -182,7 +182,7 @@ Partial Module Mdl_Tipos_Clf
                     iPuesto = iPuesto + 1
                 Next
             Catch ex As Exception
-                MensajeError = "ClasificacionTipo13, " & ex.ToString
+                MensajeError = "ClasificacionTipo14, " & ex.ToString
                 WriteLog(ex.ToString)
                 ClasificacionTipo14 = 10000
             End Try

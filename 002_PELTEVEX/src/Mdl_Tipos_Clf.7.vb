@@ -194,11 +194,11 @@ Partial Module Mdl_Tipos_Clf
             '   'Buscar valores fase anterior
             szFiltro = "idCompe = " & Trim(strCompe.idCompe)
             szFiltro = szFiltro & " AND CodFase = " & Trim(strClf.iCodFase)
-            szSort = "Grupo"""
+            szSort = "Grupo"
 
             ' Team ids are collected into a comma-separated list while Grupo stays the same. A
             ' change of Grupo flushes the previous group's list.
-            RowsGrupo = DtResultados.Select(szFiltro)
+            RowsGrupo = DtResultados.Select(szFiltro, szSort)
 
             Equipos = ""
             Grupo = ""
@@ -263,7 +263,7 @@ Partial Module Mdl_Tipos_Clf
                     PuestoCl = PuestoCl + 1
                 Next
             Catch Ex
-                MensajeError = "ClasificacionTipo37, " & Ex.ToString()
+                MensajeError = "ClasificacionTipo45, " & Ex.ToString()
                 WriteLog(Ex.ToString())
                 ClasificacionTipo45 = 10000
             End Try

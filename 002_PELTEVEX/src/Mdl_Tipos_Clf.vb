@@ -217,7 +217,7 @@ Partial Module Mdl_Tipos_Clf
 
         Catch ex As Exception
 
-            ' MensajeError is not set here, so only the log holds the exception text.
+            MensajeError = "ClasificacionTipo4, " & ex.ToString()
             Modulos_Generales.WriteLog(ex.ToString())
             ClasificacionTipo4 = 10000
 

@@ -104,7 +104,7 @@ Module Modulos_Generales
 
 
             Else
-                szMensaje = "No existe la competicción: " & Trim(DatosGenerales.strCompe.idCompe) & " en la base de datos general"
+                szMensaje = "No existe la competicción: " & Trim(DatosGenerales.Datos_Param.idCompe) & " en la base de datos general"
                 ObtenerDatosGeneralesCompeticion = 2001
             End If
 

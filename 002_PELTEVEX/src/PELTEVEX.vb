@@ -41,6 +41,7 @@ Public Class PELTEVEX
         Fecha = Fecha & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day)
 
         InicializarParametrosIniciales()
+        MensajeError = ""
 
         ' Reset after initialisation, so when XMLCODUNICO, CLFFIN or DEBUG is absent it counts as
         ' 0.
@@ -147,9 +148,15 @@ Public Class PELTEVEX
 
         End Try
 
-        ' Fills strCompe and strClf, which every step below reads; its return value is not
-        ' checked.
-        ObtenerDatosGeneralesCompeticion(sMensaje)
+        ' Fills strCompe and strClf, which every step below reads; an unknown competition
+        ' returns 2001 with the reason in sMensaje.
+        If ObtenerDatosGeneralesCompeticion(sMensaje) <> 0 Then
+
+            Generar_Clasificacion = 2001
+
+            Exit Function
+
+        End If
 
         ' When this flag is set no table is computed or saved here; the call only runs the XML
         ' export and returns.

@@ -4,7 +4,8 @@
 ' nothing of its own.
 '
 ' GET /path?query answers with the file <feeds>/path@query (the query with / \ : * ? " < > |
-' turned into _), or else <feeds>/path; 404 when neither exists.
+' turned into _), or else <feeds>/path; 404 when neither exists. A path that ends in / stands
+' for the file "index" in that folder.
 ' POST (and PUT) stores the body as <recibidos>/<n>.body and the request line and headers as
 ' <recibidos>/<n>.headers, and answers 200 "OK".
 '
@@ -45,6 +46,7 @@ Module Mdl_FeedServer
             Dim bRespuesta() As Byte
             If ctx.Request.HttpMethod = "GET" Then
                 Dim sRuta As String = Uri.UnescapeDataString(ctx.Request.Url.AbsolutePath).TrimStart("/"c)
+                If sRuta.EndsWith("/") Then sRuta &= "index"
                 Dim sQuery As String = ctx.Request.Url.Query.TrimStart("?"c)
                 Dim sFichero As String = Nothing
                 For Each sCandidato As String In {sRuta & "@" & NombreSeguro(Uri.UnescapeDataString(sQuery)), sRuta}

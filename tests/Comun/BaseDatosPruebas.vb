@@ -1,4 +1,8 @@
 Imports System.Data.Odbc
+Imports Xunit
+
+' The tests share the programs' module state and the working folder: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Helper of the tests: a database of their own, created from db/schema.sql, reached through the
@@ -57,5 +61,29 @@ Public Module BaseDatosPruebas
         IO.Directory.SetCurrentDirectory(sDir)
         Return sDir
     End Function
+
+End Module
+
+''' <summary>
+''' Files of the stand-in servers started by stubs/start.sh, and the sample configuration.
+''' </summary>
+Public Module ServidoresPruebas
+
+    ''' <summary>
+    ''' Puts a feed file where stubs/FeedServer serves it (see README).
+    ''' </summary>
+    Public Sub PonerFeed(ByVal sRuta As String, ByVal sContenido As String)
+        Dim sFichero As String = IO.Path.Combine(RaizProyecto, "run", "stub", "feeds", sRuta)
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sFichero))
+        IO.File.WriteAllText(sFichero, sContenido)
+    End Sub
+
+    ''' <summary>
+    ''' Copies config/CFG_MYSQL_CONNECTION.Xml to c:\Drasara\Config\ of the working folder.
+    ''' </summary>
+    Public Sub PonerConfiguracion()
+        IO.Directory.CreateDirectory(IO.Path.Combine("c:", "Drasara", "Config"))
+        IO.File.Copy(IO.Path.Combine(RaizProyecto, "config", "CFG_MYSQL_CONNECTION.Xml"), IO.Path.Combine("c:", "Drasara", "Config", "CFG_MYSQL_CONNECTION.Xml"), True)
+    End Sub
 
 End Module
