@@ -58,6 +58,8 @@ Module Mdl_Generales
         ' Returns True only when the competition row is found. A failure in the related-modalities
         ' block below also sets False.
         Sacar_Datos_Competicion = False
+        ' Nothing of the previous call's competition is kept.
+        Datos_Compe = New tCompe
 
         sTmp = "SELECT idDeporte, idCompe, nbCompe, nbCompeOficial, Temporada, idTipoCompe, idTipoEquipo, Division, NJornadas, idTipoClasificacion, idCompeUnico,"
         sTmp = sTmp & " idCompeElvitra, idSeasonElvitra, idDirectosElvitra, idTipoEstadio, PuntosGanar, PuntosPerder, PuntosEmpatar, idEstado, idCompeSDAPI FROM Competiciones"
@@ -126,9 +128,8 @@ Module Mdl_Generales
                 Adaptador = Nothing
 
                 For i = 0 To Data_TMP.Rows.Count - 1
-                    ' A new list starts only while idCompeUnicoRelacionadas is empty. Otherwise
-                    ' each row is added after whatever Datos_Compe already holds, so clear both
-                    ' fields before calling again. Rows (Division 1, idCompeUnico 5) and (Division
+                    ' A new list starts only while idCompeUnicoRelacionadas is empty (it is cleared
+                    ' above with the rest of Datos_Compe). Rows (Division 1, idCompeUnico 5) and (Division
                     ' 2, idCompeUnico 7) give "5,7" and "Cat1"="5"##"Cat2"="7".
                     If Datos_Compe.idCompeUnicoRelacionadas = "" Then
                         Datos_Compe.idCompeUnicoRelacionadas = Trim(Data_TMP.Rows(i).Item("idCompeUnico"))
@@ -308,6 +309,7 @@ Module Mdl_Generales
         Dim i As Short
         Dim iNroNodos As Short
         Dim Lectura_Archivo As StreamReader
+        Dim bFinNodo As Boolean
 
         ' sNodosIni is a comma-separated list of opening tags such as "<Equipo". Each closing tag
         ' is built by putting "/" after "<", giving "</Equipo". Order is kept, so index i pairs an
@@ -334,14 +336,14 @@ Module Mdl_Generales
 
         iNroNodos = CShort(aNodosIni.Length - 1)
         For i = 0 To iNroNodos
-            Comprobar_Nodos_Xml = False
+            bFinNodo = False
             sTmp = sLinea
-            Do While Not Comprobar_Nodos_Xml
+            Do While Not bFinNodo
                 ' Counting is by plain substring over the whole file. Any text containing the tag
                 ' string is counted, including a longer tag name that starts with it.
                 iTmp = InStr(sTmp, aNodosIni(i))
                 If iTmp = 0 Then
-                    Comprobar_Nodos_Xml = True
+                    bFinNodo = True
                     Exit Do
                 Else
                     sTmp = Mid(sTmp, iTmp + Len(aNodosIni(i)) + 1)
@@ -356,12 +358,12 @@ Module Mdl_Generales
         Next
         iNroNodos = CShort(aNodosFIN.Length - 1)
         For i = 0 To iNroNodos
-            Comprobar_Nodos_Xml = False
+            bFinNodo = False
             sTmp = sLinea
-            Do While Not Comprobar_Nodos_Xml
+            Do While Not bFinNodo
                 iTmp = InStr(sTmp, aNodosFIN(i))
                 If iTmp = 0 Then
-                    Comprobar_Nodos_Xml = True
+                    bFinNodo = True
                     Exit Do
                 Else
                     sTmp = Mid(sTmp, iTmp + Len(aNodosFIN(i)) + 1)

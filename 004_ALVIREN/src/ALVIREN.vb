@@ -62,6 +62,7 @@ Public Class ALVIREN
 
             ' -1 means COM was never given. A COM of 0 or less passes the check below and is
             ' handled at the QUC/QUJ lookup.
+            Datos_Param = New tParam
             Datos_Param.iCom = -1 'Al poner 0, da error que no se encuentra ningún valor porque no validará 0
             Datos_Param.sFecIni = ""
             Datos_Param.sFecFin = ""
@@ -141,6 +142,7 @@ Public Class ALVIREN
             If Trim(Datos_DLL.Unidad_Almacen) = "" Or Trim(Datos_DLL.Directorio_Almacen) = "" Then
                 sMensaje = "DIRECTORIO DE ALMACENAMIENTO INCORRECTO: " & sUnidad_Almacen & sDirectorio_Almacen
                 Generar_Xml = -4000
+                Exit Function
             End If
 
             ' Only QUC and QUJ can replace a missing or non-positive competition id. Other

@@ -259,11 +259,10 @@ Module Mdl_Xml_CNC_Funciones
         'Vemos los registros que contiene 
         Dim i As Short
         For i1 = 0 To dtarbitros.Rows.Count - 1
-            ' i is raised before it is used, so rows fill slots 1 to 3 in idOrden order and slot 0
-            ' keeps its reset values. The array has room for three rows only.
-            i = i + 1
+            ' Rows fill slots 0 to 3 in idOrden order; the callers read slot 0.
             Datos_Arbitros(i).idArbitro = dtarbitros.Rows(i1).Item("idArbitro")
             Datos_Arbitros(i).nbArbitro = dtarbitros.Rows(i1).Item("nbArbitro")
+            i = i + 1
         Next
         dtarbitros = Nothing
     End Sub

@@ -1509,8 +1509,8 @@ Sacar_Datos_Jornada_Salir:
             '...Obtener jornada y fase a traves de la fecha de hoy
             sql = "SELECT CodFase, Jornada FROM Calendario"       'Existen partidos
             sql = sql & " WHERE idCompe = " & Trim(Datos_Compe.idCompe)          'De la competición
-            ' The date is a yyyy-MM-dd literal built from the local clock, not a bound parameter.
-            sql = sql & " AND Fecha = '" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & "'" 'LA FECHA DE HOY 
+            ' The date is a yyyyMMdd literal (the form of Calendario.Fecha) built from the local clock.
+            sql = sql & " AND Fecha = '" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & "'" 'LA FECHA DE HOY 
             ' The earliest kickoff of the day decides the phase and round.
             sql = sql & " ORDER BY Hora"          'Ordenado por hora
             '...Obtiene FASE Y JORNADA
