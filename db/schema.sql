@@ -133,8 +133,6 @@ CREATE TABLE Calendario (
   RtbL4 INT NOT NULL DEFAULT 0, RtbV4 INT NOT NULL DEFAULT 0, RtbL5 INT NOT NULL DEFAULT 0, RtbV5 INT NOT NULL DEFAULT 0,
   DesUTC VARCHAR(20) NOT NULL DEFAULT '',
   idTV INT NOT NULL DEFAULT 0,
-  -- list ",a,b,": the calendar writers drop its first and last character
-  idsTelevisiones VARCHAR(100) NOT NULL DEFAULT ',,',
   GsFicha INT NOT NULL DEFAULT 0,
   NombrePartido VARCHAR(100) NOT NULL DEFAULT '',
   Orden INT NOT NULL DEFAULT 0,
@@ -250,7 +248,8 @@ CREATE TABLE Televisiones (
   idTipo INT NOT NULL DEFAULT 1,
   idClase INT NOT NULL DEFAULT 1,
   idCategoria INT NOT NULL DEFAULT 0,
-  idsTelevisiones VARCHAR(100) NOT NULL DEFAULT ''
+  -- list ",a,b,": the calendar writers drop its first and last character
+  idsTelevisiones VARCHAR(100) NOT NULL DEFAULT ',,'
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE Estadios (
@@ -327,7 +326,7 @@ CREATE TABLE Jugadores (
 
 CREATE TABLE JugadoresTemporadas (
   idCompe INT NOT NULL, idJugador INT NOT NULL, idEquipo INT NOT NULL DEFAULT 0,
-  Dorsal INT NOT NULL DEFAULT 0, idPuesto INT NOT NULL DEFAULT 0, idDemarcacion INT NOT NULL DEFAULT 0
+  Dorsal INT NOT NULL DEFAULT 0, idPuesto INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE EquiposTemporadas (

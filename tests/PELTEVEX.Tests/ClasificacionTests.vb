@@ -65,6 +65,16 @@ Public Class ClasificacionTests
     End Sub
 
     <Fact>
+    Public Sub Xml1_ExportaLaClasificacionConElGeneradorCSF()
+        LigaDeCuatro(112, 1)
+        Dim sMensaje As String = ""
+        Dim iRes As Integer = New Global.PELTEVEX.PELTEVEX().Generar_Clasificacion(cn, "c:", "c:", "\Drasara\Flash\", "c:", "\Drasara\OnLine\", "COM=112&FAS=0&JORINI=0&JORFIN=0&XMLCODUNICO=0&XML=1&CLFFIN=0", sMensaje)
+        Assert.True(iRes = 0, iRes & " " & sMensaje)
+        Dim sFichero As String = IO.Directory.GetFiles(OE_Dll_Clasificaciones.RutaLocal("c:\Drasara\Flash\00112")).First(Function(f) IO.Path.GetFileName(f).StartsWith("CSF_00112"))
+        Assert.Contains("Gamma", IO.File.ReadAllText(sFichero))
+    End Sub
+
+    <Fact>
     Public Sub JorIni_LimitaLasJornadasQueCuentan()
         LigaDeCuatro(101, 1)
         Assert.Equal(0, Generar("COM=101&FAS=0&JORINI=2&JORFIN=0&XML=0&CLFFIN=0"))
