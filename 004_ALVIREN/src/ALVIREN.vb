@@ -229,7 +229,7 @@ Public Class ALVIREN
                     con = Mdl_Xml_DCO.DCO_Preparar(sMensaje)
                 Case "PRF"
                     con = PRF_MOTOR_Preparar_MySql(sMensaje)
-                Case "POB"
+                Case "POB", "POP"
                     con = Mdl_Xml_POB.POB_Preparar(sMensaje)
                 Case "TCM", "TC1"
                     con = Mdl_Xml_TCM.TCM_Preparar(sMensaje)

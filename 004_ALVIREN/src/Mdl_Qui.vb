@@ -35,6 +35,7 @@ Module Mdl_Qui
         End If
 
         If iRet >= 0 Then
+            bErrorGenerando = False
         End If
 
         ACTUALIZA_QUI_Preparar = iRet

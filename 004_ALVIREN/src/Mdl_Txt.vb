@@ -9,9 +9,12 @@ Module Mdl_Txt
     Public Function TX1_Preparar(ByRef sMensaje As String) As Short
 
         ' Only when both parameters are 0 is the last played matchday looked up into Datos_JOR;
-        ' otherwise Datos_JOR is used as it already stands.
+        ' otherwise the FAS and JOR given are used.
         If (Datos_Param.idFas = 0 And Datos_Param.idJor = 0) Then
             SacarUltimaJornadaJugada(Datos_Compe.idCompe)
+        Else
+            Datos_JOR.idFas = Datos_Param.idFas
+            Datos_JOR.idJor = Datos_Param.idJor
         End If
 
         TX1_Preparar = TX1_Generar(sMensaje)
@@ -74,7 +77,10 @@ Module Mdl_Txt
             streamWriter = Nothing
 
             Try
-
+                If InStr(UCase(Datos_DLL.Directorio_OnLine), "REMOTO") = 0 Then
+                    File.Copy(RutaLocal(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML), True)
+                End If
+                bErrorGenerando = False
             Catch ex As Exception
                 sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & sFichero_XML
                 iError = -2003

@@ -26,11 +26,10 @@ Partial Module Mdl_Xml_AGE
     Public Function AGE_Preparar(ByRef sMensaje As String) As Short
         Select Case Datos_DLL.TipoXml
             Case "AGE"
-                ' When iCliMaster is 0, every subscribed client is generated. That branch's return
-                ' value is not assigned, so the function returns 0 and errors travel only in
-                ' sMensaje. Any TipoXml other than "AGE" returns 0 without doing anything.
+                ' When iCliMaster is 0, every subscribed client is generated. Any TipoXml other
+                ' than "AGE" returns 0 without doing anything.
                 If Datos_Param.iCliMaster = 0 Then
-                    AGE_Generar_Todos_De_Servicios(sMensaje)
+                    AGE_Preparar = AGE_Generar_Todos_De_Servicios(sMensaje)
                 Else
                     AGE_Preparar = AGE_Generar_SoloUnServicio(sMensaje)
                 End If
@@ -172,8 +171,9 @@ Partial Module Mdl_Xml_AGE
                 Datos_Param.iCliMaster = tblServicios.Rows(i).Item("idTabla")
                 Datos_Param.iAlias = tblServicios.Rows(i).Item("idEquipo")
                 ' In this run the fixed 9999 becomes "09999" in both the file name and the store
-                ' subdirectory.
+                ' subdirectory, which is created here whatever COM the call gave.
                 Datos_Param.iCom = 9999
+                Crear_Directorios(Datos_DLL.Unidad_Almacen, Datos_DLL.Directorio_Almacen & "09999\")
                 dFecha = My.Computer.Clock.LocalTime
                 nDiaSemana = Weekday(dFecha, FirstDayOfWeek.Monday)
 

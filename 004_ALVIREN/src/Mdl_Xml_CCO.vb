@@ -21,12 +21,6 @@ Module Mdl_Xml_CCO
         'CALL THE CORRECT FUNCTION TO GENERATE THE FILE
         Estado = CCO_Generar(sMensaje)
         '*******************************************************************
-        Select Case Datos_DLL.TipoXml
-            Case "CCO"
-                Datos_DLL.TipoXml = "CCO"
-                Estado = CCO_Generar(sMensaje)
-        End Select
-        '*******************************************************************
         Return Estado
 
     End Function

@@ -59,6 +59,7 @@ Module Mdl_Xml_Ranking_OCF
             sql += ", EST.idEquipo"
             sql += ", " & T_COL(i) & " as Total"
             sql += ", C001 as PJ"
+            sql += ", MJ"
             '
             If Datos_CLF_XML.idListaAttr > 0 Then
                 For j As Short = 0 To T_COL_ATTR.Length - 1
@@ -188,6 +189,7 @@ Module Mdl_Xml_Ranking_OCF
             sql += ", EST.idTipoJugador"
             sql += ", " & T_COL(i) & " as Total"
             sql += ", C001 as PJ"
+            sql += ", MJ"
             '
             If Datos_CLF_XML.idListaAttr > 0 Then
                 For j As Short = 0 To T_COL_ATTR.Length - 1
@@ -202,7 +204,7 @@ Module Mdl_Xml_Ranking_OCF
             ' Rows without a player id are left out.
             sql += "   AND EST.idJugador > 0 "
             If Trim(T_WHE(i)) <> "" Then
-                sql += Trim(T_WHE(i))
+                sql += " AND " & Trim(T_WHE(i))
             End If
             If Datos_CLF_XML.sWhereEQU <> "" Then
                 ' sWhereEQU is placed inside IN(...) as it stands, so it must be a list of team

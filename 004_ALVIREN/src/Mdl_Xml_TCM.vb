@@ -1,9 +1,8 @@
 Module Mdl_Xml_TCM
 
     Public Function TCM_Preparar(ByRef sMensaje As String) As Short
-        ' The return value and sMensaje hold only the last run. When starting from TCM, a failed
-        ' TCM result is overwritten by the TCMF and TCMT results, and those two runs still go
-        ' ahead after a failure.
+        ' Starting from TCM, TCMF and TCMT follow only while the runs before succeed, so the
+        ' return value and sMensaje are those of the first failure.
         TCM_Preparar = TCM_Generar(sMensaje)
 
         Select Case Datos_DLL.TipoXml
@@ -12,10 +11,10 @@ Module Mdl_Xml_TCM
                 ' Datos_DLL.TipoXml is global and every section routine reads it, so it is
                 ' switched before each run. It is left at XML_TIPO_TCMT on return.
                 Datos_DLL.TipoXml = XML_TIPO_TCMF
-                TCM_Preparar = TCMF_TCMT_Generar(sMensaje)
+                If TCM_Preparar = 0 Then TCM_Preparar = TCMF_TCMT_Generar(sMensaje)
 
                 Datos_DLL.TipoXml = XML_TIPO_TCMT
-                TCM_Preparar = TCMF_TCMT_Generar(sMensaje)
+                If TCM_Preparar = 0 Then TCM_Preparar = TCMF_TCMT_Generar(sMensaje)
 
         End Select
 
@@ -216,6 +215,18 @@ Module Mdl_Xml_TCM
         If sMensaje <> "" Then
             TCMF_TCMT_Generar = -9999
             Exit Function
+        End If
+
+        ' Published as TCM is.
+        If InStr(UCase(Datos_DLL.Directorio_OnLine), "REMOTO") > 0 Then
+            TCMF_TCMT_Generar = SalvarFicheroAEnviar(Datos_DLL.Unidad_OnLine, Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML, sMensaje)
+        Else
+            Try
+                FileCopy(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML), RutaLocal(Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML))
+            Catch ex As Exception
+                sMensaje = "ERROR al copiar " & Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML & " en el directorio " & Datos_DLL.Unidad_OnLine & Datos_DLL.Directorio_OnLine & sFichero_XML
+                TCMF_TCMT_Generar = -2003
+            End Try
         End If
 
     End Function
