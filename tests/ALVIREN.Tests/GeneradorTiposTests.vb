@@ -172,4 +172,41 @@ Public Class GeneradorTiposTests
         Assert.Contains("TX1_00100", Publicado("TX1_00100").Length.ToString & "TX1_00100")
     End Sub
 
+    <Fact>
+    Public Sub PRF_PreviaDeMotorYDeCiclismo()
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, Division, NJornadas) VALUES (600, 7300, 'Mundial', 2026, 11, 7, 1, 2)")
+        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, idEquipo, idDeporte, Pais) VALUES (30,'Piloto','Piloto Treinta',1,11,'ESP')")
+        EjecutarSql(cn, "INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal) VALUES (600,30,1,5)")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado, idEstadio) VALUES (600,1,0,1,1,'Gran Premio Uno','20261201','1400',7,1),(600,2,0,2,1,'Gran Premio Dos','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1400',0,1)")
+        EjecutarSql(cn, "INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, Puesto, idJugador, idEquipo, Puntos) VALUES (600,1,1,1,30,1,250),(600,99,1,1,30,1,250)")
+        Generar("PRF", "COM=600&JOR=2")
+        Assert.Contains("Piloto", Publicado("PRF_00600"))
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, NJornadas) VALUES (700, 7700, 'Vuelta', 2026, 9, 7, 21)")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado) VALUES (700,1,0,1,0,'Etapa Uno','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1200',0)")
+        Generar("PRF", "COM=700")
+        Assert.Contains("Vuelta", Publicado("PRF_00700"))
+    End Sub
+
+    <Fact>
+    Public Sub AGE_AgendaDeLosClientesConLosPartidosDelFeedF1()
+        PonerConfiguracion()
+        Dim sFecha As String = Now.AddDays(4).ToString("yyyy-MM-dd")
+        PonerFeed("competition.php@competition=8&season_id=2024&feed_type=F1&user=omo&psw=omo",
+                  "<SoccerFeed><SoccerDocument competition_id=""8"" season_id=""2024"" competition_name=""Liga Test"">" &
+                  "<MatchData uID=""g5001""><MatchInfo MatchDay=""3"" Period=""PreMatch""><Date>" & sFecha & " 18:00:00</Date><TZ>GMT</TZ></MatchInfo>" &
+                  "<Stat Type=""Venue"">Estadio Feed</Stat><TeamData Side=""Home"" TeamRef=""t101"" Score=""""/><TeamData Side=""Away"" TeamRef=""t102"" Score=""""/></MatchData>" &
+                  "<Team uID=""t101""><Name>Local Feed</Name></Team><Team uID=""t102""><Name>Visitante Feed</Name></Team>" &
+                  "</SoccerDocument></SoccerFeed>")
+        PonerFeed("competition.php@competition=8&season_id=2024&feed_type=F45&user=omo&psw=omo", "<SoccerFeed><SoccerDocument/></SoccerFeed>")
+        EjecutarSql(cn, "UPDATE Competiciones SET idCompeElvitra = 8, idSeasonElvitra = 2024 WHERE idCompe = 100")
+        EjecutarSql(cn, "UPDATE Estadios SET Pais = 'ESP'")
+        EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (1,4,'Fútbol')")
+        EjecutarSql(cn, "INSERT INTO Clientes (idCliente, idClienteMaster) VALUES (50,5)")
+        EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe, idTabla, idEquipo) VALUES (50,'AGE',9999,5,0),(50,'CNO',100,0,0),(50,'CNC',100,0,0)")
+        Generar("AGE", "COM=100")
+        Dim sAgenda As String = String.Join("", IO.Directory.GetFiles(RutaLocal("c:\Drasara\OnLine")).Where(Function(f) IO.Path.GetFileName(f).StartsWith("AGE_09999_00005")).Select(Function(f) IO.File.ReadAllText(f)))
+        Assert.Contains("Beta", sAgenda)
+        Assert.True(IO.Directory.GetFiles(RutaLocal("c:\Drasara\elvitra\recibidos")).Any(Function(f) IO.Path.GetFileName(f) = "srml-8-2024-results.xml"))
+    End Sub
+
 End Class
