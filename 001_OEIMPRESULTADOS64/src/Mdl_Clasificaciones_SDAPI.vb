@@ -663,8 +663,8 @@ Module Mdl_Clasificaciones_SDAPI
 #Region "BASKET"
 
     ''' <summary>
-    ''' Downloads the feed once, then writes each stage listed in Garbeto_Gsm for this competition
-    ''' and phase. A listed stage that is absent from the feed writes nothing. With no Garbeto_Gsm
+    ''' Downloads the feed once, then writes each stage listed in Geca_Gsm for this competition
+    ''' and phase. A listed stage that is absent from the feed writes nothing. With no Geca_Gsm
     ''' rows the file is still saved and moved.
     ''' </summary>
     Public Sub CargarClasificacionSDAPI_Basket(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
@@ -715,14 +715,14 @@ Module Mdl_Clasificaciones_SDAPI
 
 
                 ' This only checks that at least one stage exists; the stage ids to load come from
-                ' Garbeto_Gsm below.
+                ' Geca_Gsm below.
                 XmlEvents = XmlFileEv.SelectNodes("teamStandings/stages/stage")
 
                 If XmlEvents.Count <> 0 Then
                     If LoadAllTeamsGarbetoId(XmlFileEv, Mdl_Globales.strSDAPIClf.idDeporte) = True Then
                         'obtengo el estagesdapi
                         Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo " &
-                                 "FROM Garbeto_Gsm " &
+                                 "FROM Geca_Gsm " &
                                  "WHERE idCompe = " & Trim(idCompe) &
                                  " AND codFase = " & Trim(codFase)
 
@@ -817,7 +817,7 @@ Module Mdl_Clasificaciones_SDAPI
                         PuestoC = Trim(Replace(PuestoC, "GROUP", ""))
 
 
-                        ' A non-empty group name from Garbeto_Gsm overrides the feed title for
+                        ' A non-empty group name from Geca_Gsm overrides the feed title for
                         ' every division of the stage.
                         If Grupo <> "" Then
                             PuestoC = Grupo
@@ -943,7 +943,7 @@ Module Mdl_Clasificaciones_SDAPI
 #Region "FOOTBALL"
 
     ''' <summary>
-    ''' One download per Garbeto_Gsm row for idCompeGsm 99999, each asking the feed for that stage
+    ''' One download per Geca_Gsm row for idCompeGsm 99999, each asking the feed for that stage
     ''' only and for the total table. With no rows, nothing is downloaded or saved.
     ''' </summary>
     Public Sub CargarClasificacionSDAPI_Football(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
@@ -980,7 +980,7 @@ Module Mdl_Clasificaciones_SDAPI
 
             'obtengo el estagesdapi
             Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo " &
-                             "FROM Garbeto_Gsm " &
+                             "FROM Geca_Gsm " &
                              "WHERE idCompegsm= 99999 AND idCompe = " & Trim(idCompe) &
                              " AND codFase = " & Trim(codFase)
 
@@ -1212,7 +1212,7 @@ Module Mdl_Clasificaciones_SDAPI
 #Region "FUTSAL"
 
     ''' <summary>
-    ''' The URL carries no stage or type filter, so each Garbeto_Gsm row downloads the full feed
+    ''' The URL carries no stage or type filter, so each Geca_Gsm row downloads the full feed
     ''' again and picks its own stage out of it.
     ''' </summary>
     Public Sub CargarClasificacionSDAPI_Futsal(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
@@ -1247,7 +1247,7 @@ Module Mdl_Clasificaciones_SDAPI
 
             'obtengo el estagesdapi
             Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo " &
-                             "FROM Garbeto_Gsm " &
+                             "FROM Geca_Gsm " &
                              "WHERE idCompegsm= 99999 AND idCompe = " & Trim(idCompe) &
                              " AND codFase = " & Trim(codFase)
 
@@ -1321,7 +1321,7 @@ Module Mdl_Clasificaciones_SDAPI
 
     ''' <summary>
     ''' Handball feeds use standings/rounds/round. The feed is downloaded once and every
-    ''' Garbeto_Gsm row for the phase is written from it.
+    ''' Geca_Gsm row for the phase is written from it.
     ''' </summary>
     Public Sub CargarClasificacionSDAPI_Handball(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
 
@@ -1377,7 +1377,7 @@ Module Mdl_Clasificaciones_SDAPI
 
                         'obtengo el estagesdapi
                         Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo, nbCompeGsm as GrupoSDAPI " &
-                                     "FROM Garbeto_Gsm " &
+                                     "FROM Geca_Gsm " &
                                      "WHERE idCompeGsm=99999 AND idCompe = " & Trim(idCompe) &
                                      " AND codFase = " & Trim(codFase)
                         DtRead = New DataTable
@@ -1690,7 +1690,7 @@ Module Mdl_Clasificaciones_SDAPI
                     If LoadAllTeamsGarbetoId(XmlFileEv, Mdl_Globales.strSDAPIClf.idDeporte) = True Then
                         'obtengo el estagesdapi
                         Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo, nbCompeGsm as GrupoSDAPI " &
-                                     "FROM Garbeto_Gsm " &
+                                     "FROM Geca_Gsm " &
                                      "WHERE idCompeGsm=99999 AND idCompe = " & Trim(idCompe) &
                                      " AND codFase = " & Trim(codFase)
                         DtRead = New DataTable
@@ -1918,7 +1918,7 @@ Module Mdl_Clasificaciones_SDAPI
 #Region "Rugby"
 
     ''' <summary>
-    ''' Same flow as handball: one download, then one write per Garbeto_Gsm row.
+    ''' Same flow as handball: one download, then one write per Geca_Gsm row.
     ''' </summary>
     Public Sub CargarClasificacionSDAPI_Rugby(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
 
@@ -1973,7 +1973,7 @@ Module Mdl_Clasificaciones_SDAPI
 
                         'obtengo el estagesdapi
                         Selectstmt = " SELECT stageSDAPI, nbSeasonGsm as Grupo, nbCompeGsm as GrupoSDAPI " &
-                                     "FROM Garbeto_Gsm " &
+                                     "FROM Geca_Gsm " &
                                      "WHERE idCompeGsm=99999 AND idCompe = " & Trim(idCompe) &
                                      " AND codFase = " & Trim(codFase)
                         DtRead = New DataTable

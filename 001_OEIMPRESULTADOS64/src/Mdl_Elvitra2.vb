@@ -342,7 +342,7 @@ Module Mdl_Elvitra2
         Dim szFileName As String
         Dim szTmp As String
 
-        idxFilePath = InStrRev(CStr(szFile), "\")
+        idxFilePath = InStrRev(Replace(CStr(szFile), "/", "\"), "\")
         If idxFilePath <> 0 Then
             szFileName = Mid(CStr(szFile), idxFilePath + 1)
             szFolderPath = Mid(CStr(szFile), 1, idxFilePath)
@@ -371,7 +371,7 @@ Module Mdl_Elvitra2
         Dim szFileName As String
         Dim szTmp As String
 
-        idxFilePath = InStrRev(CStr(szFile), "\")
+        idxFilePath = InStrRev(Replace(CStr(szFile), "/", "\"), "\")
         If idxFilePath <> 0 Then
             szFileName = Mid(CStr(szFile), idxFilePath + 1)
             szFolderPath = Mid(CStr(szFile), 1, idxFilePath)
@@ -400,7 +400,7 @@ Module Mdl_Elvitra2
         Dim szTmp As String
 
         Try
-            idxFilePath = InStrRev(CStr(szFile), "\")
+            idxFilePath = InStrRev(Replace(CStr(szFile), "/", "\"), "\")
             If idxFilePath <> 0 Then
                 szFileName = Mid(CStr(szFile), idxFilePath + 1)
             Else
@@ -425,7 +425,7 @@ Module Mdl_Elvitra2
         Dim szFileName As String
         Dim szTmp As String
 
-        idxFilePath = InStrRev(CStr(szFile), "\")
+        idxFilePath = InStrRev(Replace(CStr(szFile), "/", "\"), "\")
         If idxFilePath <> 0 Then
             szFileName = Mid(CStr(szFile), idxFilePath + 1)
         Else
@@ -483,7 +483,7 @@ Module Mdl_Elvitra2
         ' leemos la información de los equipos del partido
         '-------------------------------------------------
         szSQL = "SELECT idEquipo, nbEquipo, Pais, Grupo, idEquipoElvitra, idEstadio FROM Equipos WHERE idDeporte = " & Trim(strF1.idDeporte)
-        szSQL = szSQL & " AND  idEquipoElvitra = " & Trim(strF1.home_team_id) & " OR idEquipoElvitra = " & Trim(strF1.away_team_id)
+        szSQL = szSQL & " AND  (idEquipoElvitra = " & Trim(strF1.home_team_id) & " OR idEquipoElvitra = " & Trim(strF1.away_team_id) & ")"
         dtEq = New DataTable
         Try
             daEq = New Odbc.OdbcDataAdapter(szSQL, odbcMysqlTmp)

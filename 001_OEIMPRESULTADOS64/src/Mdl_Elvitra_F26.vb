@@ -44,7 +44,7 @@ Module Mdl_Elvitra_F26
         Dim szFileNewName As String
 
         ' InStrRev gives the 1-based position of the last backslash, or 0 when the path has none.
-        nPos = InStrRev(szFile, "\")
+        nPos = InStrRev(Replace(szFile, "/", "\"), "\")
         If nPos <> 0 Then
             szNombreArchivo = Mid(szFile, nPos + 1)
             szDir = Mid(szFile, 1, nPos)
@@ -71,7 +71,7 @@ Module Mdl_Elvitra_F26
         Dim szNombreArchivo As String
         Dim newFile As String
 
-        nPos = InStrRev(szFile, "\")
+        nPos = InStrRev(Replace(szFile, "/", "\"), "\")
         If nPos <> 0 Then
             szNombreArchivo = Mid(szFile, nPos + 1)
         Else
@@ -107,7 +107,7 @@ Module Mdl_Elvitra_F26
             Exit Function
         End Try
         Try
-            Reset()
+            ResetDatosPartido()
             XmlEvents = XmlFileEv.SelectNodes("feed/content.item/content.body/results")
             i = XmlEvents.Count
             ' If there is no results node, Item(0) is Nothing and .Value throws, so the outer

@@ -1,12 +1,13 @@
 Module Mdl_Funciones
     ''' <summary>
-    ''' Queues a mail as a row in Noticias instead of sending it. Only iTipoMail = 3 does anything;
-    ''' any other value returns without writing. Errors are logged and never raised to the caller.
+    ''' Queues a mail as a row in Noticias instead of sending it. Only iTipoMail = 3 and the
+    ''' importer's alerts (NOTICIA_TIPO_CORREO_IMPORTER) do anything; any other value returns
+    ''' without writing. Errors are logged and never raised to the caller.
     ''' </summary>
     Public Sub Enviarcorreo(ByVal odbcMySqlTmp As Odbc.OdbcConnection, ByVal szArchivo As String, _
                             ByVal sTema As String, ByVal sTexto As String, ByVal iTipoMail As Integer)
         Try
-            If iTipoMail = 3 Then
+            If iTipoMail = 3 Or iTipoMail = NOTICIA_TIPO_CORREO_IMPORTER Then
                 Dim szCorreoTo As String = ""
 
                 '@@@ Esto lo he puesto para probar el tema del correo

@@ -317,9 +317,9 @@ Module Mdl_FuncionesResultados
     Sub MoverArchivoDirectorioProcesadosPerform(sport As String, snbCompe As String, sTipoActualizacion As String, szFile As String)
         Dim i As Short, sFechaDia As String, scompe As String, stmp2 As String, sfile As String
 
-        ' InStrRev returns 0 when there is no backslash, and then the whole argument is taken as
+        ' InStrRev returns 0 when there is no separator (\ or /), and then the whole argument is taken as
         ' the file name.
-        i = InStrRev(szFile, "\")
+        i = InStrRev(Replace(szFile, "/", "\"), "\")
 
         If Not i = 0 Then
             sfile = Mid(szFile, i + 1)

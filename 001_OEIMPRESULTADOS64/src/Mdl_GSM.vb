@@ -47,7 +47,7 @@ Module Mdl_GSM
         ' No date filter here. Every active GSM competition with a mapping row is downloaded, and
         ' the date window only limits which matches are applied.
         StrSql = "SELECT DISTINCT COM.idCompe, COM.idTipoCompe, COM.idDeporte, COM.nbCompe, COM.idCompeGsmUnico, COM.idSeasonGsm, CON.nbConceptoGsm as sportGSM, GEG.CodFase, GEG.idRoundGsm, GEG.nbRoundGsm, GEG.nbSeasonGsm as Grupo, GEG.nbCompeGsm as PuestoEnJuego"
-        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Garbeto_Gsm GEG"
+        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Geca_Gsm GEG"
         StrSql = StrSql & " WHERE COM.idCompeGsmUnico <> 0"
         StrSql = StrSql & " AND COM.opcResultados = " & Trim(Mdl_Gsm_Elvitra.enumTipo_Opcion_Web.GSM)
         StrSql = StrSql & " AND COM.idEstado = 0"
@@ -672,7 +672,7 @@ Module Mdl_GSM
         ' window still below status 7 are selected. Once every match there is played, the phase is
         ' no longer downloaded.
         StrSql = "SELECT DISTINCT CAL.idCompe, CAL.CodFase, COM.idTipoCompe, COM.idDeporte, COM.nbCompe, COM.idCompeGsmUnico, COM.idSeasonGsm, CON.nbConceptoGsm as sportGSM, GEG.idRoundGsm, GEG.nbRoundGsm, GEG.nbSeasonGsm as Grupo, GEG.nbCompeGsm as PuestoEnJuego"
-        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Garbeto_Gsm GEG , Calendario CAL "
+        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Geca_Gsm GEG , Calendario CAL "
         StrSql = StrSql & " WHERE COM.idCompeGsmUnico <> ''"
         StrSql = StrSql & " AND COM.opcResultados = " & Trim(Mdl_Gsm_Elvitra.enumTipo_Opcion_Web.GSM)
         StrSql = StrSql & " AND CAL.idCompe = COM.idCompe"
@@ -902,7 +902,7 @@ Module Mdl_GSM
         szFechaFin = String.Format("{0:0000}", FechaTemp.Year) & "-" & String.Format("{0:00}", FechaTemp.Month) & "-" & String.Format("{0:00}", FechaTemp.Day) & "T00:00:00"
 
         StrSql = "SELECT DISTINCT CAL.idCompe, CAL.CodFase, COM.idTipoCompe, COM.idDeporte, COM.nbCompe, COM.idCompeGsmUnico, COM.idSeasonGsm, CON.nbConceptoGsm as sportGSM, GEG.idRoundGsm, GEG.nbRoundGsm, GEG.nbSeasonGsm as Grupo"
-        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Garbeto_Gsm GEG , Calendario CAL "
+        StrSql = StrSql & " FROM Competiciones COM, Conceptos CON, Geca_Gsm GEG , Calendario CAL "
         StrSql = StrSql & " WHERE COM.idCompeGsmUnico <> ''"
         StrSql = StrSql & " AND COM.opcResultados = " & Trim(Mdl_Gsm_Elvitra.enumTipo_Opcion_Web.GSM)
         StrSql = StrSql & " AND CAL.idCompe = COM.idCompe"

@@ -115,7 +115,7 @@ Module Mdl_Main
         bConexionMySql = AbrirBBDD("W", bX64)
         If bConexionMySql Then
 
-            EliminarParado(odbcMySQL, "IMP_RES")
+            EliminarParado(odbcMySQL, "IMP-RES")
 
             CerrarBBDD()
 
@@ -280,7 +280,7 @@ Module Mdl_Main
 
                                     nb_Competiciones = ""
                                     WriteLog("Genera quiniela")
-                                    If ACTUALIZA_QUI_Preparar(odbcMySQL, nb_Competiciones, bConexionMySql) Then
+                                    If ACTUALIZA_QUI_Preparar(odbcMySQL, nb_Competiciones, bConexionMySql) >= 0 Then
                                         Dim Datos As String
                                         ' For example, an id of 7 gives "COM=7".
                                         Datos = "COM=" + Trim(idCompeQuiniela)
