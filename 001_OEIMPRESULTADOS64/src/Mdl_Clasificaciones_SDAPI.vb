@@ -211,6 +211,17 @@ Module Mdl_Clasificaciones_SDAPI
     ''' </summary>
     Public Sub CargarClasificacionSDAPI(ByVal sport As String, ByVal idCompeSDAPI As String, ByVal idCompe As Integer, ByVal codFase As Integer)
 
+        ' The loaders only insert, so the rows of an earlier load of this round go first.
+        Try
+            Dim cmdBorrar As New Odbc.OdbcCommand("DELETE FROM Clasificacion WHERE idCompe = ? AND codFase = ? AND Jornada = ?", odbcMySQL)
+            cmdBorrar.Parameters.AddWithValue("@idCompe", strSDAPIClf.idCompe)
+            cmdBorrar.Parameters.AddWithValue("@codFase", strSDAPIClf.codFase)
+            cmdBorrar.Parameters.AddWithValue("@Jornada", strSDAPIClf.Jornada)
+            cmdBorrar.ExecuteNonQuery()
+        Catch ex As Exception
+            WriteLog("CargarClasificacionSDAPI, DELETE, ERR: " & ex.ToString)
+        End Try
+
         Select Case Mdl_Globales.strSDAPIClf.idTipoCompe
             Case 4 'Nba
                 CargarClasificacionSDAPI_NBA(sport, idCompeSDAPI, idCompe)
@@ -421,8 +432,8 @@ Module Mdl_Clasificaciones_SDAPI
 
             For i = 0 To xmlPar.Count - 1
 
-                Dim idEquipoSDAPI As String = Trim(xmlTeam.Item(i).SelectSingleNode("@contestantId").Value)
-                Dim PuestoC As String = Trim(xmlTeam.Item(i).SelectSingleNode("@rank").Value)
+                Dim idEquipoSDAPI As String = Trim(xmlPar.Item(i).SelectSingleNode("@contestantId").Value)
+                Dim PuestoC As String = Trim(xmlPar.Item(i).SelectSingleNode("@rank").Value)
 
                 Dim dRows As DataRow()
                 Dim RowFilter As String = "idEquipoSDAPI ='" & idEquipoSDAPI & "'"
@@ -548,6 +559,7 @@ Module Mdl_Clasificaciones_SDAPI
                 Dim conferencePercentage As String
 
                 ResetStrParSDAPI()
+                strParSDAPI.home_team_id = Trim(xmlItem(j).SelectSingleNode("@contestantId").Value)
                 ' The second output slot receives the team's Grupo and the fourth its PC value.
                 ' PuestoCHomeSDAPI therefore goes to the Grupo column and PuestoCHome to the
                 ' PuestoC column.

@@ -312,6 +312,7 @@ Module Mdl_Main
                         '---------------------------------------------------------------------
                         'Partidos en Directo para SDAPI
                         WriteLog("Bucle de busqueda de resultados Directo ( SDAPI)")
+                        Proveedor = 101
                         CargarResultadosSDAPI(3, 2)
                         ContadorTiempoResultadosDirecto = 0
                     End If

@@ -247,7 +247,7 @@ Module Mdl_SDAPI
 
         cbody = varhora(0) & varhora(1) & varhora(2) & varhora(3) & varhora(4)
 
-        path = "\Infofutbol\Importar\SDAPI"
+        path = "c:\Drasara\Importar\SDAPI"
 
         szUrl = strSDAPI.SDAPI_URL_FIX
         szUrl = Replace(szUrl, "USUARIO", strSDAPI.SDAPI_User)
@@ -313,8 +313,8 @@ Module Mdl_SDAPI
             Try
 
                 sql = Replace(Trim(strCompeSDAPI.compeOE), " ", "_")
-                sql = Replace(Trim(strCompeSDAPI.compeOE), ".", "_")
-                sql = Replace(Trim(strCompeSDAPI.compeOE), "&", "_")
+                sql = Replace(sql, ".", "_")
+                sql = Replace(sql, "&", "_")
 
                 szFile = path & "\file_" & cFaseTipo & "_" & sql & "_pgNm=" & Trim(ifile) & "_" & cbody & ".xml"
                 XmlFileEv = New Xml.XmlDocument
@@ -1165,6 +1165,7 @@ Module Mdl_SDAPI
         ' Unlike the calendar path, this one sits under DiscoLocal and is created when it is
         ' missing.
         path = DiscoLocal & "\Infofutbol\perform"
+        CrearDirectoriosNecesarios(DiscoLocal, "\Infofutbol\perform")
 
         If My.Computer.FileSystem.DirectoryExists(RutaLocal(path)) = False Then
             My.Computer.FileSystem.CreateDirectory(RutaLocal(path))

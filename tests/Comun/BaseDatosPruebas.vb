@@ -87,3 +87,21 @@ Public Module ServidoresPruebas
     End Sub
 
 End Module
+
+Public Module FeedsPruebas
+
+    ''' <summary>
+    ''' Puts a feed file where stubs/FeedServer serves the request sUrl.
+    ''' </summary>
+    Public Sub PonerFeedUrl(ByVal sUrl As String, ByVal sContenido As String)
+        Dim u As New Uri(sUrl)
+        Dim sRuta As String = Uri.UnescapeDataString(u.AbsolutePath).TrimStart("/"c)
+        If sRuta.EndsWith("/") Then sRuta &= "index"
+        Dim sQuery As String = Uri.UnescapeDataString(u.Query.TrimStart("?"c))
+        For Each c As Char In "/\:*?""<>|"
+            sQuery = sQuery.Replace(c, "_"c)
+        Next
+        PonerFeed(If(sQuery = "", sRuta, sRuta & "@" & sQuery), sContenido)
+    End Sub
+
+End Module
