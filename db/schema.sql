@@ -77,7 +77,9 @@ CREATE TABLE Competiciones (
   idTipoPrevia INT NOT NULL DEFAULT 0,
   idCategoriaAgenda INT NOT NULL DEFAULT 0,
   idTipoParticipante INT NOT NULL DEFAULT 0,
-  idTipoCompeticion INT NOT NULL DEFAULT 0
+  idTipoCompeticion INT NOT NULL DEFAULT 0,
+  NTarjetasCiclo INT NOT NULL DEFAULT 0,
+  NVersionCal INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE CompeticionesFases (
@@ -329,6 +331,7 @@ CREATE TABLE Jugadores (
   idJugadorElvitra INT NOT NULL DEFAULT 0,
   InternacionalNro INT NOT NULL DEFAULT 0,
   Sexo VARCHAR(1) NOT NULL DEFAULT '',
+  idJugadorGsm INT NOT NULL DEFAULT 0,
   RankingATP INT NOT NULL DEFAULT 0
 ) DEFAULT CHARSET=utf8mb4;
 

@@ -6,15 +6,15 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$(pwd)
-mkdir -p run/stub/feeds run/stub/recibidos run/ftp run/sftp
-command -v python3 >/dev/null && python3 -c 'import pyftpdlib' 2>/dev/null || apt-get install -y -qq python3-pyftpdlib openssh-server >/dev/null
+mkdir -p run/stub/feeds run/stub/recibidos run/ftp/logs run/sftp
+/usr/bin/python3 -c 'import pyftpdlib' 2>/dev/null || apt-get install -y -qq python3-pyftpdlib >/dev/null
 command -v sshd >/dev/null || [ -x /usr/sbin/sshd ] || apt-get install -y -qq openssh-server >/dev/null
 dotnet build -v q stubs/FeedServer/FeedServer.vbproj -o run/stub/bin >/dev/null
 if ! (exec 3<>/dev/tcp/127.0.0.1/8099) 2>/dev/null; then
   (cd run/stub && nohup mono bin/FeedServer.exe http://127.0.0.1:8099/ feeds recibidos >feedserver.log 2>&1 &)
 fi
 if ! (exec 3<>/dev/tcp/127.0.0.1/2121) 2>/dev/null; then
-  (nohup python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -u ftplog -P ftplog -d "$ROOT/run/ftp" -w >run/ftp.log 2>&1 &)
+  (nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -u ftplog -P ftplog -d "$ROOT/run/ftp" -w >run/ftp.log 2>&1 &)
 fi
 id sftpuser >/dev/null 2>&1 || useradd -m -s /bin/bash sftpuser
 echo 'sftpuser:sftpuser' | chpasswd

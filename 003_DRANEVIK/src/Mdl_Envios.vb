@@ -1,4 +1,7 @@
 Module Mdl_Envios
+
+    ' Key of the last file saved by SalvarFicheroAEnviar in this process.
+    Private sUltimoIdFicheroEnviado As String = ""
     ''' <summary>
     ''' Module-wide send data. Callers fill it before SalvarFicheroAEnviar and clear it with
     ''' ResetStrArchivoEnviar.
@@ -55,6 +58,9 @@ Module Mdl_Envios
             ' UTC stamp yyyyMMdd + HHmmssfff, followed by the machine id. A non-numeric id becomes
             ' "0".
             Dim sIdFicheroEnviado As String = sFecha & sHora & String.Format("{0:000}", idMaquina)
+            ' Two files saved in the same millisecond would share the key: the next one is used.
+            If sUltimoIdFicheroEnviado <> "" AndAlso CDec(sIdFicheroEnviado) <= CDec(sUltimoIdFicheroEnviado) Then sIdFicheroEnviado = (CDec(sUltimoIdFicheroEnviado) + 1).ToString()
+            sUltimoIdFicheroEnviado = sIdFicheroEnviado
 
 
             ' sFecha is reused here for the local time as yyyy-MM-ddTHH:mm:ss, the value stored in

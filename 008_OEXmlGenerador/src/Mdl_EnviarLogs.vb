@@ -4,6 +4,27 @@ Imports System.IO.Compression
 Module Mdl_EnviarLogs
 
   ''' <summary>
+  ''' Loads strFtpLog from the Configuracion/OE_FTP_LOG node (@Add, @User, @Password, @Dir). Without
+  ''' the file or the node ftpAdd stays empty and no log is sent.
+  ''' </summary>
+  Public Sub Leer_Configuracion_EnvioLogs()
+    strFtpLog.ftpAdd = ""
+    Try
+      Dim archivoxml As New Xml.XmlDocument
+      archivoxml.Load(RutaLocal("C:\Drasara\Config\CFG_MYSQL_CONNECTION.Xml"))
+      Dim nodexml As Xml.XmlNode = archivoxml.SelectSingleNode("Configuracion/OE_FTP_LOG")
+      If nodexml IsNot Nothing Then
+        strFtpLog.ftpAdd = Trim(nodexml.SelectSingleNode("@Add").Value)
+        strFtpLog.ftpUser = Trim(nodexml.SelectSingleNode("@User").Value)
+        strFtpLog.ftpPassword = Trim(nodexml.SelectSingleNode("@Password").Value)
+        strFtpLog.ftpDirectorioLog = Trim(nodexml.SelectSingleNode("@Dir").Value)
+      End If
+    Catch ex As Exception
+      WriteLog("Leer_Configuracion_EnvioLogs, err: " & ex.ToString)
+    End Try
+  End Sub
+
+  ''' <summary>
   ''' Compresses each visible, not yet compressed file in the folder to a .gz copy, uploads it to
   ''' the FTP log folder, then deletes the local copy. The original file is kept.
   ''' </summary>

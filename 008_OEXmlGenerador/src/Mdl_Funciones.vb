@@ -136,7 +136,7 @@ Module Mdl_Funciones
             Dim sProceso As String
 
             iHora = My.Computer.Clock.LocalTime.Hour
-            If iHora < 8 And iHora > 12 Then  'NOCHE?
+            If iHora < 8 Or iHora > 12 Then  'NOCHE?
                 iCont = 20 'Contamos 20 minutos hacia atrás para comparar.
                 dDate = DateAdd(DateInterval.Minute, 0 - iCont, My.Computer.Clock.GmtTime)
                 ' Zero-padded, fixed-width GMT text. Hour 7 becomes "07", so comparing the text

@@ -523,7 +523,7 @@ Module Mdl_Funciones_Comunes
                         objCMD = New Odbc.OdbcCommand(sSQL, odbcMySQL)
                         ' The first marker is the new value, and the next two are the names being
                         ' matched.
-                        objCMD.Parameters.AddWithValue("@Parado", "PARADO" & "-" & UCase(My.Computer.Name))
+                        objCMD.Parameters.AddWithValue("@Parado", "PARADO" & "-" & sFunc & "-" & UCase(My.Computer.Name))
                         objCMD.Parameters.AddWithValue("@FinCopia", sNbBuscado)
                         objCMD.Parameters.AddWithValue("@FinCopiaInac", sNbBuscadoInac)
                         iResu = objCMD.ExecuteNonQuery

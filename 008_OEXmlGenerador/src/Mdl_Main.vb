@@ -107,6 +107,9 @@ Module Mdl_Main
         OMO_Sacar_Configuracion()
 
         Correo_Leer_Configuracion(3)
+        Leer_Configuracion_EnvioLogs()
+        ' On the test platform the test requests are queued once, before the first tick.
+        If bPlataformaDocker Then PruebasRelacionadasConDocker(odbcMySQL)
 
         tmrTime = New System.Timers.Timer()
         ' Elapsed fires on a thread-pool thread. Application.Run with no form only keeps the
@@ -143,7 +146,7 @@ Module Mdl_Main
                 ' the next tick.
                 If bPrimeraVez Then
                     bPrimeraVez = False
-                    BorrarRegistroParado(odbcMySQL, "PARADO-IMP-TENIS-" + UCase(My.Computer.Name))
+                    BorrarRegistroParado(odbcMySQL, "PARADO-GEX-" + UCase(My.Computer.Name))
                     GrabarVersionProgrma(odbcMySQL)
                 End If
 

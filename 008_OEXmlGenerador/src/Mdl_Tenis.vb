@@ -1071,7 +1071,7 @@ Module Mdl_Tenis
                     Case CStr(strJugador(2).NidElvitra) : sServicio = "2"
                 End Select
             Else
-                If strPartido.idSirviendo = strJugador(0).NidElvitra Or strJugador(1).NidElvitra Then
+                If strPartido.idSirviendo = strJugador(0).NidElvitra Or strPartido.idSirviendo = strJugador(1).NidElvitra Then
                     sServicio = "1"
                 Else
                     sServicio = "2"
@@ -1108,7 +1108,7 @@ Module Mdl_Tenis
         sqlConsulta = sqlConsulta + ", PenLoc = " + Trim(clfTexto)
         sqlConsulta = sqlConsulta + ", PenVis =" + Trim(numJugVis)
         sqlConsulta = sqlConsulta + ", Abandono =  " + Trim(Servicio)
-        sqlConsulta = sqlConsulta + ", Servicio = " + Trim(Servicio)
+        sqlConsulta = sqlConsulta + ", Servicio = " + Trim(sServicio)
         sqlConsulta = sqlConsulta + ", Clf = '" + Trim(NumJugLoc) + "'"
         sqlConsulta = sqlConsulta + ", FechaFinUTC ='" + Trim(UsrAlta) + "'"
         sqlConsulta = sqlConsulta + ", NSets = " + Trim(NSets)

@@ -1,0 +1,99 @@
+Imports System.Data.Odbc
+Imports OE_Dll_Clasificaciones
+Imports OE_Xml_Generador
+
+''' <summary>
+''' Jobs of the request generator and tennis importer through its own routines.
+''' </summary>
+Public Class GeneradorProgramaTests
+
+    Private cn As OdbcConnection
+
+    Public Sub New()
+        CarpetaTrabajo("gex")
+        PonerConfiguracion()
+        cn = CrearBaseDatos("t_gex")
+        Mdl_Globales.odbcMySQL = cn
+        Mdl_Globales.FicheroLog = Mdl_Funciones_Comunes.GetnbFicheroLog()
+        Mdl_Funciones_Tenis.OMO_Sacar_Configuracion()
+        Mdl_Funciones_Tenis.Correo_Leer_Configuracion(3)
+        EjecutarSql(cn, "INSERT INTO Paises (Pais, nbPais, PaisINT) VALUES ('ESP','España','ESP')")
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, NJornadas) VALUES (100, 77, 'Liga', 2026, 1, 1, 2)")
+        EjecutarSql(cn, "INSERT INTO CompeticionesFases (idCompe, CodFase, TFases, NJornadas) VALUES (100, 1, 3, 2)")
+        EjecutarSql(cn, "INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (1,'Alfa'),(2,'Beta')")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, idVis, nbLoc, nbVis, Fecha, Hora, idEstado, ResLoc, ResVis) VALUES (100,1,1,1,1,2,'Alfa','Beta','20261201','2000',7,2,1)")
+    End Sub
+
+    <Fact>
+    Public Sub PeticionesPendientes_SeGeneranYQuedanEnviadas_ConRemotoEnEnviosFicheros()
+        ' The routine reconnects through the data source, so it works on that database.
+        Assert.True(Mdl_Funciones_Comunes.AbrirBBDD("W", False))
+        Dim cnDsn As OdbcConnection = Mdl_Globales.odbcMySQL
+        For Each sTabla As String In {"EnviosPendientes", "Competiciones", "CompeticionesFases", "Calendario", "Clasificacion"}
+            EjecutarSql(cnDsn, "DELETE FROM " & sTabla & " WHERE idCompe = 8100")
+        Next
+        EjecutarSql(cnDsn, "DELETE FROM Equipos WHERE idEquipo IN (8101, 8102)")
+        EjecutarSql(cnDsn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, NJornadas) VALUES (8100, 77, 'Liga', 2026, 1, 1, 2)")
+        EjecutarSql(cnDsn, "INSERT INTO CompeticionesFases (idCompe, CodFase, TFases, NJornadas) VALUES (8100, 1, 3, 2)")
+        EjecutarSql(cnDsn, "INSERT INTO Equipos (idEquipo, nbEquipo) VALUES (8101,'Alfa'),(8102,'Beta')")
+        EjecutarSql(cnDsn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, idVis, nbLoc, nbVis, Fecha, Hora, idEstado, ResLoc, ResVis) VALUES (8100,1,1,1,8101,8102,'Alfa','Beta','20261201','2000',7,2,1)")
+        Dim iEnviosAntes As Integer = CInt(Escalar(cnDsn, "SELECT COUNT(*) FROM Envios_Resultados WHERE idCliente = 1000"))
+        EjecutarSql(cnDsn, "INSERT INTO EnviosPendientes (idCompe, Siglas, Enviado) VALUES (8100,'CAL',0),(8100,'CSF',3),(8100,'CRF',0)")
+        Mdl_Globales.Unidad_Online = "7"
+        Mdl_Globales.DirectorioOnline = "REMOTO"
+        Mdl_X64_X32.ComprobarEnviosPendientes()
+        Using cnComprobar As New OdbcConnection("DSN=rallalin_allsports;")
+            cnComprobar.Open()
+            Assert.Equal(3, CInt(Escalar(cnComprobar, "SELECT COUNT(*) FROM EnviosPendientes WHERE idCompe = 8100 AND Enviado = 1")))
+            Assert.Equal(1, CInt(Escalar(cnComprobar, "SELECT COUNT(*) FROM Clasificacion WHERE idCompe = 8100 AND idEquipo = 8101")))
+            ' CNC and its CNF copy, CSF and CGF, CRF: each queued for the transmitter.
+            Assert.True(CInt(Escalar(cnComprobar, "SELECT COUNT(*) FROM Envios_Resultados WHERE idCliente = 1000")) - iEnviosAntes >= 5)
+        End Using
+        Assert.True(IO.File.Exists(RutaLocal("c:\Drasara\Flash\08100\CNC_08100.Xml")))
+    End Sub
+
+    <Fact>
+    Public Sub Control_VersionLatidoYOrdenDeParada()
+        Dim sMaquina As String = UCase(My.Computer.Name)
+        Mdl_Funciones_Tenis.GrabarVersionProgrma(cn)
+        Mdl_Funciones_Tenis.GrabarVersionProgrma(cn)
+        Mdl_Funciones_Comunes.ActualizarActividad("GEX-" & sMaquina)
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-VERSION-" & sMaquina & "'")))
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-" & sMaquina & "'")))
+        EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-GEX-" & sMaquina & "', 'x')")
+        Assert.True(Mdl_Funciones_Comunes.ComprobarSiParar("GEX"))
+        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-" & sMaquina & "'")))
+        Mdl_Funciones.BorrarRegistroParado(cn, "PARADO-GEX-" & sMaquina)
+        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-%'")))
+    End Sub
+
+    <Fact>
+    Public Sub Vigilancia_OrdenaArrancarElImportadorSinLatido()
+        EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('IMP-RES-SERVIDOR1', '" & Date.UtcNow.AddHours(-2).ToString("yyyy-MM-ddTHH:mm:ss") & "')")
+        Mdl_Funciones.ComprobarSiImpResultadosCorriendo(cn)
+        Dim iHora As Integer = Now.Hour
+        Dim iOrdenes As Integer = CInt(Escalar(cn, "SELECT COUNT(*) FROM ServidorMySql WHERE `host` = 'SERVIDOR1' AND `password` = 'PROCESS_STARTER_ORDER_START'"))
+        Assert.Equal(If(iHora < 8 Or iHora > 12, 1, 0), iOrdenes)
+    End Sub
+
+    <Fact>
+    Public Sub Tenis_CalendariosRegeneradosYAvisos()
+        Mdl_Funciones_Tenis.GenerarCalendarios(cn, "100,200,", "CND")
+        Assert.Equal(2, CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE Siglas = 'CND'")))
+        Mdl_Funciones_Tenis.GuardarComoCorreoTenis("Tema", "Texto", NOTICIA_TIPO_CORREO_TENIS)
+        Assert.Contains("operaciones@localhost####Tema####Texto", CStr(Escalar(cn, "SELECT Noticia FROM Noticias WHERE idSeccion = 50001")))
+        Assert.Equal(ConnectionState.Open, cn.State)
+    End Sub
+
+    <Fact>
+    Public Sub EnvioDeLogs_SubeElLogPorFTPconLaOrdenBOG()
+        Mdl_EnviarLogs.Leer_Configuracion_EnvioLogs()
+        Dim sDia As String = Now.ToString("yyyyMMdd")
+        Mdl_Funciones_Comunes.WriteLog("linea de prueba")
+        EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('BOG##" & UCase(My.Computer.Name) & "', '" & Now.ToString("yyyy-MM-dd") & "T10:00:00')")
+        Mdl_Funciones_Comunes.ComprobarSiEnvioLogs()
+        Assert.True(IO.File.Exists(IO.Path.Combine(RaizProyecto, "run", "ftp", "logs", "OE_Xml_Generador_32.log.gz")))
+        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'BOG##%'")))
+    End Sub
+
+End Class
