@@ -96,4 +96,36 @@ Public Class GeneradorProgramaTests
         Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'BOG##%'")))
     End Sub
 
+    <Fact>
+    Public Sub Tenis_ImportaElPartidoDelTorneoDesdeLosFeeds()
+        Dim iAnio As Integer = Now.Year
+        Dim dHoy As Date = Date.UtcNow.Date
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, nbCompe, Temporada, idDeporte, idTipoCompe, idCompeElvitra, idEstado) VALUES (300, 'Open', " & iAnio & ", 12, 2, 555, 0)")
+        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, Pais, idDeporte, idJugadorElvitra) VALUES (31,'Uno','Jugador Uno','ESP',12,11),(32,'Dos','Jugador Dos','ESP',12,12)")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalElvitra, CodFase, Jornada, idLoc, idVis, nbLoc, nbVis, idEstado) VALUES (300, 1, 9001, 1, 1, 31, 32, 'Jugador Uno', 'Jugador Dos', 0)")
+        PonerFeed("competition.php@competition=0&season_id=" & iAnio & "&feed_type=TAB1&user=omo&psw=omo",
+                  "<season><tournament start_time=""" & dHoy.AddDays(-1).ToString("yyyy-MM-dd") & """ end_date=""" & dHoy.AddDays(5).ToString("yyyy-MM-dd") & """ name=""Open"" tournament_class=""Wimbledon"" tournament_class_id=""1"">" &
+                  "<competition id=""555"" name=""Men Singles""/></tournament></season>")
+        PonerFeed("competition.php@competition=555&season_id=" & iAnio & "&feed_type=TAB2&user=omo&psw=omo",
+                  "<tournament><competition><round name=""Final""><match id=""9001"" start_time=""" & dHoy.ToString("yyyy-MM-dd") & "T10:00:00""/></round></competition></tournament>")
+        PonerFeed("@game_id=9001&feed_type=TAB7&user=omo&psw=omo",
+                  "<abelsoninfo_feed><tournament><competition type=""singles""><round number=""1""><match id=""9001"" status=""finished"" start_time=""" & dHoy.ToString("yyyy-MM-dd") & "T10:00:00"">" &
+                  "<first_entry id=""101"" draw_position=""1""><player id=""11"" display_name=""Jugador Uno"" first_name=""Jugador"" last_name=""Uno""/></first_entry>" &
+                  "<second_entry id=""102"" draw_position=""2""><player id=""12"" display_name=""Jugador Dos"" first_name=""Jugador"" last_name=""Dos""/></second_entry>" &
+                  "<score current_server_id="""" result_type=""win"" winning_entry_id=""101"" number_of_sets=""2"">" &
+                  "<set number=""1"" winning_entry_id=""101"" first_entry_games=""6"" second_entry_games=""4"" first_entry_tie_break_score="""" second_entry_tie_break_score=""""/>" &
+                  "<set number=""2"" winning_entry_id=""101"" first_entry_games=""7"" second_entry_games=""6"" first_entry_tie_break_score=""7"" second_entry_tie_break_score=""3""/>" &
+                  "</score></match></round></competition></tournament></abelsoninfo_feed>")
+        Mdl_OMO_Tenis.DescargarResultadosTenis()
+        Dim dt As New DataTable
+        Using da As New OdbcDataAdapter("SELECT * FROM Calendario WHERE idCompe = 300 AND idCal = 1", cn)
+            da.Fill(dt)
+        End Using
+        Assert.Equal(7, CInt(dt.Rows(0)("idEstado")))
+        Assert.Equal(2, CInt(dt.Rows(0)("ResLoc")))
+        Assert.Equal(6, CInt(dt.Rows(0)("ResL1")))
+        Assert.Equal(6, CInt(dt.Rows(0)("ResV2")))
+        Assert.Equal("L", CStr(dt.Rows(0)("Clf")))
+    End Sub
+
 End Class
