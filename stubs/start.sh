@@ -14,7 +14,18 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/8099) 2>/dev/null; then
   (cd run/stub && nohup mono bin/FeedServer.exe http://127.0.0.1:8099/ feeds recibidos >feedserver.log 2>&1 &)
 fi
 if ! (exec 3<>/dev/tcp/127.0.0.1/2121) 2>/dev/null; then
-  (nohup /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -u ftplog -P ftplog -d "$ROOT/run/ftp" -w >run/ftp.log 2>&1 &)
+  # pyftpdlib, with SIZE answered in ASCII mode too (the transmitter checks the size after STOR).
+  (nohup /usr/bin/python3 -c '
+import sys
+from pyftpdlib.authorizers import DummyAuthorizer
+from pyftpdlib.handlers import FTPHandler
+from pyftpdlib.servers import FTPServer
+class H(FTPHandler):
+    def ftp_SIZE(self, path):
+        self._current_type = "i"
+        return FTPHandler.ftp_SIZE(self, path)
+a = DummyAuthorizer(); a.add_user("ftplog", "ftplog", sys.argv[1], perm="elradfmwMT"); H.authorizer = a
+FTPServer(("127.0.0.1", 2121), H).serve_forever()' "$ROOT/run/ftp" >run/ftp.log 2>&1 &)
 fi
 id sftpuser >/dev/null 2>&1 || useradd -m -s /bin/bash sftpuser
 echo 'sftpuser:sftpuser' | chpasswd

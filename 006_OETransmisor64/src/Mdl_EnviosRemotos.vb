@@ -177,13 +177,13 @@ Module Mdl_EnviosRemotos
 
     Private Function RutaDentroDeCarpeta(ByVal carpeta As String, ByVal ruta As String) As Boolean
         Try
-            Dim baseCompleta As String = System.IO.Path.GetFullPath(carpeta)
+            Dim baseCompleta As String = System.IO.Path.GetFullPath(RutaLocal(carpeta))
             ' The trailing separator stops a sibling such as Transmitir2 from passing the prefix
             ' check.
             If Not baseCompleta.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
                 baseCompleta = baseCompleta & System.IO.Path.DirectorySeparatorChar
             End If
-            Dim rutaCompleta As String = System.IO.Path.GetFullPath(ruta)
+            Dim rutaCompleta As String = System.IO.Path.GetFullPath(RutaLocal(ruta))
             ' The path must be strictly longer than the folder, so an empty name, which resolves
             ' to the folder itself, is refused.
             Return rutaCompleta.Length > baseCompleta.Length AndAlso

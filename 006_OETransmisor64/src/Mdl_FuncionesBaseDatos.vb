@@ -592,7 +592,7 @@ Module Mdl_FuncionesBaseDatos
                 sSql = "DELETE FROM Seguridad WHERE FinCopia = ?"
                 '
                 odbcComand = New System.Data.Odbc.OdbcCommand(sSql, odbcMySql)
-                odbcComand.Parameters.AddWithValue("@FinCopia", "TRS-" & sFuncionPausarImportador)
+                odbcComand.Parameters.AddWithValue("@FinCopia", sFuncionPausarImportador)
                 Try
                     iRecordsAffected = odbcComand.ExecuteNonQuery
                 Catch ex As Exception
@@ -627,7 +627,7 @@ Module Mdl_FuncionesBaseDatos
             For Each sRs In My.Computer.FileSystem.GetFiles( _
                 RutaLocal(DiscoBase & "\Drasara\log\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "RES_CLI_*.txt")
                 '
-                If sRs <> DiscoBase & "\Drasara\log\" & sFechaHoy & "\RES_CLI_" & sHoraMin & ".txt" Then
+                If sRs <> RutaLocal(DiscoBase & "\Drasara\log\" & sFechaHoy & "\RES_CLI_" & sHoraMin & ".txt") Then
                     '
                     Call ActualizarResultadosDesdeFichero(sRs, "")
                 End If
@@ -696,7 +696,7 @@ Module Mdl_FuncionesBaseDatos
             For Each sRs In My.Computer.FileSystem.GetFiles( _
                 RutaLocal(DiscoBase & "\Drasara\log\"), Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "MAIL_CLI_*.txt")
                 '
-                If sRs <> DiscoBase & "\Drasara\log\" & sFechaHoy & "\MAIL_CLI_" & sHoraMin & ".txt" Then
+                If sRs <> RutaLocal(DiscoBase & "\Drasara\log\" & sFechaHoy & "\MAIL_CLI_" & sHoraMin & ".txt") Then
                     '
                     Call ActualizarCorreosDesdeFichero(sRs)
                 End If

@@ -148,9 +148,8 @@ Module Mdl_Main
         IntervaloBusquedaEnviosRemotos = INTERVALO_LENTO_BUSQUEDA_TRANSMISIONES_REMOTAS
 
 
-        ' The handler is attached only after all state is set. Application.Run keeps the process
-        ' alive without a form until End is called.
-        AddHandler tmrTime.Elapsed, AddressOf trmTime_Tick
+        ' The Handles clause attaches the tick handler; the timer starts only after all state is
+        ' set. Application.Run keeps the process alive without a form until End is called.
 
         tmrTime.Start()
         System.Windows.Forms.Application.Run()

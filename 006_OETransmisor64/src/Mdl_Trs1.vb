@@ -24,7 +24,7 @@ Module Mdl_Trs1
             ' over.
             Call ResetArchivoEncontrado()
 
-            intIdxHandler = InStrRev(foundFile, "\")
+            intIdxHandler = InStrRev(Replace(foundFile, "/", "\"), "\")
 
             If intIdxHandler <> 0 Then
                 strNombreArchivo = Mid(foundFile, intIdxHandler + 1)
@@ -266,6 +266,9 @@ Module Mdl_Trs1
                         ' Example: with 20 slots the array grows to 0..30. Slots 20..29 are reset,
                         ' the new service goes in slot 20, and the limit becomes 30.
                         ReDim Preserve arrServicios(NumeroMaximoServicios + 10)
+                        ' Every client needs a column for each of the new services too.
+                        ReDim Preserve arrTransmisiones(UBound(arrTransmisiones, 1), NumeroMaximoServicios + 10)
+                        InicializarArrayTransmisiones(0, NumeroMaximoClientes - 1, NumeroMaximoServicios, NumeroMaximoServicios + 10 - 1)
 
                         InicializarArrayServicios(NumeroMaximoServicios, NumeroMaximoServicios + 10 - 1)
 
