@@ -160,26 +160,34 @@ Module Mdl_Funciones
     End Sub
 
     ''' <summary>
-    ''' Pone en dir_pgm_destino cada programa que arranca el servicio: con modo_trabajo 1 lo
-    ''' descarga de url_descarga, con 2 lo copia de dir_pgm_origen.
+    ''' Actualiza dir_pgm_destino: con modo_trabajo 1 descarga de url_descarga cada programa que
+    ''' arranca el servicio, con 2 copia todos los ficheros de dir_pgm_origen.
     ''' </summary>
     Sub ActualizarArchivosFromWebServer()
         If strParam.dir_pgm_destino = "" Then Exit Sub
-        For Each strPrograma As STR_PROCESO In lstProgramas
-            Dim sDestino As String = RutaLocal(strParam.dir_pgm_destino & strPrograma.Programa)
+        Dim lstFicheros As New List(Of String)
+        Try
+            My.Computer.FileSystem.CreateDirectory(RutaLocal(strParam.dir_pgm_destino))
+            Select Case Trim(strParam.modo_trabajo)
+                Case "1" : lstFicheros.AddRange(lstProgramas.Select(Function(p) p.Programa))
+                Case "2" : lstFicheros.AddRange(IO.Directory.GetFiles(RutaLocal(strParam.dir_pgm_origen)).Select(Function(f) IO.Path.GetFileName(f)))
+            End Select
+        Catch ex As Exception
+            WriteLog("ActualizarArchivosFromWebServer, ERR: " & ex.ToString)
+        End Try
+        For Each sFichero As String In lstFicheros
+            Dim sDestino As String = RutaLocal(strParam.dir_pgm_destino & sFichero)
             Try
-                My.Computer.FileSystem.CreateDirectory(RutaLocal(strParam.dir_pgm_destino))
-                Select Case Trim(strParam.modo_trabajo)
-                    Case "1"
-                        Using wc As New Net.WebClient
-                            wc.DownloadFile(strParam.url_descarga & strPrograma.Programa, sDestino)
-                        End Using
-                    Case "2"
-                        IO.File.Copy(RutaLocal(strParam.dir_pgm_origen & strPrograma.Programa), sDestino, True)
-                End Select
-                WriteLog("ActualizarArchivosFromWebServer, actualizado " & strPrograma.Programa)
+                If Trim(strParam.modo_trabajo) = "1" Then
+                    Using wc As New Net.WebClient
+                        wc.DownloadFile(strParam.url_descarga & sFichero, sDestino)
+                    End Using
+                Else
+                    IO.File.Copy(RutaLocal(strParam.dir_pgm_origen & sFichero), sDestino, True)
+                End If
+                WriteLog("ActualizarArchivosFromWebServer, actualizado " & sFichero)
             Catch ex As Exception
-                WriteLog("ActualizarArchivosFromWebServer, " & strPrograma.Programa & ", ERR: " & ex.ToString)
+                WriteLog("ActualizarArchivosFromWebServer, " & sFichero & ", ERR: " & ex.ToString)
             End Try
         Next
     End Sub
