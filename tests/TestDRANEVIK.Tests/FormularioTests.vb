@@ -25,8 +25,8 @@ Public Class FormularioTests
                 Dim sDisplay As String = ":" & xvfb.StandardOutput.ReadLine().Trim()
                 Using p As Process = Ejecutar("mono", """" & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestDRANEVIK.exe") & """", sDisplay)
                     Try
-                        ' Button3 ("TPA y TV's") is at (25, 22) in the form.
-                        Ejecutar("xdotool", "search --sync --name ^Form1$ mousemove --window %1 60 40 click 1", sDisplay).WaitForExit(60000)
+                        ' Button3, "TPA y TV's": a window of its own, found by its text.
+                        Ejecutar("xdotool", "search --sync --name ""^TPA y TV"" mousemove --window %1 15 15 click 1", sDisplay).WaitForExit(60000)
                         Dim sTtv As String = IO.Path.Combine(sDir, "c:", "Infofutbol", "Flash", "09999", "TTV_09999.Xml")
                         Dim dtLimite As Date = Now.AddSeconds(60)
                         Do Until IO.File.Exists(IO.Path.Combine(sDir, "c:", "Infofutbol", "OnLine", "TTV_09999.Xml")) OrElse Now > dtLimite
