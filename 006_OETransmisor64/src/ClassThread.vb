@@ -1508,10 +1508,12 @@ Public Class ClassThread
         sminutos = String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & "_" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
         ' Results go to one file per hour and minute inside the folder named by sFechaHoy. For
         ' example, 14:05 gives RES_CLI_14_05.txt, and every client thread that writes during that
-        ' minute appends to the same file.
+        ' minute appends to the same file, one thread at a time.
         sNombreFicheroResultados = DiscoBase & "\Drasara\log\" & sFechaHoy & "\RES_CLI_" & sminutos & ".txt"
         Try
-            System.IO.File.AppendAllText(RutaLocal(sNombreFicheroResultados), SqlSentence & vbCrLf)
+            SyncLock GetType(ClassThread)
+                System.IO.File.AppendAllText(RutaLocal(sNombreFicheroResultados), SqlSentence & vbCrLf)
+            End SyncLock
         Catch ex As Exception
             WriteLogThread(sLogfile, "No se puede salvar el resultado en el archivo " & sNombreFicheroResultados & Err.ToString & " SentenciaSQL = " & SqlSentence, 0, Me.NivelTrace)
         End Try
