@@ -105,3 +105,38 @@ Public Module FeedsPruebas
     End Sub
 
 End Module
+
+Public Module ProgramasPruebas
+
+    ''' <summary>
+    ''' Starts sPrograma as a user starts it (under xvfb-run, from the new working folder sCarpeta
+    ''' with the sample configuration) on the database of sDsn, waits for its heartbeat
+    ''' sFuncion-MAQUINA, which comes after the PARADO row of the last stop is removed, then ends
+    ''' it with the PARAR order and checks the PARADO row it leaves.
+    ''' </summary>
+    Public Sub ArrancarYPararPrograma(ByVal sCarpeta As String, ByVal sDsn As String, ByVal sFuncion As String, ByVal sPrograma As String, ByVal sArgumentos As String)
+        Dim sDir As String = CarpetaTrabajo(sCarpeta)
+        PonerConfiguracion()
+        Dim sMaquina As String = My.Computer.Name
+        Using cn As New OdbcConnection("DSN=" & sDsn & ";")
+            cn.Open()
+            EjecutarSql(cn, "DELETE FROM Seguridad WHERE FinCopia LIKE '%" & sFuncion & "-" & sMaquina & "'")
+            EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARADO-" & sFuncion & "-" & sMaquina & "', 'x')")
+            Dim psi As New ProcessStartInfo("xvfb-run", "-a mono """ & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sPrograma) & """ """ & sArgumentos & """")
+            psi.UseShellExecute = False
+            psi.WorkingDirectory = sDir
+            Using p As Process = Process.Start(psi)
+                Dim dtLimite As Date = Now.AddSeconds(60)
+                Do Until CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = '" & sFuncion & "-" & UCase(sMaquina) & "'")) = 1 OrElse Now > dtLimite
+                    Threading.Thread.Sleep(500)
+                Loop
+                Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-" & sFuncion & "-%'")))
+                EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-" & sFuncion & "-" & sMaquina & "', 'x')")
+                Assert.True(p.WaitForExit(60000), sPrograma & " no ha parado")
+            End Using
+            Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-" & sFuncion & "-%'")))
+            EjecutarSql(cn, "DELETE FROM Seguridad WHERE FinCopia LIKE '%" & sFuncion & "-" & sMaquina & "'")
+        End Using
+    End Sub
+
+End Module

@@ -1,5 +1,3 @@
-Imports System.Data.Odbc
-
 ''' <summary>
 ''' The importer started as a user starts it (under xvfb-run, from a working folder with the
 ''' sample configuration), on the database of the data source.
@@ -8,29 +6,7 @@ Public Class ProgramaTests
 
     <Fact>
     Public Sub Programa_ArrancaHaceLosTicksYTerminaConLaOrdenDeParada()
-        Dim sDir As String = CarpetaTrabajo("importador_programa")
-        PonerConfiguracion()
-        Dim sMaquina As String = My.Computer.Name
-        Using cn As New OdbcConnection("DSN=optaesp_allsports;")
-            cn.Open()
-            EjecutarSql(cn, "DELETE FROM Seguridad WHERE FinCopia LIKE '%IMP-RES-" & sMaquina & "'")
-            EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARADO-IMP-RES-" & sMaquina & "', 'x')")
-            Dim psi As New ProcessStartInfo("xvfb-run", "-a mono """ & IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OE_IMP_RESULTADOS_64.exe") & """ ""MODOTRABAJO=1&TIEMPO_BUCLE=1""")
-            psi.UseShellExecute = False
-            psi.WorkingDirectory = sDir
-            Using p As Process = Process.Start(psi)
-                ' The PARADO row left by the last stop is removed at start; then the heartbeat.
-                Dim dtLimite As Date = Now.AddSeconds(60)
-                Do Until CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'IMP-RES-" & UCase(sMaquina) & "'")) = 1 OrElse Now > dtLimite
-                    Threading.Thread.Sleep(500)
-                Loop
-                Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-IMP-RES-%'")))
-                EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-IMP-RES-" & sMaquina & "', 'x')")
-                Assert.True(p.WaitForExit(60000), "el importador no ha parado")
-            End Using
-            Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-IMP-RES-%'")))
-            EjecutarSql(cn, "DELETE FROM Seguridad WHERE FinCopia LIKE '%IMP-RES-" & sMaquina & "'")
-        End Using
+        ArrancarYPararPrograma("importador_programa", "optaesp_allsports", "IMP-RES", "OE_IMP_RESULTADOS_64.exe", "MODOTRABAJO=1&TIEMPO_BUCLE=1")
         Dim sLog As String = IO.File.ReadAllText(OE_Dll_Clasificaciones.RutaLocal("c:\drasara\log\" & Now.ToString("yyyyMMdd") & "\OE_Imp_Resultados.log"))
         Assert.Contains("Orden de parar ejecutada", sLog)
     End Sub
