@@ -67,8 +67,9 @@ Public Class TransmisorTests
                     Assert.True(Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(DISTINCT idCliente) FROM Envios_Envios WHERE idCliente BETWEEN 601 AND 607 AND Resultado = 0")) = 7, 150), "Envios_Envios")
                     Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Envios_Resultados WHERE idCliente = 1000 AND Finalizado = 100")))
                     EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-TRS-" & sMaquina & "', 'x')")
-                    ' Once idle, the database is looked at every 40 ticks of 3 s, so the order may wait 2 minutes.
-                    Assert.True(p.WaitForExit(200000), "el transmisor no ha parado")
+                    ' Once idle, the database is looked at every 40 ticks of 3 s: one round of about 2 minutes
+                    ' sees the order, the next one ends the process.
+                    Assert.True(p.WaitForExit(330000), "el transmisor no ha parado")
                 Finally
                     ' xvfb-run's child is the program itself.
                     If Not p.HasExited Then Process.Start("pkill", "-f OE_Transmisor_64.exe").WaitForExit()
