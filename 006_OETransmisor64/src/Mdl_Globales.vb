@@ -234,16 +234,9 @@ Module Mdl_Globales
     Public Const TIPO_ENVIO_HTTP_PRISA As Int16 = 6
     Public Const TIPO_ENVIO_HTTP_COMO_EVTETIA As Int16 = 7
 
-    ' Tipos de envio de Clientes.idTipoEnvio, para el hilo de cada cliente y Envios_Envios.
+    ' Tipos de envio de Clientes.idTipoEnvio, para el hilo de cada cliente y Envios_Envios (tambien
+    ' como TipoTransmision, alias en el proyecto).
     Public Enum TipoProto
-        FTP_PUSH = TIPO_ENVIO_FTP
-        HTTP_COPA_SIMPLE = TIPO_ENVIO_HTTP
-        SFTP = TIPO_ENVIO_SFTP
-        HTTP_EVTETIA_XML = TIPO_ENVIO_HTTP_EVTETIA
-        HTTP_PRISA_XML = TIPO_ENVIO_HTTP_PRISA
-        HTTP_EVTETIA_FILE = TIPO_ENVIO_HTTP_COMO_EVTETIA
-    End Enum
-    Public Enum TipoTransmision
         FTP_PUSH = TIPO_ENVIO_FTP
         HTTP_COPA_SIMPLE = TIPO_ENVIO_HTTP
         SFTP = TIPO_ENVIO_SFTP
