@@ -69,10 +69,8 @@ Public Class GeneradorTests
         Dim sMensaje As String = ""
         Dim iRes As Integer = GenerarDranevik("CAL", "COM=100", sMensaje)
         Assert.True(iRes = 0, sMensaje)
-        Dim sFicheros() As String = IO.Directory.GetFiles(RutaLocal("c:\Drasara\Flash\00100"))
-        Assert.Contains(sFicheros, Function(f) IO.Path.GetFileName(f).StartsWith("CNC_00100"))
-        Assert.Contains(sFicheros, Function(f) IO.Path.GetFileName(f).StartsWith("CNF_00100"))
-        Dim doc As Xml.XmlDocument = Leer(sFicheros.First(Function(f) IO.Path.GetFileName(f).StartsWith("CNC_00100")))
+        Assert.NotNull(Fichero("c:\Drasara\Flash\00100", "CNF_00100"))
+        Dim doc As Xml.XmlDocument = Leer(Fichero("c:\Drasara\Flash\00100", "CNC_00100"))
         Assert.Contains("Alfa", doc.OuterXml)
         Assert.Equal(1, CInt(Escalar(cn, "SELECT Enviado FROM Calendario WHERE idCompe = 100 AND idCal = 1")))
     End Sub

@@ -32,6 +32,14 @@ Public Module BaseDatosPruebas
         End Using
     End Function
 
+    Public Function Fila(ByVal cn As OdbcConnection, ByVal sSql As String) As DataRow
+        Dim dt As New DataTable
+        Using da As New OdbcDataAdapter(sSql, cn)
+            da.Fill(dt)
+        End Using
+        Return dt.Rows(0)
+    End Function
+
     ''' <summary>
     ''' Creates database sNombre from db/schema.sql and returns a connection open on it.
     ''' </summary>
@@ -109,6 +117,17 @@ End Module
 Public Module ProgramasPruebas
 
     ''' <summary>
+    ''' Waits up to iSegundos for fCondicion; returns its last value.
+    ''' </summary>
+    Public Function Esperar(ByVal fCondicion As Func(Of Boolean), ByVal iSegundos As Integer) As Boolean
+        Dim dtLimite As Date = Now.AddSeconds(iSegundos)
+        Do Until fCondicion() OrElse Now > dtLimite
+            Threading.Thread.Sleep(500)
+        Loop
+        Return fCondicion()
+    End Function
+
+    ''' <summary>
     ''' Starts sPrograma as a user starts it (under xvfb-run, from the new working folder sCarpeta
     ''' with the sample configuration) on the database of sDsn, waits for its heartbeat
     ''' sFuncion-MAQUINA, which comes after the PARADO row of the last stop is removed, then ends
@@ -126,10 +145,7 @@ Public Module ProgramasPruebas
             psi.UseShellExecute = False
             psi.WorkingDirectory = sDir
             Using p As Process = Process.Start(psi)
-                Dim dtLimite As Date = Now.AddSeconds(60)
-                Do Until CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = '" & sFuncion & "-" & UCase(sMaquina) & "'")) = 1 OrElse Now > dtLimite
-                    Threading.Thread.Sleep(500)
-                Loop
+                Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = '" & sFuncion & "-" & UCase(sMaquina) & "'")) = 1, 60)
                 Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-" & sFuncion & "-%'")))
                 EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-" & sFuncion & "-" & sMaquina & "', 'x')")
                 Assert.True(p.WaitForExit(60000), sPrograma & " no ha parado")

@@ -36,25 +36,17 @@ Public Class ImportadorTests
         Return sDir
     End Function
 
-    Private Function Fila(ByVal sSql As String) As DataRow
-        Dim dt As New DataTable
-        Using da As New OdbcDataAdapter(sSql, cn)
-            da.Fill(dt)
-        End Using
-        Return dt.Rows(0)
-    End Function
-
     <Fact>
     Public Sub F1_ActualizaElCalendarioPideCALyCSFyArchivaElFichero()
         IO.File.WriteAllText(IO.Path.Combine(Recibidos(), "srml-8-2024-results.xml"), F1)
         IO.File.WriteAllText(IO.Path.Combine(Recibidos(), "srml-8-2024-standings.xml"), "<x/>")
         Mdl_Elvitra.CargarArchivosF1_F3(1, "c:\drasara\elvitra\recibidos", 30)
-        Dim dr As DataRow = Fila("SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 1")
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 1")
         Assert.Equal(7, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(dr("ResLoc")))
         Assert.Equal(1, CInt(dr("ResVis")))
         ' The second match is found by round and teams, gets its Elvitra id and the postponed state.
-        dr = Fila("SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 2")
+        dr = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 2")
         Assert.Equal(5002, CInt(dr("idCalElvitra")))
         Assert.Equal(9, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE idCompe = 100 AND Siglas IN ('CAL','CSF') AND Enviado = 0")))
@@ -71,10 +63,10 @@ Public Class ImportadorTests
             "</results></content.body></content.item></feed>"
         IO.File.WriteAllText(IO.Path.Combine(Recibidos(), "football_results-8-20261215-120000.xml"), sF26)
         Mdl_Elvitra_F26.CargarArchivosF26()
-        Dim dr As DataRow = Fila("SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 3")
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 3")
         Assert.Equal(3, CInt(dr("idEstado")))
         Assert.Equal(1, CInt(dr("ResLoc")))
-        Assert.Equal(2, CInt(Fila("SELECT idEstado FROM Calendario WHERE idCompe = 100 AND idCal = 1")(0)))
+        Assert.Equal(2, CInt(Escalar(cn, "SELECT idEstado FROM Calendario WHERE idCompe = 100 AND idCal = 1")))
         Assert.Single(IO.Directory.GetFiles(RutaLocal("c:\Drasara\Elvitra\Procesados\F26\8")))
     End Sub
 

@@ -66,19 +66,11 @@ Public Class SdapiStatsTests
         Next
         Mdl_Globales.Proveedor = 101
         Mdl_SDAPI.CargarResultadosSDAPI(3, 1)
-        Dim dr As DataRow = FilaCalendario()
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 1")
         Assert.Equal(7, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(dr("ResLoc")))
         Assert.Equal(1, CInt(dr("ResVis")))
     End Sub
-
-    Private Function FilaCalendario() As DataRow
-        Dim dt As New DataTable
-        Using da As New OdbcDataAdapter("SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 1", cn)
-            da.Fill(dt)
-        End Using
-        Return dt.Rows(0)
-    End Function
 
     <Fact>
     Public Sub SDAPI_EstadoEnDirectoYResultadoPorDeporte()

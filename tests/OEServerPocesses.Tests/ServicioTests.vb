@@ -93,10 +93,7 @@ Public Class ServicioTests
             psi.WorkingDirectory = sDir
             Using p As Process = Process.Start(psi)
                 Try
-                    Dim dtLimite As Date = Now.AddSeconds(60)
-                    Do Until Procesos("63.5") = 1 OrElse Now > dtLimite
-                        Threading.Thread.Sleep(500)
-                    Loop
+                    Esperar(Function() Procesos("63.5") = 1, 60)
                     Assert.Equal(1, Procesos("63.5"))
                     Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'PRS-VERSION-" & UCase(My.Computer.Name) & "'")))
                     Process.Start("kill", IO.File.ReadAllText(sBloqueo).Trim()).WaitForExit()

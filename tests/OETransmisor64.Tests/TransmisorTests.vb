@@ -7,14 +7,6 @@ Imports OE_Dll_Clasificaciones
 ''' </summary>
 Public Class TransmisorTests
 
-    Private Function Esperar(ByVal fCondicion As Func(Of Boolean), ByVal iSegundos As Integer) As Boolean
-        Dim dtLimite As Date = Now.AddSeconds(iSegundos)
-        Do Until fCondicion() OrElse Now > dtLimite
-            Threading.Thread.Sleep(1000)
-        Loop
-        Return fCondicion()
-    End Function
-
     <Fact>
     Public Sub Programa_EntregaLocalYRemotoPorFtpSftpYHttpYParaConLaOrden()
         Dim sDir As String = CarpetaTrabajo("transmisor")

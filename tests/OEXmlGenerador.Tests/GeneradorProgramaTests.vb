@@ -117,15 +117,12 @@ Public Class GeneradorProgramaTests
                   "<set number=""2"" winning_entry_id=""101"" first_entry_games=""7"" second_entry_games=""6"" first_entry_tie_break_score=""7"" second_entry_tie_break_score=""3""/>" &
                   "</score></match></round></competition></tournament></abelsoninfo_feed>")
         Mdl_OMO_Tenis.DescargarResultadosTenis()
-        Dim dt As New DataTable
-        Using da As New OdbcDataAdapter("SELECT * FROM Calendario WHERE idCompe = 300 AND idCal = 1", cn)
-            da.Fill(dt)
-        End Using
-        Assert.Equal(7, CInt(dt.Rows(0)("idEstado")))
-        Assert.Equal(2, CInt(dt.Rows(0)("ResLoc")))
-        Assert.Equal(6, CInt(dt.Rows(0)("ResL1")))
-        Assert.Equal(6, CInt(dt.Rows(0)("ResV2")))
-        Assert.Equal("L", CStr(dt.Rows(0)("Clf")))
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 300 AND idCal = 1")
+        Assert.Equal(7, CInt(dr("idEstado")))
+        Assert.Equal(2, CInt(dr("ResLoc")))
+        Assert.Equal(6, CInt(dr("ResL1")))
+        Assert.Equal(6, CInt(dr("ResV2")))
+        Assert.Equal("L", CStr(dr("Clf")))
     End Sub
 
 End Class

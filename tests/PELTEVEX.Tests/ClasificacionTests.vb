@@ -56,7 +56,7 @@ Public Class ClasificacionTests
         LigaDeCuatro(100, 1)
         Assert.Equal(0, Generar("COM=100&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
         Assert.Equal("1,2,4,3", Orden(100))
-        Dim dr As DataRow = Fila("SELECT * FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 1")
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 1")
         Assert.Equal(6, CInt(dr("NPuntos")))
         Assert.Equal(2, CInt(dr("NPartidosJugados")))
         Assert.Equal(5, CInt(dr("NGolesAFavor")))
@@ -78,7 +78,7 @@ Public Class ClasificacionTests
     Public Sub JorIni_LimitaLasJornadasQueCuentan()
         LigaDeCuatro(101, 1)
         Assert.Equal(0, Generar("COM=101&FAS=0&JORINI=2&JORFIN=0&XML=0&CLFFIN=0"))
-        Dim dr As DataRow = Fila("SELECT * FROM Clasificacion WHERE idCompe = 101 AND idEquipo = 1")
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Clasificacion WHERE idCompe = 101 AND idEquipo = 1")
         Assert.Equal(1, CInt(dr("NPartidosJugados")))
         Assert.Equal(3, CInt(dr("NPuntos")))
     End Sub
@@ -168,7 +168,7 @@ Public Class ClasificacionTests
         Partido(106, 2, 1, 4, 99, 98)
         Assert.Equal(0, Generar("COM=106&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
         ' Division 11: 1 (2-0) ahead of 2 (1-1), one game behind.
-        Dim dr As DataRow = Fila("SELECT * FROM Clasificacion WHERE idCompe = 106 AND idEquipo = 2")
+        Dim dr As DataRow = Fila(cn, "SELECT * FROM Clasificacion WHERE idCompe = 106 AND idEquipo = 2")
         Assert.Equal(2, CInt(dr("Puesto")))
         Assert.Equal(100, CInt(dr("GB")))
         Assert.Equal(2, CInt(dr("ConJ")))
@@ -206,13 +206,5 @@ Public Class ClasificacionTests
         Assert.True(IO.File.Exists("c:/drasara/log/" & Now.ToString("yyyyMMdd") & "/PelteVex.log"))
         Assert.True(IO.File.Exists("c:/infofutbol/clf/ClasificacionTmp_Clf_CalculosGeneralesDS.txt") OrElse IO.Directory.GetFiles("c:/infofutbol/clf").Length > 0)
     End Sub
-
-    Private Function Fila(ByVal sSql As String) As DataRow
-        Dim dt As New DataTable
-        Using da As New OdbcDataAdapter(sSql, cn)
-            da.Fill(dt)
-        End Using
-        Return dt.Rows(0)
-    End Function
 
 End Class

@@ -28,10 +28,7 @@ Public Class FormularioTests
                         ' Button3, "TPA y TV's": a window of its own, found by its text.
                         Ejecutar("xdotool", "search --sync --name ""^TPA y TV"" mousemove --window %1 15 15 click 1", sDisplay).WaitForExit(60000)
                         Dim sTtv As String = IO.Path.Combine(sDir, "c:", "Infofutbol", "Flash", "09999", "TTV_09999.Xml")
-                        Dim dtLimite As Date = Now.AddSeconds(60)
-                        Do Until IO.File.Exists(IO.Path.Combine(sDir, "c:", "Infofutbol", "OnLine", "TTV_09999.Xml")) OrElse Now > dtLimite
-                            Threading.Thread.Sleep(500)
-                        Loop
+                        Esperar(Function() IO.File.Exists(IO.Path.Combine(sDir, "c:", "Infofutbol", "OnLine", "TTV_09999.Xml")), 60)
                         Assert.True(IO.File.Exists(IO.Path.Combine(sDir, "c:", "Infofutbol", "Flash", "09999", "TPA_09999.Xml")))
                         Assert.Contains("Canal Prueba Formulario", IO.File.ReadAllText(sTtv))
                     Finally
