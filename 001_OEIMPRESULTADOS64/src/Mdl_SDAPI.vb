@@ -1165,7 +1165,6 @@ Module Mdl_SDAPI
         ' Unlike the calendar path, this one sits under DiscoLocal and is created when it is
         ' missing.
         path = DiscoLocal & "\Infofutbol\perform"
-        CrearDirectoriosNecesarios(DiscoLocal, "\Infofutbol\perform")
 
         If My.Computer.FileSystem.DirectoryExists(RutaLocal(path)) = False Then
             My.Computer.FileSystem.CreateDirectory(RutaLocal(path))

@@ -84,18 +84,18 @@ Partial Module Mdl_Calculos
     End Sub
 
     ''' <summary>
-    ''' Ordena por cociente general (C1), puntos, conferencia (C3) y division (C2). Puesto y
-    ''' PuestoDi son el puesto en el Grupo (division), PuestoCo el puesto en la conferencia, y GB
-    ''' los partidos por detras del primero del Grupo por 100.
+    ''' Ordena por cociente general (C1), puntos, conferencia (C3), division (C2) y diferencia de
+    ''' tantos (GF - GC; el tipo 4 no rellena GF_GC). Puesto y PuestoDi son el puesto en el Grupo
+    ''' (division), PuestoCo el puesto en la conferencia, y GB los partidos por detras del primero
+    ''' del Grupo por 100.
     ''' </summary>
     Public Sub ClasificarConferencias(ByVal szTabla As String)
         Dim dt As DataTable = DsClasificacion.Tables(szTabla)
-        Dim sOrden As String = "C1 DESC, Puntos DESC, C3 DESC, C2 DESC, GF_GC DESC, GF DESC, idEquipo"
         Dim dicPuestoCo As New Dictionary(Of String, Integer)
         Dim dicPuestoDi As New Dictionary(Of String, Integer)
         Dim dicPrimero As New Dictionary(Of String, DataRow)
 
-        For Each drEquipo As DataRow In dt.Select("idCompe = " & Trim(strCompe.idCompe), sOrden)
+        For Each drEquipo As DataRow In dt.Select("idCompe = " & Trim(strCompe.idCompe)).OrderByDescending(Function(r) r("C1")).ThenByDescending(Function(r) r("Puntos")).ThenByDescending(Function(r) r("C3")).ThenByDescending(Function(r) r("C2")).ThenByDescending(Function(r) r("GF") - r("GC")).ThenByDescending(Function(r) r("GF")).ThenBy(Function(r) r("idEquipo"))
             Dim sGrupo As String = Trim(drEquipo.Item("Grupo"))
             Dim sConferencia As String = Left(sGrupo, 1)
             dicPuestoCo(sConferencia) = If(dicPuestoCo.ContainsKey(sConferencia), dicPuestoCo(sConferencia), 0) + 1

@@ -34,8 +34,9 @@ Module Mdl_Stats_NBA
 
 
         Dim tmpJornada As Integer
-        ' Ranks are written to the round the standings were just saved for.
-        tmpJornada = strClf.iJorFin
+        ' This is the highest round with matches in idEstado 7, or 0 when there are none or the
+        ' query fails; ranks are then written to that round.
+        tmpJornada = AdivinarJoranadaClf(idCompe)
 
         Dim fichXML1 As String
         '---------------------------------------------------------------------

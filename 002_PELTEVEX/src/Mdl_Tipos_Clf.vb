@@ -217,7 +217,7 @@ Partial Module Mdl_Tipos_Clf
 
         Catch ex As Exception
 
-            MensajeError = "ClasificacionTipo4, " & ex.ToString()
+            ' MensajeError is not set here, so only the log holds the exception text.
             Modulos_Generales.WriteLog(ex.ToString())
             ClasificacionTipo4 = 10000
 

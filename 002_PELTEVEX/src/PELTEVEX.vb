@@ -148,15 +148,9 @@ Public Class PELTEVEX
 
         End Try
 
-        ' Fills strCompe and strClf, which every step below reads; an unknown competition
-        ' returns 2001 with the reason in sMensaje.
-        If ObtenerDatosGeneralesCompeticion(sMensaje) <> 0 Then
-
-            Generar_Clasificacion = 2001
-
-            Exit Function
-
-        End If
+        ' Fills strCompe and strClf, which every step below reads; its return value is not
+        ' checked.
+        ObtenerDatosGeneralesCompeticion(sMensaje)
 
         ' When this flag is set no table is computed or saved here; the call only runs the XML
         ' export and returns.

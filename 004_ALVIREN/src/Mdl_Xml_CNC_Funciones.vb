@@ -259,7 +259,7 @@ Module Mdl_Xml_CNC_Funciones
         'Vemos los registros que contiene 
         Dim i As Short
         For i1 = 0 To dtarbitros.Rows.Count - 1
-            ' Rows fill slots 0 to 3 in idOrden order; the callers read slot 0.
+            ' Rows fill slots 0 to 3 in idOrden order; the callers read slots 0 to 3.
             Datos_Arbitros(i).idArbitro = dtarbitros.Rows(i1).Item("idArbitro")
             Datos_Arbitros(i).nbArbitro = dtarbitros.Rows(i1).Item("nbArbitro")
             i = i + 1

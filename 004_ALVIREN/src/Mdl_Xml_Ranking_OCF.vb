@@ -59,7 +59,6 @@ Module Mdl_Xml_Ranking_OCF
             sql += ", EST.idEquipo"
             sql += ", " & T_COL(i) & " as Total"
             sql += ", C001 as PJ"
-            sql += ", MJ"
             '
             If Datos_CLF_XML.idListaAttr > 0 Then
                 For j As Short = 0 To T_COL_ATTR.Length - 1

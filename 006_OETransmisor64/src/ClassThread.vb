@@ -1114,7 +1114,7 @@ Public Class ClassThread
             sRespuesta = Replace(sRespuesta, Chr(9), " ")
             SqlSentence = SqlSentence & ",'" & EscaparSQL(sRespuesta) & "'"
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(Maquina)) & "'"
-            SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(FicheroEnviado)) & "'"
+            SqlSentence = SqlSentence & ",'a'"
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(idFicheroEnviado)) & "'"
             SqlSentence = SqlSentence & "," & Trim(idCompe)
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(siglasProducto)) & "'"

@@ -472,8 +472,7 @@ Module Mdl_OMO_Tenis
                 Dim iIdCompeElvitra As Integer
 
                 ContadorEventos = XmlEvents.Count
-                ' The loop starts at 1, so the first tournament node is not updated.
-                For j = 1 To XmlEvents.Count - 1
+                For j = 0 To XmlEvents.Count - 1
                     Try
                         sTorneoInicio = Trim$(XmlEvents.Item(j).SelectSingleNode("@start_time").Value)
                         ' The first 10 characters drop any time part, and removing the dashes

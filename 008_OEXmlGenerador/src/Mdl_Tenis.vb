@@ -1042,8 +1042,8 @@ Module Mdl_Tenis
         resVis = Trim(CStr(Res2))
         clfTexto = CStr(0)
         Select Case UCase(strPartido.TipoResul)
-            ' The result-type code is written to both Abandono and Servicio; for any other result
-            ' type both are written as 0.
+            ' The result-type code is written to Abandono (Servicio gets the player serving); for
+            ' any other result type Abandono is written as 0.
             Case "RETIRED" : Servicio = Trim(CStr(GanadorServicio.Retired_1))
             Case "WALKOVER" : Servicio = Trim(CStr(GanadorServicio.Walkover_2))
             Case "DEFAULTED" : Servicio = Trim(CStr(GanadorServicio.Defaulted_3))

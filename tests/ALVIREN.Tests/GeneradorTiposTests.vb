@@ -134,18 +134,20 @@ Public Class GeneradorTiposTests
 
     <Fact>
     Public Sub TCM_TC1yCCO_ListasDeCompeticiones()
-        EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (1,4,'Fútbol'),(1,9,'Español')")
+        ' A round-robin competition lists its phases, named in Conceptos (type 22).
+        EjecutarSql(cn, "UPDATE Competiciones SET idTipoCompe = 2 WHERE idCompe = 100")
+        EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (1,4,'Fútbol'),(1,9,'Español'),(1,22,'Fase regular')")
         EjecutarSql(cn, "INSERT INTO CompeticionesUID (idCompeUnico, nbCompe, idDeporte) VALUES (77,'Liga',1)")
         EjecutarSql(cn, "INSERT INTO CompeticionesUID_Detalle (idCompeUnico, idCompe, Temporada, nbCompe) VALUES (77,90,2025,'Liga 2025')")
         Generar("TCM", "COM=9999")
-        Assert.Contains("Liga", Publicado("TCM_09999"))
+        Assert.Contains("NFASE=""Fase regular""", Publicado("TCM_09999"))
         Assert.Contains("Liga 2025", Publicado("TCMF_09999"))
         Assert.Contains("Liga 2025", Publicado("TCMT_09999"))
         EjecutarSql(cn, "INSERT INTO ClientesMaster (idClienteMaster, nbClienteMaster) VALUES (3,'Diario')")
         EjecutarSql(cn, "INSERT INTO Clientes (idCliente, idClienteMaster) VALUES (30,3)")
         EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (30,'CNC',100)")
         Generar("TC1", "COM=9999&CLI=3")
-        Assert.Contains("Liga", Publicado("TC1_09999_00003"))
+        Assert.Contains("NFASE=""Fase regular""", Publicado("TC1_09999_00003"))
         EjecutarSql(cn, "INSERT INTO Listas_Items (idLista, idItem) VALUES (4, 100)")
         Generar("CCO", "COM=9999&LISTA=4&DES=1")
         Assert.Contains("Liga", Publicado("CCO_09999"))
@@ -169,7 +171,7 @@ Public Class GeneradorTiposTests
         Dim s As String = IO.File.ReadAllText(RutaLocal("c:\Drasara\Flash\00100\TX1_00100.txt"))
         Assert.Contains("[CLASIFICACION]", s)
         Assert.Contains("Alfa - Beta", s)
-        Assert.Contains("TX1_00100", Publicado("TX1_00100").Length.ToString & "TX1_00100")
+        Assert.Contains("Alfa - Beta", Publicado("TX1_00100"))
     End Sub
 
     <Fact>
@@ -179,8 +181,12 @@ Public Class GeneradorTiposTests
         EjecutarSql(cn, "INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal) VALUES (600,30,1,5)")
         EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado, idEstadio) VALUES (600,1,0,1,1,'Gran Premio Uno','20261201','1400',7,1),(600,2,0,2,1,'Gran Premio Dos','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1400',0,1)")
         EjecutarSql(cn, "INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, Puesto, idJugador, idEquipo, Puntos) VALUES (600,1,1,1,30,1,250),(600,99,1,1,30,1,250)")
+        EjecutarSql(cn, "INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (600,1)")
+        EjecutarSql(cn, "INSERT INTO Entrenadores (idEntrenador, nbEntrenador, idTipoEntrenador) VALUES (5,'Jefe Cinco',1)")
+        EjecutarSql(cn, "UPDATE Equipos SET idEntrenador = 5 WHERE idEquipo = 1")
         Generar("PRF", "COM=600&JOR=2")
         Assert.Contains("Piloto", Publicado("PRF_00600"))
+        Assert.Contains("ENT=""Jefe Cinco""", Publicado("PRF_00600"))
         EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, NJornadas) VALUES (700, 7700, 'Vuelta', 2026, 9, 7, 21)")
         EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado) VALUES (700,1,0,1,0,'Etapa Uno','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1200',0)")
         Generar("PRF", "COM=700")

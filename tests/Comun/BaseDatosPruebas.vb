@@ -145,7 +145,7 @@ Public Module ProgramasPruebas
             psi.UseShellExecute = False
             psi.WorkingDirectory = sDir
             Using p As Process = Process.Start(psi)
-                Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = '" & sFuncion & "-" & UCase(sMaquina) & "'")) = 1, 60)
+                Assert.True(Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = '" & sFuncion & "-" & UCase(sMaquina) & "'")) = 1, 60), sPrograma & " no ha escrito su latido")
                 Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-" & sFuncion & "-%'")))
                 EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-" & sFuncion & "-" & sMaquina & "', 'x')")
                 Assert.True(p.WaitForExit(60000), sPrograma & " no ha parado")

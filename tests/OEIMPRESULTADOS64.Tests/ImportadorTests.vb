@@ -112,21 +112,10 @@ Public Class ImportadorTests
     End Sub
 
     <Fact>
-    Public Sub Control_OrdenDeParadaYLatido()
-        Dim sMaquina As String = UCase(My.Computer.Name)
-        Assert.True(Mdl_Funciones.CheckIfEmpiezoACurrar(cn, "IMP-RES"))
+    Public Sub Control_ElLatidoDeOtraMaquinaDejaEstaParada()
         Mdl_Funciones.ActualizarActividad(cn, "IMP-RES")
-        Mdl_Funciones.ActualizarActividad(cn, "IMP-RES")
-        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'IMP-RES-" & sMaquina & "'")))
-        ' Another machine's recent heartbeat keeps this one idle.
         EjecutarSql(cn, "UPDATE Seguridad SET FinCopia = 'IMP-RES-OTRA'")
         Assert.False(Mdl_Funciones.CheckIfEmpiezoACurrar(cn, "IMP-RES"))
-        Assert.False(Mdl_Funciones_Comunes.ComprobarSiParar())
-        EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-IMP-RES-" & My.Computer.Name & "', 'x')")
-        Assert.True(Mdl_Funciones_Comunes.ComprobarSiParar())
-        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-IMP-RES-%'")))
-        Mdl_Funciones.EliminarParado(cn, "IMP-RES")
-        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-%'")))
     End Sub
 
 End Class

@@ -58,8 +58,12 @@ Public Class SdapiStatsTests
     Public Sub SDAPI_ResultadosActualizanMarcadorYEstado()
         Dim dGmt As Date = Date.UtcNow
         Dim dPartido As Date = dGmt.AddHours(-3)
-        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalSDAPI, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (100, 1, 'm1', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
-        Dim sPagina As String = "<matches>" & Partido("m1", dPartido, "Played", "<scores><total home=""2"" away=""1""/></scores><periods><period home=""1"" away=""0""/><period home=""1"" away=""1""/></periods>") & "</matches>"
+        ' m1 ended after extra time and penalties; m2 is in its second half, and the competition
+        ' takes live results.
+        EjecutarSql(cn, "UPDATE Competiciones SET opcCarrusel = -1 WHERE idCompe = 100")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalSDAPI, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (100, 1, 'm1', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0),(100, 2, 'm2', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
+        Dim sPagina As String = "<matches>" & Partido("m1", dPartido, "Played", "<scores><total home=""2"" away=""1""/><et home=""1"" away=""0""/><pen home=""4"" away=""3""/></scores><periods><period home=""1"" away=""0""/><period home=""1"" away=""1""/></periods>") &
+            Partido("m2", dPartido, "Playing"" period=""SecondHalf", "<scores><total home=""3"" away=""0""/></scores>") & "</matches>"
         For iMinuto As Integer = 0 To 2
             Dim dHasta As Date = dGmt.AddMinutes(iMinuto)
             PonerFeedUrl(sUrlPartidos & "&stg=stg1&_pgNm=1&_ordSrt=asc&mt.mDt=[" & dGmt.Date.AddDays(-3).ToString("yyyy-MM-dd") & "T00:00:00Z TO " & dHasta.ToString("yyyy-MM-ddTHH:mm") & ":00Z]", sPagina)
@@ -70,22 +74,12 @@ Public Class SdapiStatsTests
         Assert.Equal(7, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(dr("ResLoc")))
         Assert.Equal(1, CInt(dr("ResVis")))
-    End Sub
-
-    <Fact>
-    Public Sub SDAPI_EstadoEnDirectoYResultadoPorDeporte()
-        Dim doc As New Xml.XmlDocument
-        doc.LoadXml("<matchDetails period=""SecondHalf""><scores><total home=""3"" away=""2""/><et home=""1"" away=""0""/><pen home=""4"" away=""3""/></scores><periods><period home=""1"" away=""1""/><period home=""2"" away=""1""/></periods></matchDetails>")
-        Mdl_SDAPI_Funciones.ResetStrParSDAPI()
-        Assert.Equal(3, Mdl_SDAPI_Funciones.SDAPI_GetEstadoSegunDeporte(1, doc.DocumentElement))
-        Mdl_SDAPI_Funciones.SDAPI_CogerResultadoSegunDeporte(1, doc.DocumentElement)
-        Assert.Equal("3", strParSDAPI.fs_A)
-        Assert.Equal("2", strParSDAPI.p2s_A)
-        Assert.Equal("", strParSDAPI.p3s_A)
-        Assert.Equal("1", strParSDAPI.eps_A)
-        Assert.Equal("3", strParSDAPI.away_penalty_score)
-        doc.DocumentElement.SetAttribute("period", "PenaltyShootout")
-        Assert.Equal(6, Mdl_SDAPI_Funciones.SDAPI_GetEstadoSegunDeporte(1, doc.DocumentElement))
+        Assert.Equal(1, CInt(dr("ResV2")))
+        Assert.Equal(1, CInt(dr("ResL5")))
+        Assert.Equal(3, CInt(dr("PenVis")))
+        dr = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 2")
+        Assert.Equal(3, CInt(dr("idEstado")))
+        Assert.Equal(3, CInt(dr("ResLoc")))
     End Sub
 
     <Fact>

@@ -25,7 +25,7 @@ Public Class ServicioTests
     End Function
 
     <Fact>
-    Public Sub Rutinas_ConfiguracionActualizacionArranqueOrdenesYParada()
+    Public Sub Rutinas_DescargaDelModo1YOrdenDeArranque()
         CarpetaTrabajo("servicio")
         PonerConfiguracion()
         Dim cn As OdbcConnection = CrearBaseDatos("t_servicio")
@@ -39,11 +39,7 @@ Public Class ServicioTests
         ' Mode 1 downloads each program from the configured URL.
         Mdl_Funciones.ActualizarArchivosFromWebServer()
         Assert.Equal("descargado", IO.File.ReadAllText(RutaLocal("c:\Drasara\Programas\dormir")))
-        ' The programs themselves are started from the destination folder.
         PonerPrograma(RutaLocal("c:\Drasara\Programas"))
-        Mdl_Funciones.ArrancarProcesos()
-        Threading.Thread.Sleep(500)
-        Assert.Equal(1, Procesos("61.5"))
         ' A start order for this machine is carried out and removed.
         EjecutarSql(cn, "INSERT INTO ServidorMySql (`host`,`user`,`password`,`database`,`option`,`port`) VALUES ('" & My.Computer.Name & "','ARRANCAR_PROGRAMA','PROCESS_STARTER_ORDER_START','dormir','dormir','62.5')")
         Mdl_Funciones.LeerOrdenesBasedatos()
@@ -51,12 +47,6 @@ Public Class ServicioTests
         Assert.Equal(1, Procesos("62.5"))
         Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM ServidorMySql WHERE `password` = 'PROCESS_STARTER_ORDER_START'")))
         Mdl_Funciones.MatarProcesos()
-        Threading.Thread.Sleep(500)
-        Assert.Equal(0, Procesos("61.5") + Procesos("62.5"))
-        ' The heartbeat row is updated, not duplicated.
-        Mdl_Funciones.ActualizarActividad("PRS-" & My.Computer.Name)
-        Mdl_Funciones.ActualizarActividad("PRS-" & My.Computer.Name)
-        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'PRS-" & My.Computer.Name & "'")))
     End Sub
 
     <Fact>

@@ -22,17 +22,19 @@ Public Class TransmisorTests
         Next
         Using cn As New OdbcConnection("DSN=rallalin_allsports;")
             cn.Open()
-            For Each sSql As String In {"DELETE FROM Clientes WHERE idCliente BETWEEN 601 AND 607", "DELETE FROM Servicios WHERE idCliente BETWEEN 601 AND 607",
-                                        "DELETE FROM Envios_Envios WHERE idCliente BETWEEN 601 AND 607", "DELETE FROM Envios_Resultados", "DELETE FROM Envios_Ficheros",
-                                        "DELETE FROM Noticias WHERE idSeccion = 101", "DELETE FROM Seguridad WHERE FinCopia LIKE '%TRS-" & sMaquina & "'",
+            For Each sSql As String In {"DELETE FROM Clientes WHERE idCliente BETWEEN 601 AND 608", "DELETE FROM Servicios WHERE idCliente BETWEEN 601 AND 608",
+                                        "DELETE FROM Envios_Envios WHERE idCliente BETWEEN 601 AND 608", "DELETE FROM Envios_Resultados", "DELETE FROM Envios_Ficheros",
+                                        "DELETE FROM Noticias WHERE idSeccion IN (101, 50000)", "DELETE FROM Seguridad WHERE FinCopia LIKE '%TRS-" & sMaquina & "'",
                                         "DELETE FROM Televisiones WHERE idTV = 5"}
                 EjecutarSql(cn, sSql)
             Next
             EjecutarSql(cn, "INSERT INTO Clientes (idCliente, nbCliente, idTipoEnvio, Envio_Ftp_Host, Envio_Ftp_Puerto, Envio_Ftp_Usuario, Envio_Ftp_Password, Envio_Ftp_Directorio, Envio_Ftp_ftps) VALUES " &
-                        "(601,'ClienteFtp',1,'127.0.0.1','2121','ftplog','ftplog','trs',0),(602,'ClienteSftp',4,'127.0.0.1','2222','sftpuser','sftpuser','',0),(604,'ClienteSftpClave',4,'127.0.0.1','2222','sftpuser','','',1)")
+                        "(601,'ClienteFtp',1,'127.0.0.1','2121','ftplog','ftplog','trs',0),(608,'ClienteCaido',1,'127.0.0.1','1','ftplog','ftplog','trs',0),(602,'ClienteSftp',4,'127.0.0.1','2222','sftpuser','sftpuser','',0),(604,'ClienteSftpClave',4,'127.0.0.1','2222','sftpuser','','',1)")
             EjecutarSql(cn, "INSERT INTO Clientes (idCliente, nbCliente, idTipoEnvio, Envio_Http_Url, Envio_Http_Usuario, Envio_Http_Password) VALUES " &
                         "(603,'ClienteHttp',2,'http://127.0.0.1:8099/cliente603','u','p'),(605,'ClienteHttp5',5,'http://127.0.0.1:8099/cliente605','u','p'),(606,'ClienteHttp6',6,'http://127.0.0.1:8099/cliente606','u','p'),(607,'ClienteHttp7',7,'http://127.0.0.1:8099/cliente607','u','p')")
-            EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (601,'CNC',8100),(602,'CNC',8100),(603,'CNC',8100),(604,'CNC',8100),(605,'CNC',8100),(606,'CNC',8100),(607,'CNC',8100),(601,'TTV',9999)")
+            EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (601,'CNC',8100),(602,'CNC',8100),(603,'CNC',8100),(604,'CNC',8100),(605,'CNC',8100),(606,'CNC',8100),(607,'CNC',8100),(608,'CNC',8100),(601,'TTV',9999)")
+            ' 608's server is down: its failure notices, several lines each, reach Noticias.
+            EjecutarSql(cn, "UPDATE Clientes SET emailError = 1, emailErrorAdd = 'cliente@localhost' WHERE idCliente = 608")
             Using cmd As New OdbcCommand("INSERT INTO Noticias (idSeccion, idAccion, Noticia) VALUES (101, 604, ?)", cn)
                 cmd.Parameters.AddWithValue("@Noticia", IO.File.ReadAllText(IO.Path.Combine(RaizProyecto, "run", "sftp", "id_rsa")))
                 cmd.ExecuteNonQuery()
@@ -58,6 +60,7 @@ Public Class TransmisorTests
                     ' Results are flushed from the per-minute files once the minute has passed.
                     Assert.True(Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(DISTINCT idCliente) FROM Envios_Envios WHERE idCliente BETWEEN 601 AND 607 AND Resultado = 0")) = 7, 150), "Envios_Envios")
                     Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Envios_Resultados WHERE idCliente = 1000 AND Finalizado = 100")))
+                    Assert.True(Esperar(Function() CInt(Escalar(cn, "SELECT COUNT(*) FROM Noticias WHERE idSeccion = 50000 AND Noticia LIKE '%ClienteCaido%'")) > 0, 150), "Noticias")
                     EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-TRS-" & sMaquina & "', 'x')")
                     ' Once idle, the database is looked at every 40 ticks of 3 s: one round of about 2 minutes
                     ' sees the order, the next one ends the process.
@@ -69,6 +72,9 @@ Public Class TransmisorTests
             End Using
             Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-TRS-" & sMaquina & "'")))
             Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'TRS-" & UCase(sMaquina) & "'")))
+            ' Each notice once, with its line breaks.
+            Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) - COUNT(DISTINCT Noticia) FROM Noticias WHERE idSeccion = 50000")))
+            Assert.True(CInt(Escalar(cn, "SELECT COUNT(*) FROM Noticias WHERE idSeccion = 50000 AND Noticia LIKE '%ClienteCaido%' AND Noticia LIKE CONCAT('%', CHAR(10), '%')")) > 0)
         End Using
     End Sub
 

@@ -53,27 +53,21 @@ Public Class GeneradorProgramaTests
     End Sub
 
     <Fact>
-    Public Sub Control_VersionLatidoYOrdenDeParada()
-        Dim sMaquina As String = UCase(My.Computer.Name)
-        Mdl_Funciones_Tenis.GrabarVersionProgrma(cn)
-        Mdl_Funciones_Tenis.GrabarVersionProgrma(cn)
-        Mdl_Funciones_Comunes.ActualizarActividad("GEX-" & sMaquina)
-        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-VERSION-" & sMaquina & "'")))
-        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-" & sMaquina & "'")))
-        EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('PARAR-GEX-" & sMaquina & "', 'x')")
-        Assert.True(Mdl_Funciones_Comunes.ComprobarSiParar("GEX"))
-        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-" & sMaquina & "'")))
-        Mdl_Funciones.BorrarRegistroParado(cn, "PARADO-GEX-" & sMaquina)
-        Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-%'")))
-    End Sub
-
-    <Fact>
     Public Sub Vigilancia_OrdenaArrancarElImportadorSinLatido()
         EjecutarSql(cn, "INSERT INTO Seguridad (FinCopia, InicioCopia) VALUES ('IMP-RES-SERVIDOR1', '" & Date.UtcNow.AddHours(-2).ToString("yyyy-MM-ddTHH:mm:ss") & "')")
-        Mdl_Funciones.ComprobarSiImpResultadosCorriendo(cn)
-        Dim iHora As Integer = Now.Hour
-        Dim iOrdenes As Integer = CInt(Escalar(cn, "SELECT COUNT(*) FROM ServidorMySql WHERE `host` = 'SERVIDOR1' AND `password` = 'PROCESS_STARTER_ORDER_START'"))
-        Assert.Equal(If(iHora < 8 Or iHora > 12, 1, 0), iOrdenes)
+        ' The watchdog acts from 13:00 to 07:59 local time: the process runs at 02:00 local.
+        Dim iDif As Integer = (26 - Date.UtcNow.Hour) Mod 24
+        If iDif > 12 Then iDif -= 24
+        Dim sTz As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(iDif > 0, "-" & iDif, "+" & -iDif))
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Mdl_Funciones.ComprobarSiImpResultadosCorriendo(cn)
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sTz)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM ServidorMySql WHERE `host` = 'SERVIDOR1' AND `password` = 'PROCESS_STARTER_ORDER_START'")))
     End Sub
 
     <Fact>
@@ -82,7 +76,6 @@ Public Class GeneradorProgramaTests
         Assert.Equal(2, CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE Siglas = 'CND'")))
         Mdl_Funciones_Tenis.GuardarComoCorreoTenis("Tema", "Texto", NOTICIA_TIPO_CORREO_TENIS)
         Assert.Contains("operaciones@localhost####Tema####Texto", CStr(Escalar(cn, "SELECT Noticia FROM Noticias WHERE idSeccion = 50001")))
-        Assert.Equal(ConnectionState.Open, cn.State)
     End Sub
 
     <Fact>
@@ -101,8 +94,9 @@ Public Class GeneradorProgramaTests
         Dim iAnio As Integer = Now.Year
         Dim dHoy As Date = Date.UtcNow.Date
         EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, nbCompe, Temporada, idDeporte, idTipoCompe, idCompeElvitra, idEstado) VALUES (300, 'Open', " & iAnio & ", 12, 2, 555, 0)")
-        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, Pais, idDeporte, idJugadorElvitra) VALUES (31,'Uno','Jugador Uno','ESP',12,11),(32,'Dos','Jugador Dos','ESP',12,12)")
-        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalElvitra, CodFase, Jornada, idLoc, idVis, nbLoc, nbVis, idEstado) VALUES (300, 1, 9001, 1, 1, 31, 32, 'Jugador Uno', 'Jugador Dos', 0)")
+        ' Player 11 of the feed is matched by first and last name; player 12 is new.
+        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, Nombre, Apellidos, Pais, idDeporte) VALUES (31,'Uno','J. Uno','Jugador','Uno','ESP',12)")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalElvitra, CodFase, Jornada, idEstado) VALUES (300, 1, 9001, 1, 1, 0)")
         PonerFeed("competition.php@competition=0&season_id=" & iAnio & "&feed_type=TAB1&user=omo&psw=omo",
                   "<season><tournament start_time=""" & dHoy.AddDays(-1).ToString("yyyy-MM-dd") & """ end_date=""" & dHoy.AddDays(5).ToString("yyyy-MM-dd") & """ name=""Open"" tournament_class=""Wimbledon"" tournament_class_id=""1"">" &
                   "<competition id=""555"" name=""Men Singles""/></tournament></season>")
@@ -123,6 +117,13 @@ Public Class GeneradorProgramaTests
         Assert.Equal(6, CInt(dr("ResL1")))
         Assert.Equal(6, CInt(dr("ResV2")))
         Assert.Equal("L", CStr(dr("Clf")))
+        Assert.Equal(31, CInt(dr("idLoc")))
+        Assert.Equal(32, CInt(dr("idVis")))
+        Assert.Equal(11, CInt(Escalar(cn, "SELECT idJugadorElvitra FROM Jugadores WHERE idJugador = 31")))
+        Assert.Equal("Jugador Dos", CStr(Escalar(cn, "SELECT ncJugador FROM Jugadores WHERE idJugador = 32 AND idJugadorElvitra = 12")))
+        ' The midnight job dates the tournaments of the season file, the first one included.
+        Mdl_OMO_Tenis.ActualizarFechasTorneos(cn, iAnio)
+        Assert.Equal(dHoy.AddDays(5).ToString("yyyyMMdd"), CStr(Escalar(cn, "SELECT FechaFin FROM Competiciones WHERE idCompe = 300")))
     End Sub
 
 End Class

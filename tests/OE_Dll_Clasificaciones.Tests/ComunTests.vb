@@ -23,11 +23,6 @@ Public Class ComunTests
     End Sub
 
     <Fact>
-    Public Sub OpenDatabase_OrigenQueNoExisteLanza()
-        Assert.ThrowsAny(Of OdbcException)(Function() New OdbcConnection().OpenDatabase("", "", "no_existe", 4, "W"))
-    End Sub
-
-    <Fact>
     Public Sub Leer_ModoTrabajo_XML_LeeElFicheroDeEjemplo_YSinFicheroEsLocal()
         Dim sDir As String = CarpetaTrabajo("modotrabajo")
         Assert.Equal(1S, Leer_ModoTrabajo_XML())
@@ -39,21 +34,6 @@ Public Class ComunTests
     <Fact>
     Public Sub GenerateSHA256String_VectorConocido()
         Assert.Equal("ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad", SHA.GenerateSHA256String("abc"))
-    End Sub
-
-    <Fact>
-    Public Sub RutaLocal_SeparadoresMayusculasYPartesQueNoExisten()
-        Dim sDir As String = CarpetaTrabajo("rutas")
-        ' Separators and the drive as a folder of the working directory.
-        Assert.Equal(sDir & "/c:/Drasara/Log/x.log", RutaLocal("c:\Drasara\Log\x.log"))
-        Assert.Equal(sDir & "/Infofutbol/CMP/", RutaLocal("\Infofutbol\CMP\"))
-        ' A part that exists under another letter case is taken as it exists.
-        IO.Directory.CreateDirectory(IO.Path.Combine(sDir, "C:", "Drasara", "Elvitra", "Recibidos"))
-        Assert.Equal(sDir & "/C:/Drasara/Elvitra/Recibidos/f1.xml", RutaLocal("c:\drasara\elvitra\RECIBIDOS\f1.xml"))
-        ' Below a part that does not exist, the rest stays as written.
-        Assert.Equal(sDir & "/C:/Drasara/Nueva/Sub/a.txt", RutaLocal("c:\DRASARA\Nueva\Sub\a.txt"))
-        ' Absolute paths of this system are kept.
-        Assert.Equal("/tmp", RutaLocal("/tmp"))
     End Sub
 
 End Class

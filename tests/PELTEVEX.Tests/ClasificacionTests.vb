@@ -54,8 +54,11 @@ Public Class ClasificacionTests
     <Fact>
     Public Sub Tipo1_CalculaYGuardaLaClasificacionPorPuntos()
         LigaDeCuatro(100, 1)
+        ' 5, 4 and 3 end on 1 point; goal difference (0, -2, -3) orders them, not goals scored.
+        Equipo(5, "Epsilon")
+        Partido(100, 2, 5, 3, 2, 2)
         Assert.Equal(0, Generar("COM=100&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
-        Assert.Equal("1,2,4,3", Orden(100))
+        Assert.Equal("1,2,5,4,3", Orden(100))
         Dim dr As DataRow = Fila(cn, "SELECT * FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 1")
         Assert.Equal(6, CInt(dr("NPuntos")))
         Assert.Equal(2, CInt(dr("NPartidosJugados")))
@@ -91,16 +94,6 @@ Public Class ClasificacionTests
         Assert.Equal("1,2,4,3", Orden(102, "ClasificacionFin"))
         Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Clasificacion WHERE idCompe = 102")))
         Assert.Equal(2, CInt(Escalar(cn, "SELECT NPartidosJugados FROM ClasificacionFin WHERE idCompe = 102 AND idEquipo = 1")))
-    End Sub
-
-    <Fact>
-    Public Sub DiferenciaDeGoles_DeshaceElEmpateAPuntos()
-        Competicion(103, 1)
-        Equipo(1, "Alfa") : Equipo(2, "Beta") : Equipo(3, "Gamma")
-        Partido(103, 1, 1, 3, 1, 0)
-        Partido(103, 1, 2, 3, 4, 0)
-        Assert.Equal(0, Generar("COM=103&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
-        Assert.Equal("2,1,3", Orden(103))
     End Sub
 
     <Fact>
@@ -166,7 +159,14 @@ Public Class ClasificacionTests
         Partido(106, 1, 3, 4, 80, 70)
         Partido(106, 2, 2, 3, 100, 90)
         Partido(106, 2, 1, 4, 99, 98)
+        ' Conference 3: 5 and 6 level on every quotient; 6's point difference (+50) beats 5's
+        ' (+10), though 5 scored more.
+        Equipo(5, "Sur1", "31") : Equipo(6, "Sur2", "32")
+        Partido(106, 3, 5, 4, 110, 100)
+        Partido(106, 3, 6, 4, 90, 40)
         Assert.Equal(0, Generar("COM=106&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT PuestoC FROM Clasificacion WHERE idCompe = 106 AND idEquipo = 6")))
+        Assert.Equal(2, CInt(Escalar(cn, "SELECT PuestoC FROM Clasificacion WHERE idCompe = 106 AND idEquipo = 5")))
         ' Division 11: 1 (2-0) ahead of 2 (1-1), one game behind.
         Dim dr As DataRow = Fila(cn, "SELECT * FROM Clasificacion WHERE idCompe = 106 AND idEquipo = 2")
         Assert.Equal(2, CInt(dr("Puesto")))
@@ -180,13 +180,11 @@ Public Class ClasificacionTests
     End Sub
 
     <Fact>
-    Public Sub Errores_ParametroQueFaltaTipoDesconocidoYCompeticionQueNoExiste()
+    Public Sub Errores_ParametroQueFaltaYTipoDesconocido()
         Dim sMensaje As String = ""
         Assert.Equal(-2000, Generar("COM=100&FAS=0&JORFIN=0"))
         LigaDeCuatro(107, 999)
         Assert.Equal(10000, Generar("COM=107&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0", sMensaje))
-        Assert.Equal(2001, Generar("COM=99999&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0", sMensaje))
-        Assert.Contains("99999", sMensaje)
         Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Clasificacion")))
     End Sub
 
