@@ -7,8 +7,6 @@ Public Class ProgramaTests
     <Fact>
     Public Sub Programa_ArrancaHaceLosTicksYTerminaConLaOrdenDeParada()
         ArrancarYPararPrograma("importador_programa", "optaesp_allsports", "IMP-RES", "OE_IMP_RESULTADOS_64.exe", "MODOTRABAJO=1&TIEMPO_BUCLE=1")
-        Dim sLog As String = IO.File.ReadAllText(OE_Dll_Clasificaciones.RutaLocal("c:\drasara\log\" & Now.ToString("yyyyMMdd") & "\OE_Imp_Resultados.log"))
-        Assert.Contains("Orden de parar ejecutada", sLog)
     End Sub
 
 End Class

@@ -25,7 +25,7 @@ Public Class TransmisorTests
             For Each sSql As String In {"DELETE FROM Clientes WHERE idCliente BETWEEN 601 AND 608", "DELETE FROM Servicios WHERE idCliente BETWEEN 601 AND 608",
                                         "DELETE FROM Envios_Envios WHERE idCliente BETWEEN 601 AND 608", "DELETE FROM Envios_Resultados", "DELETE FROM Envios_Ficheros",
                                         "DELETE FROM Noticias WHERE idSeccion IN (101, 50000)", "DELETE FROM Seguridad WHERE FinCopia LIKE '%TRS-" & sMaquina & "'",
-                                        "DELETE FROM Televisiones WHERE idTV = 5"}
+                                        "DELETE FROM Televisiones WHERE idTV = 5", "DELETE FROM ServidorMySql WHERE `password` = 'OE_TRANSMISOR_PARAM'"}
                 EjecutarSql(cn, sSql)
             Next
             EjecutarSql(cn, "INSERT INTO Clientes (idCliente, nbCliente, idTipoEnvio, Envio_Ftp_Host, Envio_Ftp_Puerto, Envio_Ftp_Usuario, Envio_Ftp_Password, Envio_Ftp_Directorio, Envio_Ftp_ftps) VALUES " &
@@ -33,8 +33,9 @@ Public Class TransmisorTests
             EjecutarSql(cn, "INSERT INTO Clientes (idCliente, nbCliente, idTipoEnvio, Envio_Http_Url, Envio_Http_Usuario, Envio_Http_Password) VALUES " &
                         "(603,'ClienteHttp',2,'http://127.0.0.1:8099/cliente603','u','p'),(605,'ClienteHttp5',5,'http://127.0.0.1:8099/cliente605','u','p'),(606,'ClienteHttp6',6,'http://127.0.0.1:8099/cliente606','u','p'),(607,'ClienteHttp7',7,'http://127.0.0.1:8099/cliente607','u','p')")
             EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (601,'CNC',8100),(602,'CNC',8100),(603,'CNC',8100),(604,'CNC',8100),(605,'CNC',8100),(606,'CNC',8100),(607,'CNC',8100),(608,'CNC',8100),(601,'TTV',9999)")
-            ' 608's server is down: its failure notices, several lines each, reach Noticias.
+            ' 608's server is down: after one retry, its notices (several lines each) reach Noticias.
             EjecutarSql(cn, "UPDATE Clientes SET emailError = 1, emailErrorAdd = 'cliente@localhost' WHERE idCliente = 608")
+            EjecutarSql(cn, "INSERT INTO ServidorMySql (`host`,`user`,`password`,`option`) VALUES ('GENERIC','MAX_REINTENTOS','OE_TRANSMISOR_PARAM','1')")
             Using cmd As New OdbcCommand("INSERT INTO Noticias (idSeccion, idAccion, Noticia) VALUES (101, 604, ?)", cn)
                 cmd.Parameters.AddWithValue("@Noticia", IO.File.ReadAllText(IO.Path.Combine(RaizProyecto, "run", "sftp", "id_rsa")))
                 cmd.ExecuteNonQuery()
@@ -68,6 +69,7 @@ Public Class TransmisorTests
                 Finally
                     ' xvfb-run's child is the program itself.
                     If Not p.HasExited Then Process.Start("pkill", "-f OE_Transmisor_64.exe").WaitForExit()
+                    EjecutarSql(cn, "DELETE FROM ServidorMySql WHERE `password` = 'OE_TRANSMISOR_PARAM'")
                 End Try
             End Using
             Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia LIKE 'PARADO-TRS-" & sMaquina & "'")))

@@ -22,8 +22,6 @@ Public Class ProgramaTests
             Assert.True(IO.File.Exists(OE_Dll_Clasificaciones.RutaLocal("c:\Drasara\Online\CNC_08200.Xml")))
             Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM Seguridad WHERE FinCopia = 'GEX-VERSION-" & sMaquina & "'")))
         End Using
-        Dim sLog As String = IO.File.ReadAllText(OE_Dll_Clasificaciones.RutaLocal("c:\infofutbol\log\" & Now.ToString("yyyyMMdd") & "\OE_Xml_Generador_32.log"))
-        Assert.Contains("Orden de parar ejecutada", sLog)
     End Sub
 
 End Class

@@ -159,8 +159,7 @@ Public Class ClasificacionTests
         Partido(106, 1, 3, 4, 80, 70)
         Partido(106, 2, 2, 3, 100, 90)
         Partido(106, 2, 1, 4, 99, 98)
-        ' Conference 3: 5 and 6 level on every quotient; 6's point difference (+50) beats 5's
-        ' (+10), though 5 scored more.
+        ' Conference 3: 5 and 6 level but for the point difference (6 +50, 5 +10; 5 scored more).
         Equipo(5, "Sur1", "31") : Equipo(6, "Sur2", "32")
         Partido(106, 3, 5, 4, 110, 100)
         Partido(106, 3, 6, 4, 90, 40)
