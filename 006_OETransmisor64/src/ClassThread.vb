@@ -1128,7 +1128,7 @@ Public Class ClassThread
 
     End Sub
 
-    Private Function EscaparSQL(ByVal sValor As String) As String
+    Friend Shared Function EscaparSQL(ByVal sValor As String) As String
         ' Backslashes are doubled first and then single quotes are doubled, for a MySQL string
         ' literal: a\b'c becomes a\\b''c. The caller must still wrap the value in single quotes.
         Return Replace(Replace(sValor, "\", "\\"), "'", "''")

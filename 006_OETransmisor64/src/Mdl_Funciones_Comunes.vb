@@ -344,9 +344,9 @@ Module Mdl_Funciones_Comunes
         sConsulta = sConsulta + (", '" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("Z") + "'")
 
         sConsulta = sConsulta & ", 1"
-        ' Single quotes are doubled, and backslashes and line breaks written as escapes, so the
-        ' text stays inside the SQL string literal on one line of the file.
-        sConsulta = sConsulta & ", '" & Replace(Replace(Replace(Replace(sTextoCorreo, "\", "\\"), vbCr, "\r"), vbLf, "\n"), "'", "''") & "'"
+        ' Backslashes and single quotes are escaped (EscaparSQL), and line breaks written as \r and
+        ' \n, so the text stays inside the SQL string literal on one line of the file.
+        sConsulta = sConsulta & ", '" & Replace(Replace(ClassThread.EscaparSQL(sTextoCorreo), vbCr, "\r"), vbLf, "\n") & "'"
         sConsulta = sConsulta & ")"
 
         ' The statement is only written to a file here and never run against the connection.
