@@ -180,6 +180,7 @@ Module Mdl_Xml_Ranking_DCF
         Next
 
         sql = sql & ", C001 as PJ"
+        sql = sql & ", MJ"
         sql = sql & " FROM Estadisticas_OD_Jugadores_Acumuladas EST"
         sql = sql & " LEFT OUTER JOIN Equipos   EQU ON EQU.idEquipo = EST.idEquipo"
         sql = sql & " LEFT OUTER JOIN Jugadores JUG ON JUG.idJugador = EST.idJugador"
@@ -311,9 +312,6 @@ SALIR:
                             Select Case chkFlow
                                 Case "0"
                                     ' Minutes per event: MJ 900 with a total of 3 gives 300.00.
-                                    ' Rows for sports 1 and 101 must carry an MJ column. The OD
-                                    ' query does not select one, and DCF_Preparar_Jugadores never
-                                    ' calls it for those sports.
                                     iMedEqu = Math.Round((aRow.Item("MJ") / iTotEquip), 2)
                                 Case "1"
                                     ' Flow "1" uses hours per event: 900 / 60 = 15, and 15 / 3

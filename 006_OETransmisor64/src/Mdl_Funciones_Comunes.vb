@@ -451,7 +451,9 @@ Module Mdl_Funciones_Comunes
         nbFichero = DiscoBase + "\Drasara\log\" & sFechaHoy & "\MAIL_CLI_" + FechaHoy + ".txt"
 
         Try
-            System.IO.File.AppendAllText(RutaLocal(nbFichero), sCorreo & vbCrLf)
+            SyncLock GetType(ClassThread)
+                System.IO.File.AppendAllText(RutaLocal(nbFichero), sCorreo & vbCrLf)
+            End SyncLock
         Catch ex As Exception
             WriteLog("GuardarCorreoEnFichero. No se puede salvar el correo en el fichero" & nbFichero & Err.ToString & ", Correo = " & sCorreo, 0)
             Exit Sub

@@ -571,7 +571,7 @@ Module Mdl_Tenis
                                 nIdJugador = GetNidJugadorNuevoMySql(odbcMysqlTmp, strCompe.idDep)
                                 AnadirJugadorMySql(odbcMysqlTmp, nIdJugador, idJugadorCasado + I)
                             Else
-                                szResto = "Jugador IdElvitra = " & Trim(CStr(strJugador(idJugadorCasado).NidElvitra)) + ", Nombre: " & Trim(strJugador(idJugadorCasado).NbCElvitra) & "." & vbCrLf
+                                szResto = "Jugador IdElvitra = " & Trim(CStr(strJugador(idJugadorCasado + I).NidElvitra)) + ", Nombre: " & Trim(strJugador(idJugadorCasado + I).NbCElvitra) & "." & vbCrLf
                                 szMensaje = szResto
                                 szMensaje = szMensaje + "¡¡¡¡IMPORTANTE!!!!   Casa el correspondiente jugador(a) de Geca con el id de Elvitra y revisa que el partido este bien en el calendario."
 

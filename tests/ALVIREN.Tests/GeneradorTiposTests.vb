@@ -160,8 +160,14 @@ Public Class GeneradorTiposTests
         EjecutarSql(cn, "INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml) VALUES (8, 1, 'C002', 'GOL')")
         EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe, idTabla) VALUES (30,'DCF',100,8)")
         EjecutarSql(cn, "INSERT INTO Estadisticas_OD_Equipos_Acumuladas (idCompe, idEquipo, C001, C002) VALUES (100,1,2,5),(100,2,2,3)")
+        EjecutarSql(cn, "INSERT INTO ClasificacionesXml (idTabla, nbTabla, siglasProducto, NumeroItems, idProtagonista, idTipoOrden, idDeporte) VALUES (9, 'Goleadores', 'DCF', 10, 2, 1, 1)")
+        EjecutarSql(cn, "INSERT INTO ClasificacionesXmlDetalle (idTabla, idDetalle, Columna, SeccionXml) VALUES (9, 1, 'C002', 'GOL')")
+        EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe, idTabla) VALUES (30,'DCF',100,9)")
+        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, idEquipo) VALUES (10,'Jugador Diez',1)")
+        EjecutarSql(cn, "INSERT INTO Estadisticas_OD_Jugadores_Acumuladas (idCompe, idEquipo, idJugador, idTipoJugador, MJ, C001, C002) VALUES (100,1,10,1,70,3,40)")
         Generar("RKG", "COM=100&TABLA=0")
-        Assert.Contains("Alfa", Publicado("DCF_00100"))
+        Assert.Contains("Alfa", Publicado("DCF_00100_01"))
+        Assert.Contains("ME=""1.75""", Publicado("DCF_00100_02"))
     End Sub
 
     <Fact>
