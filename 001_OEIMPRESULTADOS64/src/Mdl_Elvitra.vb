@@ -61,6 +61,7 @@ Module Mdl_Elvitra
                         Try
                             iVer = ImportarResultadosCalendarioFutbol(TipoAct, Fichero, DiasAntes)
                         Catch ex As Exception
+                            iVer = -1
                             WriteLog("Error Cargando calendario, archivo: " & Fichero & ", err:" & ex.ToString)
                         End Try
                         ' Delivery files are only built when the import returns 0.
@@ -121,6 +122,7 @@ Module Mdl_Elvitra
                     ActualizarDatosPartidoEnMySql(odbcMySqlTmp, Mdl_Globales.bConexionMySql)
                 Else
                     mensaje = "Elvitra game_id = " & Trim(strF1.game_id) & ", Round_Type: " & Trim(strF1.round_type) & ", Matchday: " & Trim(CStr(strF1.matchday)) & ", Round_Number: " & Trim(CStr(strF1.round_number)) & vbCrLf
+                    WriteLog("ActualizarDatosPartidoEnCalendario: No se encuentra el partido en el calendario: " & strF1.Competicion & " " & mensaje)
                 End If
             Else
                 If CheckIfPartidoCasadoMySql(odbcMySqlTmp, bConexionMySql) <= 0 Then 'El partido no está vinculado
@@ -135,6 +137,7 @@ Module Mdl_Elvitra
             End If
 
         Catch ex As Exception
+            WriteLog("ActualizarDatosPartidoEnCalendario: " & ex.ToString)
         End Try
     End Sub
 
@@ -145,7 +148,7 @@ Module Mdl_Elvitra
     ''' <param name="bConexionMySqlTmp"></param>
     Public Sub ActualizarDatosPartidoEnMySql(odbcMySqlTmp As OdbcConnection, ByRef bConexionMySqlTmp As Boolean)
         Dim sqlUpd As String
-        Dim cmdUPD As OdbcCommand
+        Dim cmdUPD As OdbcCommand = Nothing
         Dim szUsrModif As String
         Dim szUsrAltaResult As String
         Dim szUsrModifResult As String
@@ -223,6 +226,8 @@ Module Mdl_Elvitra
             cmdUPD.ExecuteNonQuery()
         Catch ex As Exception
             WriteLog("ActualizarDatosPartidoEnMySql: " & ex.ToString)
+        Finally
+            If cmdUPD IsNot Nothing Then cmdUPD.Dispose()
         End Try
 
     End Sub
