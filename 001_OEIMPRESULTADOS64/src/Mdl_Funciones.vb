@@ -55,7 +55,7 @@ Module Mdl_Funciones
                 sSql = sSql & ")"
 
                 Try
-                    Dim odbcCommand As New Odbc.OdbcCommand(sSql, odbcMySQL)
+                    Dim odbcCommand As New Odbc.OdbcCommand(sSql, odbcMySqlTmp)
                     Dim iResultTmp As Integer
                     iResultTmp = odbcCommand.ExecuteNonQuery
                     odbcCommand = Nothing
@@ -301,7 +301,7 @@ SalirDeCorrero_Leer_Configuracion:
 
         ' "sFunc%" matches active rows written by ActualizarActividad. It does not match the
         ' "INAC-" and "PARADO-" rows, because those start with a prefix.
-        sSqlSeg = "SELECT * FROM Seguridad WHERE InicioCopia > ? AND FinCopia LIKE ?"
+        sSqlSeg = "SELECT * FROM Seguridad WHERE InicioCopia > ? AND FinCopia LIKE ? ORDER BY InicioCopia DESC"
 
         objTblSeg = New DataTable
         Try
