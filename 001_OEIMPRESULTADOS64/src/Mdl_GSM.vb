@@ -433,9 +433,9 @@ Module Mdl_GSM
             If HayCalendario Then
 
                 ' Each changed competition is appended with a trailing comma, for example
-                ' "12,45,". An id is skipped when its text already appears in the list. The
+                ' "12,45,". An id is skipped when it already appears in the list as a whole entry. The
                 ' callers split on commas and drop the empty last element with IsNumeric.
-                If InStr(SDAPI_CompeticionesCambiadas, Trim(strCompeSDAPI.idCompe)) = 0 Then SDAPI_CompeticionesCambiadas = SDAPI_CompeticionesCambiadas & Trim(strCompeSDAPI.idCompe) & ","
+                If InStr("," & SDAPI_CompeticionesCambiadas, "," & Trim(strCompeSDAPI.idCompe) & ",") = 0 Then SDAPI_CompeticionesCambiadas = SDAPI_CompeticionesCambiadas & Trim(strCompeSDAPI.idCompe) & ","
 
                 ' Round numbering depends on the phase. Any CodFase above 0 goes to the
                 ' league/knockout routine, type 4 with CodFase 0 goes to the NBA routine, and
@@ -466,14 +466,14 @@ Module Mdl_GSM
         Dim RowX As Integer
         Dim myDataAdapter As OdbcDataAdapter
 
-        StrSql = "SELECT idEquipo, nbEquipo, Pais, Grupo, idEquipoSDAPI, idEstadio " & _
+        StrSql = "SELECT idEquipo, nbEquipo, Pais, Grupo, idEquipoSDAPI, idEquipoGsm, idEstadio " & _
                  "FROM Equipos " & _
                  "WHERE idDeporte = " & Trim(strCompeSDAPI.idDeporte)
         ' The team filter is built from strParSDAPI, so GSM_GetCodigosGsEquipos must run after the
         ' match's team ids are read and before idLoc and idVis are tested.
         StrSql = StrSql & " AND " & _
-                 " idEquipoGsm= " & Trim(strParSDAPI.home_team_id) & _
-                 "  OR idEquipoGsm = " & Trim(strParSDAPI.away_team_id)
+                 " (idEquipoGsm= " & Trim(strParSDAPI.home_team_id) & _
+                 "  OR idEquipoGsm = " & Trim(strParSDAPI.away_team_id) & ")"
 
         DtEquipo = New DataTable
         Try
@@ -488,14 +488,14 @@ Module Mdl_GSM
         myDataAdapter = Nothing
 
         Try
-            ' Rows are split by a single test. A row whose idEquipoSDAPI equals the home id fills
+            ' Rows are split by a single test. A row whose idEquipoGsm equals the home id fills
             ' the local side, and every other row fills the visitor side, so with several non-home
             ' rows the last one wins.
             For RowX = 0 To (DtEquipo.Rows.Count - 1)
 
-                ' A DBNull in idEquipoSDAPI makes this comparison throw. The catch then skips the
+                ' A DBNull in idEquipoGsm makes this comparison throw. The catch then skips the
                 ' remaining rows for this match.
-                If DtEquipo.Rows(RowX).Item("idEquipoSDAPI") = strParSDAPI.home_team_id Then
+                If DtEquipo.Rows(RowX).Item("idEquipoGsm") = strParSDAPI.home_team_id Then
                     strParSDAPI.idLoc = DtEquipo.Rows(RowX).Item("idEquipo")
                     strParSDAPI.nbLoc = DtEquipo.Rows(RowX).Item("nbEquipo")
                     strParSDAPI.paisL = DtEquipo.Rows(RowX).Item("Pais")
@@ -833,7 +833,8 @@ Module Mdl_GSM
             strCompeSDAPI.seasonSDAPI = Trim(XmlEvents.Item(0).SelectSingleNode("@name").Value)
             XmlEvents = Nothing
         Catch ex As Exception
-            ' A missing competition or season ends this file without writing to the log.
+            ' A missing competition or season is logged and ends this file.
+            Call WriteLog("Error, Gsm_ActualizarResultados,  Fichero: " & szFile & ", Err: " & ex.ToString)
             Exit Sub
         End Try
 
