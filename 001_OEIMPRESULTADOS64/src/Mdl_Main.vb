@@ -146,6 +146,7 @@ Module Mdl_Main
         ' Disabled while the tick runs so a slow tick cannot overlap the next one; it is enabled
         ' again at the end of the handler.
         tmrTime.Enabled = False
+        Try
 
         bEstadoConexion = ComprobarSiCambioDeLog()
 
@@ -353,6 +354,9 @@ Module Mdl_Main
 
             End If
         End If
+        Catch ex As Exception
+            WriteLog("ElapsedTimer, ERR: " + ex.ToString())
+        End Try
 
 
         ' Runs on every tick, including when the connection could not be opened.
