@@ -300,7 +300,7 @@ Module Mdl_OMO
 
         Catch ex As Exception
             err = ex
-            WriteLog(" BajarArchivoTipoCompeticion: URL: " & strUrlFeedElvitra & ". Error, " & err.ToString)
+            WriteLog(" BajarArchivoTipoCompeticion: URL: " & Replace(Replace(strUrlFeedElvitra, Mdl_Globales.strOMO.OMO_Password, "****"), Mdl_Globales.strOMO.OMO_User, "****") & ". Error, " & err.ToString)
             ' A failed download exits before the save, so any file from an earlier run stays as it
             ' was.
             Exit Sub
