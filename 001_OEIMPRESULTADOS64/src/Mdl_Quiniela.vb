@@ -138,7 +138,9 @@ Module Mdl_Quiniela
 
             Catch ex As Exception
                 WriteLog("ACTUALIZA_QUI_Actualiza_Estado: SQL sentence " & sSql & ". ERR: " & ex.ToString)
+                sMensaje = "ACTUALIZA_QUI_Actualiza_Estado, sql = " & sSql & ". Error = " & ex.ToString
                 bConexionMySqlTmp = False
+                ACTUALIZA_QUI_Actualiza_Estado = -99
                 Exit Function
             End Try
             Adap = Nothing
@@ -155,6 +157,11 @@ Module Mdl_Quiniela
 
                     ' Buscar el signo del partido
                     ACTUALIZA_QUI_Sacar_Signo_Partido(odbcMysqlTmp, CInt(DtCal.Rows(iCon)("idCompe")), CInt(DtCal.Rows(iCon)("idCal")), CShort(DtCal.Rows(iCon)("Orden")), bConexionMySqlTmp)
+                    If Not bConexionMySqlTmp Then
+                        sMensaje = "ACTUALIZA_QUI_Actualiza_Estado, ERROR AL LEER EL PARTIDO idCal = " & Trim(DtCal.Rows(iCon)("idCal"))
+                        ACTUALIZA_QUI_Actualiza_Estado = -99
+                        Exit Function
+                    End If
 
                     sSql = "UPDATE Quiniela_Calendario "
                     sSql = sSql & "SET ResLoc =" & Trim((Signos_Quiniela.iResLoc))
@@ -172,6 +179,10 @@ Module Mdl_Quiniela
                         odbcComando = Nothing
                     Catch ex As Exception
                         WriteLog("ACTUALIZA_QUI_Actualiza_Estado: SQL sentence " & sSql & ". ERR: " & ex.ToString)
+                        sMensaje = "ACTUALIZA_QUI_Actualiza_Estado, sql = " & sSql & ". Error = " & ex.ToString
+                        bConexionMySqlTmp = False
+                        ACTUALIZA_QUI_Actualiza_Estado = -99
+                        Exit Function
                     End Try
 
                     iResultado = Signos_Quiniela.idEstado
