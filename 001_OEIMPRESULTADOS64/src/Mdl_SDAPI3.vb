@@ -289,7 +289,7 @@ Module Mdl_SDAPI3
                         CasarCalendario_SDAPI_Gs = True
                         bRes = True
                         ' bAnadidos and the return value are set before the INSERT runs and are
-                        ' not reset if it fails. An INSERT error is only logged and mailed.
+                        ' reset if it fails. An INSERT error is logged and mailed.
                         bAnadidos = True
                         lstParametros = New List(Of String)
                         'Crear el partido y marcar como codFase el correspondiente a la ronda.
@@ -498,6 +498,8 @@ Module Mdl_SDAPI3
                         Try
                             odbcCommand.ExecuteNonQuery()
                         Catch ex As Exception
+                            bAnadidos = False
+                            bRes = False
                             Call WriteLog("CasarCalendario_SDAPI_Gs: SQL sentence " & sSQL & ". ERR: " & ex.ToString)
                             Call Enviarcorreo(odbcMySQL, "", "Importador de Resultados : Error insertando un partido en el calendario", _
                                         "CasarCalendario_SDAPI_Gs, " & _
@@ -553,8 +555,8 @@ Module Mdl_SDAPI3
         Dim bCalEstadoCambiado As Boolean = False
         Dim sqltmp As String = ""
         Dim lstParametros As New List(Of String)
-        ' Only providers 100 and 101 set the audit strings. For any other value, including 103
-        ' used by CasarCalendario_SDAPI_Gs, they keep their initial value.
+        ' Only providers 100, 101 and 103 set the audit strings. For any other value they keep
+        ' their initial value.
         Select Case CInt(Proveedor)
             Case 101
                 sUsrModif = usrModif & "SDAPI-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
@@ -566,6 +568,11 @@ Module Mdl_SDAPI3
                 sUsrAlta = usrAlta & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
                 sUsrModifResul = usrModifResult & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
                 sUsrAltaResul = usrAltaResult & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+            Case 103
+                sUsrModif = usrModif & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrAlta = usrAlta & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrModifResul = usrModifResult & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrAltaResul = usrAltaResult & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
 
         End Select
         ActualizarResultadoFechaSDAPI = False
@@ -648,7 +655,7 @@ Module Mdl_SDAPI3
                                     sOldFechaUTC = "El partido " + sPartidoJornada + " ha cambiado la jornada y/o fecha: " + _
                                     "Jornada anterior: " + Trim(CStr(jornada)) & _
                                     " jornada nueva = " + Trim(CStr(rondaCalculada)) & ", " + _
-                                    "fecha UTC antigua = " & sOldFechaUTC + " fecha UTC nueva = " + Trim(tbFecha.Rows(0)("FechaUTC"))
+                                    "fecha UTC antigua = " & sOldFechaUTC + " fecha UTC nueva = " + Trim(strParSDAPI.dateUTC)
                                     Call Enviarcorreo(odbcMySQL, "", "Importador de Resultados " + strCompeSDAPI.compeOE + ". Cambio de Jornada/Fecha, partido: " + sPartidoJornada, _
                                                       sOldFechaUTC, 50002)
                                 Catch ex As Exception
@@ -929,6 +936,11 @@ Module Mdl_SDAPI3
                 sUsrAlta = usrAlta & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
                 sUsrModifResul = usrModifResult & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
                 sUsrAltaResul = usrAltaResult & "STATS-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+            Case 103
+                sUsrModif = usrModif & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrAlta = usrAlta & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrModifResul = usrModifResult & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
+                sUsrAltaResul = usrAltaResult & "GSM-AUTO#" + GetFechaHoy_yyyy_mm_dd_hh_mm_ss("")
 
         End Select
         tbFecha = New DataTable
