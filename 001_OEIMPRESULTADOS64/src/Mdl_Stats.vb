@@ -228,7 +228,8 @@ Module Mdl_Stats
                 XmlFileEv.Save(RutaLocal(strFichero))
                 XmlEvents = XmlFileEv.SelectNodes("//event")
                 If XmlEvents.Count <> 0 Then
-                    Call CargarGrupoDePartidosSTATS(idDeporte, XmlFileEv, iTipoAct)
+                    bPasa = CargarGrupoDePartidosSTATS(idDeporte, XmlFileEv, iTipoAct)
+                    If bPasa Then bGenerar = True
                 End If
             Catch exc As Exception
 

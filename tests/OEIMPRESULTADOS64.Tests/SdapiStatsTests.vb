@@ -144,6 +144,13 @@ Public Class SdapiStatsTests
         Mdl_Stats.CargarCompeticionesStats(2, 3, 0)
         Assert.Equal(7, CInt(Escalar(cn, "SELECT idEstado FROM Calendario WHERE idCompe = 200")))
         Assert.Equal(4, CInt(Escalar(cn, "SELECT ResLoc FROM Calendario WHERE idCompe = 200")))
+        ' With no days before, the one download also asks for the competition's CAL and CSF.
+        EjecutarSql(cn, "DELETE FROM EnviosPendientes")
+        EjecutarSql(cn, "UPDATE Calendario SET idEstado = 0, ResLoc = 0 WHERE idCompe = 200")
+        PonerFeed("v1/stats/soccer/epl/box/index", EventoStats(dPartido, 5))
+        Mdl_Stats.CargarCompeticionesStats(2, 0, 0)
+        Assert.Equal(5, CInt(Escalar(cn, "SELECT ResLoc FROM Calendario WHERE idCompe = 200")))
+        Assert.Equal(2, CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE idCompe = 200 AND Siglas IN ('CAL','CSF')")))
     End Sub
 
 End Class
