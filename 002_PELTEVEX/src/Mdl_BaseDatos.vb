@@ -64,9 +64,10 @@ Module Mdl_BaseDatos
             RsClasi.Fill(DtTabla)
 
             ' BorrarClasificaciones only logs a failed delete, so rows can survive to this point.
-            ' They are logged and kept, and the new rows are added beside them.
+            ' They are logged and the function returns 1000, so no new rows are added beside them.
             If DtTabla.Tables(0).Rows.Count > 0 Then
                 Call WriteLog("ActualizarClasificacionEnBase,sql: " & SQL & ". La tabla no esta vacia, Tiene filas sin eliminar: " & Trim$(DtTabla.Tables(0).Rows.Count))
+                Throw New Exception("La tabla no esta vacia, Tiene filas sin eliminar: " & Trim$(DtTabla.Tables(0).Rows.Count))
             End If
 
             '// A partir de la Tabla ClasificacionTmp hacemos un DataRow con esta equipos que cumplen el criterio
@@ -144,10 +145,11 @@ Module Mdl_BaseDatos
 
             '//Actualizamos
             Try
-                ' An update failure is only logged, and the function still returns 0.
+                ' An update failure is logged and passed on, so the function returns 1000.
                 RsClasi.Update(DtTabla)
             Catch ex As Exception
                 Call WriteLog(ex.ToString)
+                Throw
             End Try
 
             '//Destruimos objetos
@@ -156,7 +158,7 @@ Module Mdl_BaseDatos
             DtTabla = Nothing
 
             ' 0 means success; 1000 with the exception text in sMensaje means a failure while
-            ' building the query, filling or copying rows.
+            ' building the query, filling, copying or saving rows.
             ActualizarClasificacionEnBase = 0
 
         Catch ex As Exception
