@@ -283,7 +283,7 @@ Partial Module Mdl_Calculos
                     ' The unfinished-match flag is only computed when iClfFin is 0. With iClfFin
                     ' 1, PST is left as it was.
                     If (Datos_Param.iClfFin = 0) Then
-                        strSQL = "SELECT  IFNULL(COUNT(*), 0) AS NPST FROM Calendario"
+                        strSQL = "SELECT  IFNULL(COUNT(*), 0) AS NPST FROM " + sNombreTabla
                         strSQL = strSQL + " WHERE idCompe = " + Trim(CStr(DatosGenerales.strCompe.idCompe))
                         strSQL = strSQL + " AND CodFase = " + Trim(CStr(DatosGenerales.strClf.iCodFase))
                         strSQL = strSQL + " AND Jornada >= " + Trim(CStr(DatosGenerales.strClf.iJorIni))
