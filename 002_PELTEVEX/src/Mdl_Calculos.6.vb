@@ -196,6 +196,7 @@ Partial Module Mdl_Calculos
                 oAdapEquipos.Dispose()
             Catch ex As Exception
                 WriteLog(ex.ToString)
+                If oAdapEquipos IsNot Nothing Then oAdapEquipos.Dispose()
                 ' This returns the 0 set at the start. Teams before this one keep what was already
                 ' added, and later teams are left untouched.
                 Exit Function
@@ -416,6 +417,7 @@ Partial Module Mdl_Calculos
             oAdapter.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
+            oAdapter.Dispose()
             ' Leaving here returns the Int16 default 0, the same result as "no later phase".
             Exit Function
         End Try
