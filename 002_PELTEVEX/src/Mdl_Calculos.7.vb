@@ -337,7 +337,7 @@ Partial Module Mdl_Calculos
                 SQL = SQL & " AND idVis =  " & Trim(idEquipo)
                 SQL = SQL & " UNION ALL "
                 SQL = SQL & "SELECT DISTINCT idVis as idEq, Grupo as Gr FROM Calendario"
-                SQL = SQL & " WHERE idCompe =" & Trim(strCompe.idCompe)
+                SQL = SQL & " WHERE idCompe =" & Trim(idCompe)
                 SQL = SQL & " AND idVis > 0"
                 SQL = SQL & " AND idVis <> " & Trim(idEquipo)
                 SQL = SQL & " AND CodFase = " & Trim(idFase)
