@@ -187,7 +187,7 @@ Partial Module Mdl_Calculos
             oDta = Nothing
 
             For i As Integer = 0 To rsAux.Rows.Count - 1
-                GetNJuegosGanadosPerdidos = GetNJuegosGanadosPerdidos + rsAux.Rows(i).Item("RES1") + rsAux.Rows(i).Item("RES2") + rsAux.Rows(i).Item("RES3") + rsAux.Rows(i).Item("RES4") + rsAux.Rows(i).Item("RES5")
+                GetNJuegosGanadosPerdidos = GetNJuegosGanadosPerdidos + SumarSets(rsAux.Rows(i))
             Next
 
             rsAux = Nothing
@@ -218,8 +218,8 @@ Partial Module Mdl_Calculos
             oDta = Nothing
 
             For i As Integer = 0 To rsAux.Rows.Count - 1
-                ' A null set result raises here, and the outer handler returns 0.
-                GetNJuegosGanadosPerdidos = GetNJuegosGanadosPerdidos + rsAux.Rows(i).Item("RES1") + rsAux.Rows(i).Item("RES2") + rsAux.Rows(i).Item("RES3") + rsAux.Rows(i).Item("RES4") + rsAux.Rows(i).Item("RES5")
+                ' A null set result counts as 0 games.
+                GetNJuegosGanadosPerdidos = GetNJuegosGanadosPerdidos + SumarSets(rsAux.Rows(i))
             Next
             rsAux = Nothing
 
@@ -227,6 +227,14 @@ Partial Module Mdl_Calculos
             WriteLog(ex.ToString)
             GetNJuegosGanadosPerdidos = 0
         End Try
+    End Function
+
+    Private Function SumarSets(wRow As DataRow) As Integer
+        Dim nTotal As Integer = 0
+        For Each sCol As String In {"RES1", "RES2", "RES3", "RES4", "RES5"}
+            If Not IsDBNull(wRow(sCol)) Then nTotal = nTotal + CInt(wRow(sCol))
+        Next
+        Return nTotal
     End Function
 
     ''' <summary>
@@ -326,13 +334,14 @@ Partial Module Mdl_Calculos
 
         GetRivalesDeUnaFaseUsandoClasificacion = ""
 
-        ' The aggregate without GROUP BY returns one row, so Grupo and the highest Jornada come
-        ' from that single row.
-        sSql = "SELECT DISTINCT Grupo, MAX(Jornada) as Jornada FROM Clasificacion "
+        ' One row per group ordered by its highest Jornada, so the first row holds the last group
+        ' and its highest Jornada. No rows when the team has none in the phase.
+        sSql = "SELECT Grupo, MAX(Jornada) as Jornada FROM Clasificacion "
 
         sSql = sSql & " WHERE idCompe =" & Trim(idCompe)
         sSql = sSql & " AND idEquipo =  " & Trim(idEquipo)
         sSql = sSql & " AND CodFase = " & Trim(idFase)
+        sSql = sSql & " GROUP BY Grupo ORDER BY MAX(Jornada) DESC"
 
         rsTmp = New DataTable
 
@@ -399,7 +408,7 @@ Partial Module Mdl_Calculos
 
         CheckIfHayIdaYVuelta = False
 
-        sSql = "SELECT COUNT(DISTINCT(idLoc)) as nLoc, COUNT(idCal) as nPar "
+        sSql = "SELECT COUNT(DISTINCT LEAST(idLoc, idVis), GREATEST(idLoc, idVis)) as nLoc, COUNT(idCal) as nPar "
         sSql = sSql & " FROM Calendario WHERE idCompe = " & Trim(idCompe)
         sSql = sSql & " AND CodFase =" & Trim(idFase)
 
@@ -416,8 +425,8 @@ Partial Module Mdl_Calculos
         oDta = Nothing
 
         If wTable.Rows.Count > 0 Then
-            ' Each home team appearing once means one leg per pairing, e.g. 6 matches and 6 hosts
-            ' give False, while 12 matches and 6 hosts give True. An empty phase gives 0 = 0 and
+            ' Each pairing appearing once means one leg per pairing, e.g. 6 matches and 6 pairings
+            ' give False, while 12 matches and 6 pairings give True. An empty phase gives 0 = 0 and
             ' so False.
             If wTable.Rows(0).Item("nLoc") = wTable.Rows(0).Item("nPar") Then
                 CheckIfHayIdaYVuelta = False
