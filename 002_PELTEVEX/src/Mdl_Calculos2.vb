@@ -165,8 +165,9 @@ Module Mdl_Calculos2
                     OdbcDatos.Dispose()
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    ' A failed read ends the function with 0, not -10000. Teams processed earlier
+                    ' A failed read ends the function with -10000. Teams processed earlier
                     ' keep their adjustment.
+                    FactorCorrectorVolleySegunMarcador = -10000
                     Exit Function
                 End Try
                 OdbcDatos = Nothing
@@ -636,6 +637,7 @@ Module Mdl_Calculos2
             PuntosProrrogas = varResul
 
         Catch ex As Exception
+            WriteLog(ex.ToString)
             PuntosProrrogas = 0
             Exit Function
         End Try
@@ -896,8 +898,8 @@ Module Mdl_Calculos2
                 OdbcDatos.Fill(objTable)
                 OdbcDatos.Dispose()
             Catch ex As Exception
-
-                ' A failed read returns 0 without writing to the log.
+                WriteLog(ex.ToString)
+                ' A failed read is logged and returns 0.
                 Exit Function
             End Try
             OdbcDatos = Nothing
