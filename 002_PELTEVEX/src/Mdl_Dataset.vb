@@ -188,6 +188,7 @@ Module Mdl_Dataset
 
                 FileClose(10)
             Catch ex As Exception
+                FileClose(10)
             End Try
         End If
     End Sub
