@@ -68,7 +68,7 @@ Partial Module Mdl_Tipos_Clf
             'Tratamiento de los empates a puntos
             intGolAverage = ClasificacionGolAverageSelecciones(szTabla, 0)
 
-            ClasificacionTipo12 = intGolAverage
+            If ClasificacionTipo12 <> 10000 Then ClasificacionTipo12 = intGolAverage
         End If
 
     End Function
@@ -133,7 +133,7 @@ Partial Module Mdl_Tipos_Clf
 
         'Tratamiento de los empates a puntos
         iGolAverage = ClasificacionGolAverageSelecciones(szTabla, 0)
-        ClasificacionTipo13 = iGolAverage
+        If ClasificacionTipo13 <> 10000 Then ClasificacionTipo13 = iGolAverage
     End Function
 
     Public Function ClasificacionTipo14(ByVal szTabla As String) As Integer
@@ -190,7 +190,7 @@ Partial Module Mdl_Tipos_Clf
 
         'Tratamiento de los empates a puntos
         iGolAverage = ClasificacionGolAverageSelecciones(szTabla, 0)
-        ClasificacionTipo14 = iGolAverage
+        If ClasificacionTipo14 <> 10000 Then ClasificacionTipo14 = iGolAverage
     End Function
 
     Function ClasificacionTipo15(ByVal szTabla As String) As Integer
@@ -248,7 +248,7 @@ Partial Module Mdl_Tipos_Clf
 
         'Tratamiento de los empates a puntos
         iGolAverage = ClasificacionGolAverageSelecciones(szTabla, 0)
-        ClasificacionTipo15 = iGolAverage
+        If ClasificacionTipo15 <> 10000 Then ClasificacionTipo15 = iGolAverage
     End Function
 
     Function ClasificacionTipo16(ByVal szTabla As String) As Integer
