@@ -51,10 +51,9 @@ Partial Module Mdl_Tipos_Clf
                 vlError = 10000
             End Try
         Next
-        ' The return code is what ClasificacionGolAverage reports, and it replaces any code set in
-        ' the group loop.
+        ' The return code is what ClasificacionGolAverage reports, unless the group loop set one.
         GAverage = ClasificacionGolAverage(szTabla, 0)
-        vlError = GAverage
+        If vlError = 0 Then vlError = GAverage
 
         Return vlError
     End Function
@@ -181,7 +180,7 @@ Partial Module Mdl_Tipos_Clf
         Next
         ' As in ClasificacionTipo20, the return code comes from ClasificacionGolAverage.
         GAverage = ClasificacionGolAverage(szTabla, 0)
-        vlError = GAverage
+        If vlError = 0 Then vlError = GAverage
 
         Return vlError
     End Function
@@ -230,7 +229,7 @@ Partial Module Mdl_Tipos_Clf
             End Try
         Next
         GAverage = ClasificacionGolAverage(szTabla, 0)
-        vlError = GAverage
+        If vlError = 0 Then vlError = GAverage
 
         Return vlError
     End Function
@@ -278,7 +277,8 @@ Partial Module Mdl_Tipos_Clf
                 vlError = 10000
             End Try
         Next
-        vlError = GAverage
+        GAverage = ClasificacionGolAverage(szTabla, 0)
+        If vlError = 0 Then vlError = GAverage
 
         Return vlError
     End Function
