@@ -2,8 +2,8 @@ Partial Module Mdl_Tipos_Clf
 
     ''' <summary>
     ''' Carries over points from the previous phase, if there is one. If rounds have been played, it
-    ''' ranks each group by Puntos, PG_PP, PG, GF_GC, GF and then idEquipo. The result of
-    ''' ClasificacionGolAverageSelecciones becomes the return value.
+    ''' ranks each group by Puntos, PG_PP, PG, GF_GC, GF and then idEquipo. Unless a group fails,
+    ''' the result of ClasificacionGolAverageSelecciones becomes the return value.
     ''' </summary>
     Public Function ClasificacionTipo34(szTabla As String) As Integer
         'Es la misma metodologia que el tipo 33
@@ -96,7 +96,7 @@ Partial Module Mdl_Tipos_Clf
             Next
             ' Runs only after every group has its Puesto.
             YaProcesados = ClasificacionGolAverageSelecciones(szTabla, 0)
-            ClasificacionTipo34 = YaProcesados
+            If ClasificacionTipo34 = 0 Then ClasificacionTipo34 = YaProcesados
 
 
         End If
@@ -106,7 +106,7 @@ Partial Module Mdl_Tipos_Clf
 
     ''' <summary>
     ''' Same flow as type 34 without the carry-over. PJ comes before goal difference, and
-    ''' ClasificacionGolAverage gives the result.
+    ''' ClasificacionGolAverage gives the result unless a group fails.
     ''' </summary>
     Public Function ClasificacionTipo35(szTabla As String) As Integer
         Dim row As Object
@@ -153,7 +153,7 @@ Partial Module Mdl_Tipos_Clf
                 End Try
             Next
             YaProcesados = ClasificacionGolAverage(szTabla, 0)
-            ClasificacionTipo35 = YaProcesados
+            If ClasificacionTipo35 = 0 Then ClasificacionTipo35 = YaProcesados
 
 
         End If
@@ -208,7 +208,7 @@ Partial Module Mdl_Tipos_Clf
                 End Try
             Next
             YaProcesados = ClasificacionGolAverage(szTabla, 0)
-            ClasificacionTipo36 = YaProcesados
+            If ClasificacionTipo36 = 0 Then ClasificacionTipo36 = YaProcesados
 
 
         End If
@@ -280,7 +280,7 @@ Partial Module Mdl_Tipos_Clf
                     ClasificacionTipo37 = 10000
                 End Try
             Next
-            ClasificacionTipo37 = Puesto
+            If ClasificacionTipo37 = 0 Then ClasificacionTipo37 = Puesto
 
 
         End If
