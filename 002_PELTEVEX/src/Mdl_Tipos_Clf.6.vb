@@ -162,8 +162,8 @@ Partial Module Mdl_Tipos_Clf
         'SEGUNDO ORDENACION: EN CASO DE QUE 2 EQUIPOS DEL MISMO GRUPO ESTÉN EMPATADOS ENTRE SÍ
         '------------------------------------------------------------
         i = ClasificacionGolAverage(szTabla, 0)
-        ' The gol-average result becomes the return value and replaces any 10000 set above.
-        ClasificacionTipo40 = i
+        ' The gol-average result becomes the return value, unless a group above set 10000.
+        If ClasificacionTipo40 = 0 Then ClasificacionTipo40 = i
 
     End Function
 #End Region
@@ -269,9 +269,9 @@ Partial Module Mdl_Tipos_Clf
         'SEGUNDO ORDENACION: EN CASO DE QUE 2 EQUIPOS DEL MISMO GRUPO ESTÉN EMPATADOS ENTRE SÍ
         '------------------------------------------------------------
         Dim noBorrar As Integer = ClasificacionGolAverageSelecciones(szTabla, 0)
-        ' The return value comes from ClasificacionGolAverageSelecciones and replaces any 10000
-        ' set by a failing group.
-        ClasificacionTipo41 = noBorrar
+        ' The return value comes from ClasificacionGolAverageSelecciones, unless a failing group
+        ' set 10000.
+        If ClasificacionTipo41 = 0 Then ClasificacionTipo41 = noBorrar
 
     End Function
 #End Region
@@ -395,7 +395,7 @@ Partial Module Mdl_Tipos_Clf
                 ClasificacionTipo42 = 10000
             End Try
         Next iFila
-        ClasificacionTipo42 = iPuesto
+        If ClasificacionTipo42 = 0 Then ClasificacionTipo42 = iPuesto
     End Function
 #End Region
 '-----------------------------------------
