@@ -305,9 +305,8 @@ Partial Module Mdl_Tipos_Clf
         ' GOL AVERAG.
         iClasifGolAvear = ClasificacionGolAverage(szTabla, 0)
 
-        ' This result is what the function returns, and it replaces any 10000 set by a failing
-        ' group above.
-        ClasificacionTipo7 = iClasifGolAvear
+        ' This result is what the function returns, unless a failing group above set 10000.
+        If ClasificacionTipo7 = 0 Then ClasificacionTipo7 = iClasifGolAvear
 
     End Function
 
@@ -383,8 +382,8 @@ Partial Module Mdl_Tipos_Clf
         ' GOL AVERAGE Y SE DETERMINAN LOS PUESTOS
         iClasifGolAvear = ClasificacionGolAverage(szTabla, 0)
 
-        ' Returned as is, replacing any 10000 set inside the group loop.
-        ClasificacionTipo8 = iClasifGolAvear
+        ' Returned as is, unless a group inside the loop set 10000.
+        If ClasificacionTipo8 = 0 Then ClasificacionTipo8 = iClasifGolAvear
 
 
     End Function
@@ -489,9 +488,9 @@ Partial Module Mdl_Tipos_Clf
         ' FIN DE PRIMERA FASE
         iClasifGolAvear = ClasificacionGolAverageSelecciones(szTabla, 0)
 
-        ' The Selecciones variant of goal average gives the return value and replaces any 10000
-        ' set inside the group loop.
-        Return iClasifGolAvear
+        ' The Selecciones variant of goal average gives the return value, unless a group inside
+        ' the loop set 10000.
+        If ClasificacionTipo9 = 0 Then ClasificacionTipo9 = iClasifGolAvear
 
 
     End Function
@@ -544,6 +543,8 @@ Partial Module Mdl_Tipos_Clf
             ' Runs after Puesto is assigned, so it starts from the positions given by the sort
             ' above.
             iClasifGolAvear = ClasificacionGolAverage(szTabla, 0)
+
+            ClasificacionTipo10 = iClasifGolAvear
 
         Catch ex As Exception
 
