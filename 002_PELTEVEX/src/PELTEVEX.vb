@@ -923,7 +923,7 @@ Public Class PELTEVEX
         ' The finished table is written to file before the database is updated.
         WriteToFileDataTable("ClasificacionCompleta", DsClasificacion, "ClasificacionTmp")
 
-        ' Only the XML export below can change the return value after this point.
+        ' A failed save or the XML export below can change the return value after this point.
         iResultado = ActualizarClasificacionEnBase(sMensaje)
 
 
@@ -931,6 +931,14 @@ Public Class PELTEVEX
         If strCompe.idCompeUnico = 6202 Then
             ' NBA - Carga Stats de la tabla 
             CargarClasificacionStats_NBA("basketball", "nba", strCompe.idCompe)
+        End If
+
+        If iResultado <> 0 Then
+
+            Generar_Clasificacion = iResultado
+
+            Exit Function
+
         End If
 
 
