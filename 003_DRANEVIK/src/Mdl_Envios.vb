@@ -45,19 +45,20 @@ Module Mdl_Envios
 
             Dim sFecha As String
             Dim sHora As String
-            sFecha = String.Format("{0:0000}", My.Computer.Clock.GmtTime.Year)
-            sFecha = sFecha + String.Format("{0:00}", My.Computer.Clock.GmtTime.Month)
-            sFecha = sFecha + String.Format("{0:00}", My.Computer.Clock.GmtTime.Day)
+            Dim dGmt As Date = My.Computer.Clock.GmtTime
+            sFecha = String.Format("{0:0000}", dGmt.Year)
+            sFecha = sFecha + String.Format("{0:00}", dGmt.Month)
+            sFecha = sFecha + String.Format("{0:00}", dGmt.Day)
 
-            sHora = String.Format("{0:00}", My.Computer.Clock.GmtTime.Hour)
-            sHora = sHora + String.Format("{0:00}", My.Computer.Clock.GmtTime.Minute)
-            sHora = sHora + String.Format("{0:00}", My.Computer.Clock.GmtTime.Second)
-            sHora = sHora + String.Format("{0:000}", My.Computer.Clock.GmtTime.Millisecond)
+            sHora = String.Format("{0:00}", dGmt.Hour)
+            sHora = sHora + String.Format("{0:00}", dGmt.Minute)
+            sHora = sHora + String.Format("{0:00}", dGmt.Second)
+            sHora = sHora + String.Format("{0:000}", dGmt.Millisecond)
 
             If Not IsNumeric(idMaquina) Then idMaquina = 0
             ' UTC stamp yyyyMMdd + HHmmssfff, followed by the machine id. A non-numeric id becomes
             ' "0".
-            Dim sIdFicheroEnviado As String = sFecha & sHora & String.Format("{0:000}", idMaquina)
+            Dim sIdFicheroEnviado As String = sFecha & sHora & String.Format("{0:000}", CDbl(idMaquina))
             ' Two files saved in the same millisecond would share the key: the next one is used.
             If sUltimoIdFicheroEnviado <> "" AndAlso CDec(sIdFicheroEnviado) <= CDec(sUltimoIdFicheroEnviado) Then sIdFicheroEnviado = (CDec(sUltimoIdFicheroEnviado) + 1).ToString()
             sUltimoIdFicheroEnviado = sIdFicheroEnviado
@@ -65,13 +66,14 @@ Module Mdl_Envios
 
             ' sFecha is reused here for the local time as yyyy-MM-ddTHH:mm:ss, the value stored in
             ' FechaEnvio.
-            sFecha = String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year)
-            sFecha = sFecha & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month)
-            sFecha = sFecha & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day)
+            Dim dLocal As Date = My.Computer.Clock.LocalTime
+            sFecha = String.Format("{0:0000}", dLocal.Year)
+            sFecha = sFecha & "-" & String.Format("{0:00}", dLocal.Month)
+            sFecha = sFecha & "-" & String.Format("{0:00}", dLocal.Day)
 
-            sFecha = sFecha & "T" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
-            sFecha = sFecha & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
-            sFecha = sFecha & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
+            sFecha = sFecha & "T" & String.Format("{0:00}", dLocal.Hour)
+            sFecha = sFecha & ":" & String.Format("{0:00}", dLocal.Minute)
+            sFecha = sFecha & ":" & String.Format("{0:00}", dLocal.Second)
 
             sSql = "INSERT INTO Envios_Ficheros (idFicheroEnviado, FicheroEnviado)"
             sSql = sSql & " VALUES ("
@@ -83,12 +85,12 @@ Module Mdl_Envios
             comm = New Odbc.OdbcCommand(sSql, odbcMysql)
             comm.Parameters.AddWithValue("?", If(sIdFicheroEnviado, ""))
             comm.Parameters.AddWithValue("?", If(sFichero, ""))
-            ' A failed insert is only logged. The function still returns 0 and the success
-            ' message.
+            ' A failed insert is logged and returns -5300.
             Try
                 iControl = comm.ExecuteNonQuery()
             Catch ex As Exception
                 Mdl_Generales.WriteLog("Salvarr Fichero a Enviar, sql= " & sSql & vbNewLine & ex.ToString)
+                Throw
             End Try
 
             Dim sSsEnSvR As String
@@ -175,6 +177,7 @@ Module Mdl_Envios
                 iControl = comm.ExecuteNonQuery()
             Catch ex As Exception
                 Mdl_Generales.WriteLog("Salvarr Fichero a Enviar, sql= " & sSql & vbNewLine & ex.ToString)
+                Throw
             End Try
             sMensaje = "FICHEROS GENERADOS Y GUARDADOS EN LA BASE DE DATOS PARA SU ENVIO"
         Catch ex As Exception
@@ -225,6 +228,7 @@ Module Mdl_Envios
         strDatosEnvio.idDep = 0
         strDatosEnvio.idLoc = 0
         strDatosEnvio.idTabla = 0
+        strDatosEnvio.idTemp = 0
         strDatosEnvio.idVis = 0
         strDatosEnvio.nbServicio = ""
         strDatosEnvio.SiglasServicio = ""
