@@ -209,8 +209,8 @@ Module Mdl_Generales
         sTmp = sTmp & ", PaisVis"
         sTmp = sTmp & ", Fecha"
         sTmp = sTmp & ", Hora"
-        sTmp = sTmp & ", EST.idEstadio as idEstadio"
-        sTmp = sTmp & ", EST.nbEstadio as nbEstadio"
+        sTmp = sTmp & ", IFNULL(EST.idEstadio,0) as idEstadio"
+        sTmp = sTmp & ", IFNULL(EST.nbEstadio,'') as nbEstadio"
         ' Capacidad comes back as '' and idsTelevisiones as ',,' when null, so those reads below
         ' never meet a DBNull.
         sTmp = sTmp & ", IFNULL(Capacidad,'') AS Capacidad"
@@ -1568,7 +1568,7 @@ Module Mdl_Generales
         Dim nbTmp As String
         Dim Lectura_Archivo As StreamWriter
 
-        GetArchivoAEnviar = True
+        GetArchivoAEnviar = False
         sTmp = "SELECT LENGTH(FicheroEnviado) As TamanoArchivo, FicheroEnviado FROM Envios_Ficheros WHERE idFicheroEnviado = ?"
         Data_TMP = New DataTable
         Try
@@ -1584,6 +1584,7 @@ Module Mdl_Generales
         End Try
         Adaptador = Nothing
 
+        If Data_TMP.Rows.Count = 0 Then Exit Function
         ' Column 1 is FicheroEnviado, because column 0 is the length.
         nbTmp = Data_TMP.Rows(0).Item(1)
         Data_TMP = Nothing
