@@ -27,6 +27,7 @@ Module Mdl_Xml_CMP
         ' this line and Close. Passing False overwrites an existing file. The storage folder must
         ' already exist: nothing here creates it, and the constructor throws otherwise.
         streamWriter = New StreamWriter(Datos_DLL.Unidad_Almacen + sDir + sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
 
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competicion>")                   ' Etiqueta raiz
@@ -73,6 +74,11 @@ Module Mdl_Xml_CMP
         streamWriter.WriteLine(vbTab + "</Equipaciones>")
 
         streamWriter.WriteLine("</Competicion>")               ' Fin etiqueta raiz
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
         streamWriter.Flush()
         streamWriter.Close()
 
@@ -191,9 +197,10 @@ Module Mdl_Xml_CMP
 
         ' This is 14 digits from the local clock: four for the year, then two each for month, day,
         ' hour, minute and second.
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
         sLinea = sLinea + " TS=""" +
-                 String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) + "" + String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) + "" + String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) +
-                 "" + String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) + "" + String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) + "" + String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) + """"
+                 String.Format("{0:0000}", dAhora.Year) + "" + String.Format("{0:00}", dAhora.Month) + "" + String.Format("{0:00}", dAhora.Day) +
+                 "" + String.Format("{0:00}", dAhora.Hour) + "" + String.Format("{0:00}", dAhora.Minute) + "" + String.Format("{0:00}", dAhora.Second) + """"
 
         sLinea = sLinea + " WIDSEASON=""" + Trim(Datos_Compe.idSeasonElvitra) + """"
 
@@ -989,8 +996,8 @@ Module Mdl_Xml_CMP
             sSQL = sSQL + ", IFNULL(Altura,'0') as Altura"
             sSQL = sSQL + ", IFNULL(Peso,'0') as Peso"
             sSQL = sSQL + ", '' as Dorsal"
-            sSQL = sSQL + ", idConcepto5"
-            sSQL = sSQL + ", idConcepto6"
+            sSQL = sSQL + ", IFNULL(idConcepto5,'') as idConcepto5"
+            sSQL = sSQL + ", IFNULL(idConcepto6,'') as idConcepto6"
             sSQL = sSQL + ", IFNULL(idJugadorElvitra,'-1') as idJugadorElvitra"
 
             sSQL = sSQL + " FROM Calendario CAL"
