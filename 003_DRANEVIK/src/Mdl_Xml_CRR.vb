@@ -10,7 +10,7 @@ Module Mdl_Xml_CRR
     ''' <summary>
     ''' Writes the round file, checks its nodes and publishes it. It returns 0 on success, -2010
     ''' when no round is found, -9999 when node checking fails, -2003 when a copy fails, the
-    ''' queueing error code, or -3000 for any other exception.
+    ''' queueing error code, the match section error code, or -3000 for any other exception.
     ''' </summary>
     Function CRR_Generar(ByRef sMensaje As String) As Short
 
@@ -89,6 +89,12 @@ Module Mdl_Xml_CRR
             streamWriter.WriteLine("" & vbTab & "<RES>")
             sMensaje = ""
             iRes = CRR_Seccion_Partidos(iNroFechas, Datos_JOR.idTipoFas, sMensaje)
+            If iRes <> 0 Then
+                streamWriter.Flush() : streamWriter.Close()
+                streamWriter = Nothing
+                CRR_Generar = iRes
+                Exit Function
+            End If
 
             streamWriter.WriteLine("" & vbTab & "</RES>")
 
@@ -178,8 +184,10 @@ Module Mdl_Xml_CRR
 
         Catch ex As Exception
 
-            streamWriter.Flush() : streamWriter.Close()
-            streamWriter = Nothing
+            If streamWriter IsNot Nothing Then
+                streamWriter.Flush() : streamWriter.Close()
+                streamWriter = Nothing
+            End If
             CRR_Generar = -3000
             sMensaje = "Error CRR_Generar: " & ex.ToString
         End Try
@@ -214,12 +222,13 @@ Module Mdl_Xml_CRR
         sLinea &= " TEQU=" & Chr(34) & Trim(Datos_Compe.idTipoEquipo) & Chr(34)
         sLinea &= " DIV=" & Chr(34) & Trim(Datos_Compe.Division) & Chr(34)
         ' TS is the local time as a 14-digit yyyyMMddHHmmss stamp.
-        sLinea &= " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year)
-        sLinea &= String.Format("{0:00}", My.Computer.Clock.LocalTime.Month)
-        sLinea &= String.Format("{0:00}", My.Computer.Clock.LocalTime.Day)
-        sLinea &= String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
-        sLinea &= String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
-        sLinea &= String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea &= " TS=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year)
+        sLinea &= String.Format("{0:00}", dtAhora.Month)
+        sLinea &= String.Format("{0:00}", dtAhora.Day)
+        sLinea &= String.Format("{0:00}", dtAhora.Hour)
+        sLinea &= String.Format("{0:00}", dtAhora.Minute)
+        sLinea &= String.Format("{0:00}", dtAhora.Second)
         sLinea &= Chr(34)
         sLinea &= " WIDSEASON=" & Chr(34) & Trim(Datos_Compe.idSeasonElvitra) & Chr(34)
         sLinea &= " WIDCOMP=" & Chr(34) & Trim(Datos_Compe.idCompeElvitra) & Chr(34)
@@ -316,10 +325,12 @@ Module Mdl_Xml_CRR
             Try
                 dadButSesion = New OdbcDataAdapter(sPartidos, odbcMysql) : dadButSesion.SelectCommand.Parameters.AddWithValue("Fecha", Trim(Datos_JOR.sFec)) : dadButSesion.Fill(dtTabla) : dadButSesion.Dispose()
             Catch ex As Exception
-                ' A failed query is only logged. The loop stops and the function still returns 0,
-                ' leaving the RES section with whatever was already written.
+                ' A failed query is logged. The loop stops and the function returns -3000 with the
+                ' error text in sMensaje.
                 oError = ex
                 WriteLog(oError.ToString)
+                sMensaje = "Error CRR_Seccion_Partidos: " & ex.ToString
+                CRR_Seccion_Partidos = -3000
                 Exit For
             End Try
             dadButSesion = Nothing
@@ -432,7 +443,7 @@ Module Mdl_Xml_CRR
                             sLinea &= " GDN=" & Chr(34) & "0" & Chr(34)
                             ' For a normal match, the CP code is only filled in when GsFicha is
                             ' positive.
-                            If .Item("GsFicha") > 0 Then
+                            If Not IsDBNull(.Item("GsFicha")) AndAlso .Item("GsFicha") > 0 Then
                                 sLinea &= " CP=" & Chr(34) & GetCodigoPartido(Datos_Compe.idCompe, Datos_Compe.idDeporte, dtTabla.Rows(i)) & Chr(34)
                             Else
                                 sLinea &= " CP=" & Chr(34) & Chr(34)
