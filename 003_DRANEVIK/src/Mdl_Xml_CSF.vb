@@ -178,8 +178,14 @@ Module Mdl_Xml_CSF
                         ' A write failure still closes the file, so the partial XML stays on disk.
                         ' Nothing is copied or queued because the method jumps to CSF_FIN with
                         ' -8888.
-                        streamWriter.Flush()
-                        streamWriter.Close()
+                        Try
+                            streamWriter.Flush()
+                        Catch
+                        End Try
+                        Try
+                            streamWriter.Close()
+                        Catch
+                        End Try
                         streamWriter = Nothing
 
                         sMensaje = "Error: CSF_Generar " & Ex.ToString
@@ -1049,8 +1055,10 @@ CSF_FIN:
             Case 11, 10, 111 'Liguilla / Tiro al Plato
 
                 ' i is still 0 here, so IDGP and NBGP come from the first event row.
-                sLinea = sLinea & "  IDGP=""" & Trim(dtbCalen.Rows(i).Item("idLoc")) & Chr(34)
-                sLinea = sLinea & "  NBGP=""" & ANSI_To_UTF8(dtbCalen.Rows(i).Item("nbLoc")) & Chr(34)
+                If dtbCalen.Rows.Count > 0 Then
+                    sLinea = sLinea & "  IDGP=""" & Trim(dtbCalen.Rows(i).Item("idLoc")) & Chr(34)
+                    sLinea = sLinea & "  NBGP=""" & ANSI_To_UTF8(dtbCalen.Rows(i).Item("nbLoc")) & Chr(34)
+                End If
 
             Case Else
 
