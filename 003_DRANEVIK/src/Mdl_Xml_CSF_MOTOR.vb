@@ -292,6 +292,11 @@ Module Mdl_Xml_CSF_MOTOR
         Dim bPun As Boolean
         Dim iPun As Integer
 
+        If ARRAY_PUNTOS_JORNADA(iJor, 0) IsNot Nothing Then
+            iPun = ARRAY_PUNTOS_JORNADA(iJor, 0)
+            bPun = True
+        End If
+
         Dim iTramos As Integer = 0
 
         Select Case Datos_Compe.idDeporte
