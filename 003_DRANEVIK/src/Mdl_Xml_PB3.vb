@@ -13,7 +13,7 @@ Module Mdl_Xml_PB3
     ''' <summary>
     ''' Builds one match XML file, checks it and publishes or queues it. Returns 0 on success, -2005
     ''' when the match is not in Calendario, -9999 when the node check fails, -2003 when the copy
-    ''' fails, -3000 on any other exception inside the main block, or the non-zero result of
+    ''' fails, -3000 on any other exception, or the non-zero result of
     ''' SalvarFicheroAEnviar. sMensaje carries the error text.
     ''' </summary>
     Public Function PB3_Generar(ByRef sMensaje As String) As Short
@@ -41,7 +41,8 @@ Module Mdl_Xml_PB3
             adoAux.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Function
+            sMensaje = ex.ToString
+            Return -3000
         End Try
 
         adoAux = Nothing
@@ -251,7 +252,7 @@ Module Mdl_Xml_PB3
                     adoAux.Dispose()
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Throw
                 End Try
 
                 adoAux = Nothing
@@ -297,10 +298,9 @@ Module Mdl_Xml_PB3
 
                 sSQL = sSQL & " WHERE EST.idCompe  = " & Datos_Param.iCom.ToString
                 sSQL = sSQL & "   AND EST.idCal    = " & Datos_Param.idCal.ToString
-                ' Players are looked up by the idEquipo of the team statistics row. A team with no
-                ' row in Estadisticas_OD_Equipos_Partidos makes Rows(0) throw here, and the call
-                ' ends with -3000.
-                sSQL = sSQL & "   AND EST.idEquipo = " & Trim(adoRound.Rows(0).Item("idEquipo"))
+                ' Players are looked up by the id of the team written in this pass, whether or not
+                ' it has a row in Estadisticas_OD_Equipos_Partidos.
+                sSQL = sSQL & "   AND EST.idEquipo = " & Trim(If(v = 1, adoPartidos.Rows(0).Item("idLoc"), adoPartidos.Rows(0).Item("idVis")))
 
 
                 ' Only rows with idJugador above 0 are written as players.
@@ -315,7 +315,7 @@ Module Mdl_Xml_PB3
                     adoAux.Dispose()
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Throw
                 End Try
 
                 adoAux = Nothing
@@ -370,11 +370,16 @@ Module Mdl_Xml_PB3
                     sLinea = "<RCTOS>"
                     streamWriter.WriteLine(vbTab & sLinea)
 
+                    Dim nUltima As Short = 0
                     For z As Short = 1 To 9
-                        ' Innings ResL1..ResL9 / ResV1..ResV9 are written in order, and the first
-                        ' inning where both sides have 0 ends the list. Any later innings are not
+                        If adoPartidos.Rows(0).Item("ResL" & Trim(z)) <> 0 Or adoPartidos.Rows(0).Item("ResV" & Trim(z)) <> 0 Then nUltima = z
+                    Next
+
+                    For z As Short = 1 To 9
+                        ' Innings ResL1..ResL9 / ResV1..ResV9 are written in order, up to the last
+                        ' inning where either side scored. Any later innings are not
                         ' written.
-                        If adoPartidos.Rows(0).Item("ResL" & Trim(z)) = 0 And adoPartidos.Rows(0).Item("ResV" & Trim(z)) = 0 Then Exit For
+                        If z > nUltima Then Exit For
                         sLinea = "<RC ID=""" & Trim(z) & """"
                         sLinea = sLinea & " MLC=""" & Trim(adoPartidos.Rows(0).Item("ResL" & Trim(z))) & """"
                         sLinea = sLinea & " MVC=""" & Trim(adoPartidos.Rows(0).Item("ResV" & Trim(z))) & """"
@@ -454,6 +459,10 @@ Module Mdl_Xml_PB3
             ' sMensaje.
             Err_No = -3000
             sMensaje = ex.ToString
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
         End Try
 
 
@@ -493,15 +502,14 @@ salida:
             adoAux.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
         End Try
 
         adoAux = Nothing
 
         i = 0
 
-        ' When the query returns no rows the table is not cleared, so it keeps whatever it held
-        ' from an earlier call.
+        ' When the query returns no rows the table is reset to empty.
         If adoEstadisticas.Rows.Count > 0 Then
             ' ReDim drops the old contents. Index 0 is never filled, and the first blank Columna
             ' marks the end of the list for the readers in PB3_Generar.
@@ -517,6 +525,8 @@ salida:
                 t_Columnas_Equipos(i).attrPB3 = adoEstadisticas.Rows(z).Item("attrPB3")
             Next z
 
+        Else
+            ReDim t_Columnas_Equipos(99)
         End If
 
         adoEstadisticas = Nothing
@@ -539,7 +549,7 @@ salida:
             adoAux.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
         End Try
 
         adoAux = Nothing
@@ -557,6 +567,8 @@ salida:
                 t_Columnas_Jugadores(i).attrPB3 = adoEstadisticas.Rows(z).Item("attrPB3")
             Next z
 
+        Else
+            ReDim t_Columnas_Jugadores(99)
         End If
 
         adoEstadisticas = Nothing
@@ -580,7 +592,7 @@ salida:
             adoAux.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
         End Try
 
         adoAux = Nothing
@@ -600,6 +612,8 @@ salida:
                 t_Columnas_Leyenda(i).Descripcion = adoEstadisticas.Rows(z).Item("nbDescri")
             Next z
 
+        Else
+            ReDim t_Columnas_Leyenda(99)
         End If
 
         adoEstadisticas = Nothing
