@@ -139,6 +139,7 @@ Module Mdl_Xml_PRF_CIC
 
             ' Any error while writing ends here with -3000 and the full exception text in
             ' sMensaje. In that case nothing is copied or queued.
+            If streamWriter IsNot Nothing Then streamWriter.Close() : streamWriter = Nothing
             PRF_CIC_Generar = -3000
             sMensaje = ex.ToString
 
@@ -311,17 +312,23 @@ Module Mdl_Xml_PRF_CIC
 
         Try
 
-            ' Any error in a rider ends the whole loop with no log, because the Catch is empty.
+            ' An error in a rider is logged and only that rider is skipped.
             ' Jugadores is still closed by PRF_CIC_Generar.
             For i = 0 To dtJugadores.Rows.Count - 1
 
-                ' The JUG element is opened here and closed by the line below. The Palmares call
-                ' must stay between the two so its output nests inside JUG.
-                Call PRF_CIC_Seccion_Jugadores_JUG(dtJugadores.Rows(i))
+                Try
 
-                Call PRF_CIC_Seccion_Jugadores_Palmares(dtJugadores.Rows(i).Item("idJugador"))
+                    ' The JUG element is opened here and closed by the line below. The Palmares call
+                    ' must stay between the two so its output nests inside JUG.
+                    Call PRF_CIC_Seccion_Jugadores_JUG(dtJugadores.Rows(i))
 
-                streamWriter.WriteLine(Chr(9) & Chr(9) & "</JUG>")
+                    Call PRF_CIC_Seccion_Jugadores_Palmares(dtJugadores.Rows(i).Item("idJugador"))
+
+                    streamWriter.WriteLine(Chr(9) & Chr(9) & "</JUG>")
+
+                Catch ex As Exception
+                    WriteLog(ex.ToString)
+                End Try
 
             Next i
 
@@ -334,7 +341,7 @@ Module Mdl_Xml_PRF_CIC
 
     ''' <summary>
     ''' Writes only the opening JUG tag; the caller writes the closing tag. Trim converts each value
-    ''' to String, so a NULL in any column throws. That exception ends the caller's rider loop.
+    ''' to String, so a NULL in any column throws. The caller logs it and skips that rider.
     ''' </summary>
     Private Sub PRF_CIC_Seccion_Jugadores_JUG(ByVal aRowJug As DataRow)
 
@@ -670,15 +677,15 @@ Module Mdl_Xml_PRF_CIC
                 If idCompeUnico = "" Then
                     idCompeUnico = Trim(dt1.Rows(ini).Item("idCompeUnico"))
                 Else
-                    ' A value is added only if its text is not already found anywhere in the list.
-                    If InStr(idCompeUnico, Trim(dt1.Rows(ini).Item("idCompeUnico"))) = 0 Then
+                    ' A value is added only if it is not already an entry of the list.
+                    If InStr("," & idCompeUnico & ",", "," & Trim(dt1.Rows(ini).Item("idCompeUnico")) & ",") = 0 Then
                         idCompeUnico = idCompeUnico & "," & Trim(dt1.Rows(ini).Item("idCompeUnico"))
                     End If
                 End If
             End If
 
             ' The team is taken from the last row in table order whose team has idTipoEquipo 1.
-            ' Every TEMP header of this rider reuses that same team and name.
+            ' The season loop below replaces it with the team of each season.
             If dt1.Rows(ini).Item("idTipoEquipo") = 1 Then
                 strNbEquipo = dt1.Rows(ini).Item("nbEquipoTem")
                 idEquipo = dt1.Rows(ini).Item("idEquipo")
@@ -694,7 +701,14 @@ Module Mdl_Xml_PRF_CIC
                 strSelect = "Temporada =" & Trim(iTemp)
                 StrSort = "nbEquipo DESC"
 
-                darrRows = dt1.Select(strSelect)
+                darrRows = dt1.Select(strSelect & " AND idTipoEquipo = 1")
+                If darrRows.Count > 0 Then
+                    strNbEquipo = darrRows(darrRows.Count - 1).Item("nbEquipoTem")
+                    idEquipo = darrRows(darrRows.Count - 1).Item("idEquipo")
+                Else
+                    strNbEquipo = ""
+                    idEquipo = 0
+                End If
 
                 etiquetaCab = "<TEMP ID=""" & Trim(iTemp) & """ NBEQUIPO=""" & ANSI_To_UTF8(strNbEquipo) & """ CE=""" & Trim(idEquipo) & """>"
                 ' The TEMP header is written only before the first item of the season, and the
@@ -1051,8 +1065,8 @@ Module Mdl_Xml_PRF_CIC
         ' skipped, and only the first idCompe of a season is used.
         For iTemp = iTemp0 To Datos_Compe.Temporada - 20 Step -1
 
-            strSelect = "SELECT idCompe FROM CompeticionesUID_Detalle WHERE idCompeUnico = " & Trim(Datos_Compe.idCompeUnico)
-            strSelect = strSelect & "  AND Temporada = " & Trim(iTemp)
+            strSelect = "SELECT CUD.idCompe, COM.NJornadas FROM CompeticionesUID_Detalle CUD, Competiciones COM WHERE CUD.idCompeUnico = " & Trim(Datos_Compe.idCompeUnico)
+            strSelect = strSelect & "  AND CUD.Temporada = " & Trim(iTemp) & " AND COM.idCompe = CUD.idCompe"
 
             Try
 
@@ -1082,11 +1096,11 @@ Module Mdl_Xml_PRF_CIC
 
                 strSelect = strSelect & " AND Puesto < 4"
 
-                ' The Jornada comes from the current edition's NJornadas, not from the past
-                ' edition's. Multi-day competitions use the final row of idPruebaUnico 101, and
+                ' The Jornada comes from that past edition's NJornadas. Multi-day competitions
+                ' use the final row of idPruebaUnico 101, and
                 ' one-day ones use idPruebaUnico 1 on Jornada 1.
-                If Datos_Compe.NJornadas > 1 Then
-                    strSelect = strSelect & " AND idPruebaUnico = 101 AND Jornada =" & Trim(Datos_Compe.NJornadas)
+                If dt1.Rows(0).Item("NJornadas") > 1 Then
+                    strSelect = strSelect & " AND idPruebaUnico = 101 AND Jornada =" & Trim(dt1.Rows(0).Item("NJornadas"))
                 Else
                     strSelect = strSelect & " AND idPruebaUnico = 1 AND Jornada = 1"
                 End If
