@@ -147,6 +147,10 @@ Module Mdl_Xml_PRF_MOTOR_MySql
             ' The message carries the full exception text, including the stack trace.
             Ret = -3000
             sMensaje = a_me.ToString
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
         End Try
 
         Return Ret
@@ -769,7 +773,7 @@ Module Mdl_Xml_PRF_MOTOR_MySql
         ' These are drivers of this sport whose idDemarcacion equals the division, excluding
         ' idEquipo 9999 and anyone with any result in this competition. The comma join with Paises
         ' drops drivers whose country is not listed there.
-        sSQL = "SELECT idJugador, ncJugador, EQU.idEquipo, EQU.nbEquipo, FechaNac, Altura, Peso, JUG.Pais, PAI.PaisNT AS PaisCOI "
+        sSQL = "SELECT idJugador, ncJugador, EQU.idEquipo, EQU.nbEquipo, FechaNac, Altura, Peso, JUG.Pais, PAI.PaisINT AS PaisCOI "
         sSQL = sSQL & " FROM Paises PAI, Jugadores JUG"
         sSQL = sSQL & " LEFT OUTER JOIN Equipos   EQU ON EQU.idEquipo  = JUG.idEquipo"
         sSQL = sSQL & " WHERE JUG.idDeporte = " & Trim(Datos_Compe.idDeporte)
@@ -1552,8 +1556,8 @@ Module Mdl_Xml_PRF_MOTOR_MySql
             sLinea = sLinea & " VRAPIDAPIL=" & Chr(34) & Chr(34)
             sLinea = sLinea & " VRAPIDAEQU=" & Chr(34) & Chr(34)
             sLinea = sLinea & " VRAPIDATPO=" & Chr(34) & Chr(34)
-            sLinea = sLinea & " VRAPIDANIDPIL=" & Chr(34) & Chr(34)
-            sLinea = sLinea & " VRAPIDANIDEQU=" & Chr(34) & Chr(34)
+            sLinea = sLinea & " VRAPIDAIDPIL=" & Chr(34) & Chr(34)
+            sLinea = sLinea & " VRAPIDAIDEQU=" & Chr(34) & Chr(34)
             sLinea = sLinea & " POLETEM=" & Chr(34) & Chr(34)
             sLinea = sLinea & " POLEPIL=" & Chr(34) & Chr(34)
             sLinea = sLinea & " POLEEQU=" & Chr(34) & Chr(34)
@@ -1563,8 +1567,8 @@ Module Mdl_Xml_PRF_MOTOR_MySql
             sLinea = sLinea & " VMAXTEM=" & Chr(34) & Chr(34)
             sLinea = sLinea & " VMAXPIL=" & Chr(34) & Chr(34)
             sLinea = sLinea & " VMAXEQU=" & Chr(34) & Chr(34)
-            sLinea = sLinea & " VMATPO=" & Chr(34) & Chr(34)
-            sLinea = sLinea & " VMAXNIDPIL=" & Chr(34) & Chr(34)
+            sLinea = sLinea & " VMAXTPO=" & Chr(34) & Chr(34)
+            sLinea = sLinea & " VMAXIDPIL=" & Chr(34) & Chr(34)
             sLinea = sLinea & " VMAXNIDEQU=" & Chr(34) & Chr(34)
         End If
 
