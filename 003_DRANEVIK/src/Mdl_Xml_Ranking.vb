@@ -69,10 +69,9 @@ Module Mdl_Xml_Ranking
             odaServicios.Fill(daServicios)
             odaServicios.Dispose()
         Catch exDB As Exception
-            ' A query failure is only logged. The function returns 0 and sMensaje is unchanged, so
-            ' callers see success.
+            ' A query failure is logged and passed on to the caller.
             Call WriteLog(exDB.ToString)
-            Exit Function
+            Throw
         End Try
         odaServicios = Nothing
 
@@ -109,7 +108,7 @@ Module Mdl_Xml_Ranking
             odaClasificaciones.Dispose()
         Catch exDB As Exception
             Call WriteLog(exDB.ToString)
-            Exit Function
+            Throw
         End Try
         odaClasificaciones = Nothing
 
@@ -234,7 +233,7 @@ Module Mdl_Xml_Ranking
             odaDatosClf.Dispose()
         Catch exDB As Exception
             Call WriteLog(exDB.ToString)
-            Exit Sub
+            Throw
         End Try
         odaDatosClf = Nothing
 
@@ -249,12 +248,13 @@ Module Mdl_Xml_Ranking
             If Trim(Datos_CLF_XML.sColumnas) <> "" Then Datos_CLF_XML.sColumnas = Datos_CLF_XML.sColumnas & ","
             If Trim(Datos_CLF_XML.sSecciones) <> "" Then Datos_CLF_XML.sSecciones = Datos_CLF_XML.sSecciones & ","
             If Trim(Datos_CLF_XML.sWhere) <> "" Then Datos_CLF_XML.sWhere = Datos_CLF_XML.sWhere & ","
-            If Trim(Datos_CLF_XML.sMedias) <> "" Then Datos_CLF_XML.sMedias = Datos_CLF_XML.sMedias & ","
-            If Trim(Datos_CLF_XML.sChkFlow) <> "" Then Datos_CLF_XML.sChkFlow = Datos_CLF_XML.sChkFlow & ","
+            If i > 0 Then Datos_CLF_XML.sMedias = Datos_CLF_XML.sMedias & ","
+            If i > 0 Then Datos_CLF_XML.sChkFlow = Datos_CLF_XML.sChkFlow & ","
 
-            ' Only WhereSelect has a placeholder. An empty Columna, SeccionXml, Media or chkFlow
-            ' in the leading rows gets no comma, which shifts later entries against the other
-            ' arrays. A value containing a comma splits into two entries.
+            ' WhereSelect has a placeholder, and Media and chkFlow get a comma for every row after
+            ' the first. An empty Columna or SeccionXml in the leading rows gets no comma, which
+            ' shifts later entries against the other arrays. A value containing a comma splits
+            ' into two entries.
             Datos_CLF_XML.sColumnas = Datos_CLF_XML.sColumnas & Trim(daDatosClf.Rows(i).Item("Columna"))
             Datos_CLF_XML.sSecciones = Datos_CLF_XML.sSecciones & Trim(daDatosClf.Rows(i).Item("SeccionXml"))
             If Trim(daDatosClf.Rows(i).Item("WhereSelect")) = "" Then
