@@ -32,7 +32,7 @@ Module Mdl_Xml_Ranking_DCF
         '//////////////////////////////////////////////////////////////////////////
         '// PASO 1: LEEMOS LOS REGISTROS
         '//////////////////////////////////////////////////////////////////////////
-        sSQL = "SELECT nbEquipo"
+        sSQL = "SELECT IFNULL(nbEquipo, '') as nbEquipo"
         sSQL = sSQL & ", EST.idEquipo"
 
         For X1 = 0 To T_COL.Length - 1
@@ -63,6 +63,8 @@ Module Mdl_Xml_Ranking_DCF
             dataAdapter.Dispose()
         Catch ex As System.Exception
             WriteLog(ex.ToString)
+            streamWriter.Close()
+            streamWriter = Nothing
             Exit Sub
         End Try
         dataAdapter = Nothing
@@ -281,9 +283,12 @@ Module Mdl_Xml_Ranking_DCF
             dataAdapter.Dispose()
         Catch ex As System.Exception
             WriteLog(ex.ToString)
+            streamWriter.Close()
+            streamWriter = Nothing
             Exit Sub
         End Try
         dataAdapter = Nothing
+        If Datos_CLF_XML.iNroItems = 0 And nInicio = 0 Then nInicio = dfXXX.Rows.Count
         '
         For rsXXX = 0 To dfXXX.Rows.Count - 1
             ' After 100 players the current list is closed. The next file opens with nReg
@@ -491,8 +496,8 @@ Sale_Bucle:
             dataAdapter.Fill(dfAUX)
             dataAdapter.Dispose()
         Catch ex As System.Exception
-            ' On a failed count the function returns 0, which makes DCF_Generar_Jugadores_OD stop
-            ' after its first player.
+            ' On a failed count the function returns 0, and DCF_Generar_Jugadores_OD then uses
+            ' the number of rows it read.
             WriteLog(ex.ToString)
             Exit Function
         End Try
