@@ -46,7 +46,7 @@ Module Mdl_Xml_Ranking_OCF
         For k As Int16 = 0 To T_SEC.Length - 1
 
             ' CONTRUYENDO SQL
-            sSql = "SELECT nbEquipo"
+            sSql = "SELECT IFNULL(nbEquipo, '') as nbEquipo"
             sSql = sSql & ", EST.idEquipo"
             sSql = sSql & ", " & T_COL(k) & " as Total"
             sSql = sSql & ", C001 as PJ"
@@ -82,6 +82,8 @@ Module Mdl_Xml_Ranking_OCF
                 odbcDA.Dispose()
             Catch ex As Exception
                 WriteLog(ex.ToString)
+                streamWriter.Close()
+                streamWriter = Nothing
                 Exit Sub
             End Try
             odbcDA = Nothing
@@ -190,7 +192,7 @@ Module Mdl_Xml_Ranking_OCF
             ' Rows with idJugador 0 are excluded from the player ranking.
             sSql = sSql & "   AND EST.idJugador > 0 "
             If Not Trim(T_WHE(k)) = "" Then
-                sSql = sSql & Trim(T_WHE(k))
+                sSql = sSql & " AND " & Trim(T_WHE(k))
             End If
             If Not Datos_CLF_XML.sWhereEQU = "" Then
                 ' sWhereEQU is inserted as-is inside IN(), so it must be a list of team ids.
@@ -210,6 +212,9 @@ Module Mdl_Xml_Ranking_OCF
                 odbcDA.Dispose()
             Catch ex As Exception
                 WriteLog(ex.ToString)
+                If odbcDA IsNot Nothing Then odbcDA.Dispose()
+                streamWriter.Close()
+                streamWriter = Nothing
                 Exit Sub
             End Try
             odbcDA = Nothing
