@@ -3,6 +3,8 @@ Module Mdl_Xml_TCM
     Public Function TCM_Preparar(ByRef sMensaje As String) As Short
         '-------------------------------------------------------------------------
         Dim iError As Short
+        Dim iErrorHist As Short
+        Dim sMensajeHist As String = ""
 
         ' The file for the current TipoXml is always built first. Only a "TCM" run goes on to
         ' build the TCMF and TCMT history files for the same competition.
@@ -14,9 +16,17 @@ Module Mdl_Xml_TCM
                 ' reads it to decide its filters and attributes. On return from a "TCM" run it is
                 ' left as "TCMT".
                 Datos_DLL.TipoXml = "TCMF"
-                iError = TCMF_TCMT_Generar(sMensaje)
+                iErrorHist = TCMF_TCMT_Generar(sMensajeHist)
+                If iError = 0 Then
+                    iError = iErrorHist
+                    sMensaje = sMensajeHist
+                End If
                 Datos_DLL.TipoXml = "TCMT"
-                iError = TCMF_TCMT_Generar(sMensaje)
+                iErrorHist = TCMF_TCMT_Generar(sMensajeHist)
+                If iError = 0 Then
+                    iError = iErrorHist
+                    sMensaje = sMensajeHist
+                End If
 
         End Select
 
@@ -55,6 +65,7 @@ Module Mdl_Xml_TCM
         ' False overwrites any earlier file with the same name. Every section routine writes
         ' through this shared streamWriter, so it must stay open until the closing tag is written.
         streamWriter = New System.IO.StreamWriter(Datos_DLL.Unidad_Almacen & sRuta & sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competiciones>")
 
@@ -89,7 +100,9 @@ Module Mdl_Xml_TCM
         ' The file is flushed and closed before the tag check so the checker reads the complete
         ' file.
         streamWriter.Flush()
+        Finally
         streamWriter.Close()
+        End Try
         streamWriter = Nothing
 
         '------------------------------------------------------------------------------------------------
@@ -541,7 +554,7 @@ Fin:
                     sLinea = sLinea & " NCLF=""" & Trim(CStr(Tabla.Rows(iBucle)("NClasificados"))) & """"
                     sLinea = sLinea & " NSETS=""" & Trim(CStr(Tabla.Rows(iBucle)("Sets"))) & """"
                     sLinea = sLinea & " DULTSET=""" & Trim(CStr(Tabla.Rows(iBucle)("DifUltSet"))) & """"
-                    sLinea = sLinea & " NFASE=""" & ANSI_To_UTF8(CStr(Tabla.Rows(iBucle)("nbFase"))) & """"
+                    sLinea = sLinea & " NFASE=""" & ANSI_To_UTF8(Convert.ToString(Tabla.Rows(iBucle)("nbFase"))) & """"
                     sLinea = sLinea & "></FASE>"
                     streamWriter.WriteLine("" & vbTab & vbTab & vbTab & sLinea)
                 Next
