@@ -10,8 +10,8 @@ Module Mdl_Xml_URL
 
     ''' <summary>
     ''' Returns 0 on success, -9999 when the node check fails, -2003 when the copy fails, or the
-    ''' nonzero code from SalvarFicheroAEnviar. Errors opening or writing the file are not caught
-    ''' here.
+    ''' nonzero code from SalvarFicheroAEnviar. Errors opening or writing the file are passed on
+    ''' to the caller.
     ''' </summary>
     Public Function URL_Generar(ByRef sMensaje As String) As Short
 
@@ -33,6 +33,7 @@ Module Mdl_Xml_URL
         ' False overwrites any earlier file of the same name. The UTF-8 encoding must match the
         ' declaration written next.
         streamWriter = New IO.StreamWriter(Datos_DLL.Unidad_Almacen + sDirectorio_Almacen_Completo + sFichero_XML, False, System.Text.Encoding.UTF8)
+        Try
 
         streamWriter.WriteLine("<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>")
         streamWriter.WriteLine("<Competicion>")
@@ -49,6 +50,11 @@ Module Mdl_Xml_URL
         End Select
 
         streamWriter.WriteLine("</Competicion>")
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
 
         ' The writer must be closed before Comprobar_Nodos_Xml reads the same path, or the check
         ' sees an incomplete file.
@@ -111,7 +117,8 @@ Module Mdl_Xml_URL
         sLinea = sLinea + " FG=" + Chr(34) + Trim(sFichero_XML) + Chr(34)
         sLinea = sLinea + " DIV=" + Chr(34) + Trim(CStr(Datos_Compe.Division)) + Chr(34)
         ' TS is local time as yyyyMMddHHmmss, for example "20240105093007". It is 14 digits.
-        sLinea = sLinea + " TS=" + Chr(34) + String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) + String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) + String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) + String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) + String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) + String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) + Chr(34)
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea + " TS=" + Chr(34) + String.Format("{0:0000}", dtAhora.Year) + String.Format("{0:00}", dtAhora.Month) + String.Format("{0:00}", dtAhora.Day) + String.Format("{0:00}", dtAhora.Hour) + String.Format("{0:00}", dtAhora.Minute) + String.Format("{0:00}", dtAhora.Second) + Chr(34)
         sLinea = sLinea + " IDUNICO=" + Chr(34) + Trim(CStr(Datos_Compe.idCompeUnico)) + Chr(34)
         sLinea = sLinea + " TEMP=" + Chr(34) + Trim(CStr(Datos_Compe.Temporada)) + Chr(34)
         sLinea = sLinea + "></DG>"
@@ -180,7 +187,7 @@ Module Mdl_Xml_URL
 
             sLinea = "<URL ID=" + Chr(34) + Trim(CStr(TablaQueryCruces.Rows(iPos).Item("idEquipo"))) + Chr(34)
             sLinea = sLinea + " NB=" + Chr(34) + Mdl_Generales.ANSI_To_UTF8(Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbEquipo")))) + Chr(34)
-            sLinea = sLinea + " DES=" + Chr(34) + Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbAlias"))) + Chr(34)
+            sLinea = sLinea + " DES=" + Chr(34) + Mdl_Generales.ANSI_To_UTF8(Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbAlias")))) + Chr(34)
             sLinea = sLinea + "></URL>"
 
             streamWriter.WriteLine(Chr(9) + Chr(9) + sLinea)
@@ -235,7 +242,7 @@ Module Mdl_Xml_URL
             sLinea = "<URL ID=" + Chr(34) + Trim(CStr(TablaQueryCruces.Rows(iPos).Item("idJugador"))) + Chr(34)
             sLinea = sLinea + " CE=" + Chr(34) + Trim(CStr(TablaQueryCruces.Rows(iPos).Item("idEquipo"))) + Chr(34)
             sLinea = sLinea + " NB=" + Chr(34) + Mdl_Generales.ANSI_To_UTF8(Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbJugador")))) + Chr(34)
-            sLinea = sLinea + " DES=" + Chr(34) + Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbAlias"))) + Chr(34)
+            sLinea = sLinea + " DES=" + Chr(34) + Mdl_Generales.ANSI_To_UTF8(Trim(CStr(TablaQueryCruces.Rows(iPos).Item("nbAlias")))) + Chr(34)
             sLinea = sLinea + "></URL>"
 
             streamWriter.WriteLine(Chr(9) + Chr(9) + sLinea)
