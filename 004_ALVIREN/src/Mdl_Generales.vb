@@ -194,8 +194,8 @@ Module Mdl_Generales
         sql = sql & ", PaisVis"
         sql = sql & ", Fecha"
         sql = sql & ", Hora"
-        sql = sql & ", EST.idEstadio as idEstadio"
-        sql = sql & ", EST.nbEstadio as nbEstadio"
+        sql = sql & ", IFNULL(EST.idEstadio,0) as idEstadio"
+        sql = sql & ", IFNULL(EST.nbEstadio,'') as nbEstadio"
         ' IFNULL keeps these two columns as strings; with no TV list the value is ",,".
         sql = sql & ", IFNULL(Capacidad,'') AS Capacidad"
         sql = sql & ", GSDirecto"
