@@ -21,6 +21,7 @@ Module Mdl_Qui
         If Datos_Param.iCom = 0 Then
             Datos_Param.iCom = QUI_Sacar_id_Competicion()
             If Datos_Param.iCom = -1 Then
+                Datos_Param.iCom = 0
                 sMensaje = "ERROR. NO SE PUEDE IDENTIFICAR EL ID DE LA COMPETICIÓN DE QUINIELA"
                 ACTUALIZA_QUI_Preparar = -2007
                 Exit Function
@@ -290,6 +291,12 @@ Module Mdl_Qui
             Dt_Cal = Nothing
 
         Catch ex As Exception
+            WriteLog(ex.ToString)
+            Signos_Quiniela.sSigno_FIN = ""
+            Signos_Quiniela.sSigno_PRO = ""
+            Signos_Quiniela.idEstado = 0
+            Signos_Quiniela.iResLoc = -1
+            Signos_Quiniela.iResVis = -1
         End Try
 
     End Sub
