@@ -268,7 +268,7 @@ Partial Module Mdl_Xml_AGE
 
     ''' <summary>
     ''' AnadirTablasAuxiliares must run first. Without a TVs table, NewRow fails, and the outer
-    ''' Catch silently skips loading the channels.
+    ''' Catch logs the error and skips loading the channels.
     ''' </summary>
     Public Sub RellenarTablasAuxiliares(ByVal idAlias As Integer)
         Dim Tabla1 As DataTable
@@ -341,7 +341,7 @@ Partial Module Mdl_Xml_AGE
             Tabla1 = Nothing
 
         Catch ex As Exception
-
+            WriteLog(ex.ToString)
         End Try
 
     End Sub
