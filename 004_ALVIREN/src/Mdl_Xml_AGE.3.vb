@@ -84,7 +84,7 @@ Partial Module Mdl_Xml_AGE
         SQL = SQL & " AND CON.idConcepto = COM.idDeporte"
         SQL = SQL & " ORDER BY FechaUtc"
 
-        ' Any error while building rows ends this section with no log entry. Rows added before the
+        ' Any error while building rows ends this section and is logged. Rows added before the
         ' error stay in the agenda.
         Try
             dt = New DataTable
@@ -129,7 +129,6 @@ Partial Module Mdl_Xml_AGE
                 Else
                     nuevo("nbEvento") = Trim(dt.Rows(j)("nbLoc")) & " - " & Trim(dt.Rows(j)("nbVis"))
                 End If
-                nuevo("nbEvento") = Trim(dt.Rows(j)("nbLoc")) & " - " & Trim(dt.Rows(j)("nbVis"))
                 nuevo("idCal") = dt.Rows(j)("idCal")
                 nuevo("idCalElvitra") = Trim(dt.Rows(j)("idCalElvitra"))
                 nuevo("idLoc") = dt.Rows(j)("idLoc")
@@ -194,6 +193,7 @@ Partial Module Mdl_Xml_AGE
             Next
             dt = Nothing
         Catch ex As Exception
+            WriteLog(ex.ToString())
 
         End Try
 
@@ -313,16 +313,17 @@ Partial Module Mdl_Xml_AGE
             Next
             dt = Nothing
         Catch ex As Exception
+            WriteLog(ex.ToString())
 
         End Try
    
 
         ' monto el select
-        SQL = "Fecha >= '" & fechaIni & "' AND Fecha <= '" & fechaFin & "'"
+        SQL = "Fecha >= '" & If(fechaIni = "", Mid(FechaDesde, 1, 10), fechaIni) & "' AND Fecha <= '" & If(fechaFin = "", Mid(FechaHasta, 1, 10), fechaFin) & "'"
         ' Montamos la coleccion resultados
         Dim dtPartidosElvitra As DataTable = dsBaseAgenda.Tables("PartidosElvitra")
-        ' This filter uses fechaIni and fechaFin as the caller passed them, not the FechaDesde and
-        ' FechaHasta defaults worked out above.
+        ' This filter uses fechaIni and fechaFin as the caller passed them, or the date part of the
+        ' FechaDesde and FechaHasta defaults worked out above when they are empty.
         Resultados = dtPartidosElvitra.Select(SQL)
         ' i and k are Shorts, so the loops handle at most 32767 rows and columns.
         For i = 0 To CShort(Resultados.Count - 1)
