@@ -59,7 +59,7 @@ Partial Module Mdl_Xml_AGE
             FileClose(10)
 
         Catch ex As Exception
-
+            FileClose(10)
         End Try
 
     End Sub
@@ -398,7 +398,7 @@ Partial Module Mdl_Xml_AGE
 
             ' The team name falls back from the customer alias to the abbreviation and then to the
             ' full name.
-            strSQL = "SELECT EQU.idEquipoElvitra, EQU.idEquipo, EQU.abrEquipo, IFNULL(ALI.nbAlias, EQU.abrEquipo, EQU.nbEquipo) as aliasEquipo FROM Equipos EQU  "
+            strSQL = "SELECT EQU.idEquipoElvitra, EQU.idEquipo, EQU.abrEquipo, COALESCE(ALI.nbAlias, EQU.abrEquipo, EQU.nbEquipo) as aliasEquipo FROM Equipos EQU  "
             ' The alias is matched on idItemElvitra, not idItem, because teams are keyed by their
             ' Elvitra id.
             strSQL &= " LEFT OUTER JOIN Alias ALI ON ALI.idItemElvitra = EQU.idEquipoElvitra AND ALI.idTipoItem = 2 AND idAlias = " & Trim(idAlias)
