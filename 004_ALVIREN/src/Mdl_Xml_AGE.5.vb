@@ -37,6 +37,7 @@ Partial Module Mdl_Xml_AGE
                     End If
                 Next iTv
 
+                If sTelevisiones = "" Then Return sTvsNB
                 sFiltro = "idTv IN(" & sTelevisiones & ")"
                 sOrden = "idTv"
 
@@ -104,14 +105,15 @@ Partial Module Mdl_Xml_AGE
 
         ' TS is the local time as 14 digits: four for the year, then two each for month, day,
         ' hour, minute and second.
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
         sLinea = sLinea _
                     & " " & "TS" _
-                    & "=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) _
-                                    & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) _
-                                    & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) _
-                                    & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) _
-                                    & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) _
-                                    & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+                    & "=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year) _
+                                    & String.Format("{0:00}", dtAhora.Month) _
+                                    & String.Format("{0:00}", dtAhora.Day) _
+                                    & String.Format("{0:00}", dtAhora.Hour) _
+                                    & String.Format("{0:00}", dtAhora.Minute) _
+                                    & String.Format("{0:00}", dtAhora.Second) & Chr(34)
 
         sLinea = sLinea _
                     & " " & "IDUNICO" _
@@ -194,6 +196,7 @@ Partial Module Mdl_Xml_AGE
                     If sFechaUTC <> "" Then
                         sLinea = "</DIA>"
                         streamWriter.WriteLine(vbTab & sLinea)
+                        sFechaUTC = ""
                     End If
 
                     iDia = Mid(aDataRows(iRow)("FechaUtc"), 9, 2)
@@ -259,13 +262,13 @@ Partial Module Mdl_Xml_AGE
 
                 sLinea = sLinea & " " & "CIUDAD" & "=" & Chr(34) & ANSI_To_UTF8(aDataRows(iRow)("Ciudad")) & Chr(34)
 
-                sLinea = sLinea & " " & "COORDENADAS" & "=" & Chr(34) & Trim(aDataRows(iRow)("Coordenadas")) & Chr(34)
+                sLinea = sLinea & " " & "COORDENADAS" & "=" & Chr(34) & ANSI_To_UTF8(Trim(aDataRows(iRow)("Coordenadas"))) & Chr(34)
 
-                sLinea = sLinea & " " & "idPAISISO" & "=" & Chr(34) & Trim(aDataRows(iRow)("idPaisIso")) & Chr(34)
+                sLinea = sLinea & " " & "idPAISISO" & "=" & Chr(34) & ANSI_To_UTF8(Trim(aDataRows(iRow)("idPaisIso"))) & Chr(34)
                 sLinea = sLinea & " " & "nbPAISISO" & "=" & Chr(34) & ANSI_To_UTF8(aDataRows(iRow)("PaisISO")) & Chr(34)
 
-                sLinea = sLinea & " " & "idsTVS" & "=" & Chr(34) & Trim(aDataRows(iRow)("idsTelevisiones")) & Chr(34)
-                sLinea = sLinea & " " & "nbTVS" & "=" & Chr(34) & Trim(aDataRows(iRow)("nbTelevisiones")) & Chr(34)
+                sLinea = sLinea & " " & "idsTVS" & "=" & Chr(34) & ANSI_To_UTF8(Trim(aDataRows(iRow)("idsTelevisiones"))) & Chr(34)
+                sLinea = sLinea & " " & "nbTVS" & "=" & Chr(34) & ANSI_To_UTF8(Trim(aDataRows(iRow)("nbTelevisiones"))) & Chr(34)
 
                 sLinea = sLinea & " " & "codsEVENTO" & "=" & Chr(34) & Trim(aDataRows(iRow)("CodigosDirecto")) & Chr(34)
 
@@ -277,17 +280,18 @@ Partial Module Mdl_Xml_AGE
 
                 '-->> Terminamos el datoGeneral
                 sLinea = sLinea & ">"
+                Dim sEvento As String = vbTab & vbTab & vbTab & "<![CDATA[" & Trim(aDataRows(iRow)("nbEvento")) & "]]>"
                 streamWriter.WriteLine(vbTab & vbTab & vbTab & sLinea)
 
                 ' Datos del EVENTO
-                sLinea = vbTab & vbTab & vbTab & "<![CDATA[" & Trim(aDataRows(iRow)("nbEvento")) & "]]>"
-                streamWriter.WriteLine(sLinea)
+                streamWriter.WriteLine(sEvento)
 
                 ' Cerramos el Evento
                 sLinea = "</EVENTO>"
                 streamWriter.WriteLine(vbTab & vbTab & sLinea)
 
             Catch ex As Exception
+                WriteLog(ex.ToString)
             End Try
 
         Next iRow
@@ -422,9 +426,9 @@ Partial Module Mdl_Xml_AGE
             strOMO.OMO_URL = Trim(xmlNodeList.Item(iOmo).SelectSingleNode("@URL").Value)
             strOMO.OMO_User = Trim(xmlNodeList.Item(iOmo).SelectSingleNode("@USER").Value)
             strOMO.OMO_Password = Trim(xmlNodeList.Item(iOmo).SelectSingleNode("@PWD").Value)
-            ' In a code string "&amp;" stays as literal text, whereas a URI read from the file
-            ' arrives with "&amp;" already decoded to "&".
-            strOMO.OMO_COMPE = "/competition.php?competition=CCC&amp;season_id=SSSS&amp;feed_type=TT&amp;user=OMO_USER&amp;psw=OMO_PASSWORD"
+            ' The default uses a plain "&", matching a URI read from the file, which arrives with
+            ' "&amp;" already decoded to "&".
+            strOMO.OMO_COMPE = "/competition.php?competition=CCC&season_id=SSSS&feed_type=TT&user=OMO_USER&psw=OMO_PASSWORD"
             xmlNodeListH = xmlNodeList.Item(iOmo).ChildNodes
             For iHijo = 0 To (xmlNodeListH.Count - 1)
                 ' Every child of an OMO node needs an ID attribute, and any child other than "COM"
