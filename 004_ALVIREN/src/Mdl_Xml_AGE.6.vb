@@ -126,6 +126,7 @@ Partial Module Mdl_Xml_AGE
             da = Nothing
 
             For i = 0 To dtF1F45.Rows.Count - 1
+              Try
                 row = dtCompeticionesElvitra.NewRow
                 InicializarRow(row)
                 row("idDeporte") = dtF1F45.Rows(i)("idDeporte")
@@ -141,11 +142,15 @@ Partial Module Mdl_Xml_AGE
                 GetEquiposFromF1(row("nbF1"))
                 GetEstadiosFromF45(row("nbF45"))
                 ' The row is added only after both downloads and imports finish. An exception
-                ' stops the remaining competitions without any log entry.
+                ' is logged and skips only this competition.
                 dtCompeticionesElvitra.Rows.Add(row)
+              Catch ex As Exception
+                WriteLog(ex.ToString)
+              End Try
             Next
             dtF1F45 = Nothing
         Catch ex As Exception
+            WriteLog(ex.ToString)
         End Try
 
         Try
@@ -153,6 +158,7 @@ Partial Module Mdl_Xml_AGE
             foundRows = dtCompeticionesElvitra.Select(sSQL)
 
             For i = 0 To foundRows.Count - 1
+              Try
                 ' FechaFin starts below and FechaIni above every yyyy-MM-dd date. Both are reset
                 ' for each competition.
                 strFechasCompe.FechaFin = "0000-00-00"
@@ -165,11 +171,15 @@ Partial Module Mdl_Xml_AGE
                 strFechasCompe.idTemporada = Trim(foundRows(i)("idTemporada"))
                 ImportarPartidosCalendarioFutbol(foundRows(i)("nbF1"), fechaIni, fechaFin, foundRows(i)("idDeporte"), foundRows(i)("idCompe"), foundRows(i)("idCompeUnico"), foundRows(i)("Temporada"), foundRows(i)("idCompeElvitra"), foundRows(i)("idSeasonElvitra"), foundRows(i)("nbCompe"))
                 MeterEnAgendaFechaIniFinCompeticion()
+              Catch ex As Exception
+                WriteLog(ex.ToString)
+              End Try
             Next
-            ' TV listings load once, after all competitions. They are skipped if any import
-            ' throws.
+            ' TV listings load once, after all competitions. A failed import is logged and
+            ' skips only that competition.
             CargarTelevisionesElvitra()
         Catch ex As Exception
+            WriteLog(ex.ToString)
         End Try
 
     End Sub
