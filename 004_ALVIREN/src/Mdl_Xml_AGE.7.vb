@@ -53,9 +53,10 @@ Partial Module Mdl_Xml_AGE
                 'Aqui se coge la id del partido.
                 XmlEvents = XmlFileEv.SelectNodes("SoccerFeed/SoccerDocument/MatchData")
 
-                ' Any exception inside the loop is caught outside it, so every remaining match in
-                ' the feed is skipped.
+                ' An exception while reading one match skips only that match; the loop continues
+                ' with the rest of the feed.
                 For nI_Local = 0 To XmlEvents.Count - 1
+                  Try
                     'se limpia la estructura donde se van metiendo los datos.
                     ResetDatosPartido()
 
@@ -271,6 +272,9 @@ Partial Module Mdl_Xml_AGE
                         ActualizarDatosPartidoElvitraEnAgenda(strF1.idDeporte, strF1.idCompe, strF1.idCompeUnico, strF1.idTemporada)
 
                     End If
+                  Catch ex As Exception
+                    WriteLog(ex.ToString)
+                  End Try
                 Next
             Catch ex As Exception
 
