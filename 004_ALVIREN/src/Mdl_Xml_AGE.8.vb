@@ -136,7 +136,7 @@ Partial Module Mdl_Xml_AGE
 
         Dim m_lRowsPais() As DataRow
         Dim dtPais As DataTable = dsBaseAgenda.Tables("Paises")
-        Dim cCodigoFase As String = "nbPaisINT = '" & Trim(PaisINT) & "'"
+        Dim cCodigoFase As String = "nbPaisINT = '" & Replace(Trim(PaisINT), "'", "''") & "'"
         m_lRowsPais = dtPais.Select(cCodigoFase)
         If m_lRowsPais.Count > 0 Then
             GetidPaisIso = Trim(m_lRowsPais(0)("idPaisIso"))
@@ -150,7 +150,7 @@ Partial Module Mdl_Xml_AGE
 
         Dim m_lRowsPais() As DataRow
         Dim dtPais As DataTable = dsBaseAgenda.Tables("Paises")
-        Dim cCodigoFase As String = "nbPaisINT = '" & Trim(PaisINT) & "'"
+        Dim cCodigoFase As String = "nbPaisINT = '" & Replace(Trim(PaisINT), "'", "''") & "'"
         m_lRowsPais = dtPais.Select(cCodigoFase)
         If m_lRowsPais.Count > 0 Then
             GetPaisIso = Trim(m_lRowsPais(0)("AlfaISO3"))
