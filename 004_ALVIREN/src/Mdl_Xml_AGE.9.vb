@@ -178,7 +178,7 @@ Partial Module Mdl_Xml_AGE
     End Sub
 
     ''' <summary>
-    ''' A 9-character id yields "2023/2024" from characters 1-4 and 5-8, or "2023" when both years
+    ''' A 9-character id yields "2023/2024" from characters 1-4 and 6-9, or "2023" when both years
     ''' match. Any other length yields its first four characters.
     ''' </summary>
     Function GetnbTemporada(ByVal idTemporada As String) As String
@@ -186,7 +186,7 @@ Partial Module Mdl_Xml_AGE
         GetnbTemporada = ""
         If Len(idTemporada) = 9 Then
             Ano1 = Mid(idTemporada, 1, 4)
-            Ano2 = Mid(idTemporada, 5, 4)
+            Ano2 = Mid(idTemporada, 6, 4)
             If Ano1 = Ano2 Then
                 GetnbTemporada = Trim(Ano1)
             Else
