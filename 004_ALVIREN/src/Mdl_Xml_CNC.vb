@@ -1469,7 +1469,7 @@ Module Mdl_Xml_CNC
         sConsulta = sConsulta & "   AND idEstado <> 100 "
         ' Individual Davis matches are linked to their tie by idCalDavis.
         sConsulta = sConsulta & "   AND idCalDavis = " & idCalDavis.ToString
-        sConsulta = sConsulta & " AND TV.idClase = 1"
+        sConsulta = sConsulta & " AND (TV.idClase = 1 OR TV.idTV IS NULL)"
 
         sConsulta = sConsulta & " ORDER BY Orden, Fecha, Hora"
 
