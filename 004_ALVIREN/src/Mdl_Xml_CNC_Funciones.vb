@@ -299,7 +299,7 @@ Module Mdl_Xml_CNC_Funciones
         If dtCTVS.Rows.Count > 0 Then
             ' Only the first row is read, and the first and last characters of idsTelevisiones are
             ' dropped. For example, a 5-character value keeps its 3 middle characters.
-            CTVS = Mid(Trim(dtCTVS.Rows.Item(i1).Item("idsTelevisiones")), 2, Len(dtCTVS.Rows.Item(i1).Item("idsTelevisiones")) - 2)
+            CTVS = Mid(Trim(dtCTVS.Rows.Item(i1).Item("idsTelevisiones")), 2, Math.Max(0, Len(dtCTVS.Rows.Item(i1).Item("idsTelevisiones")) - 2))
         Else
             CTVS = "0"
         End If
@@ -447,7 +447,7 @@ Module Mdl_Xml_CNC_Funciones
                 End If
 
             Case Else
-                CON2 = ANSI_To_UTF8(Trim(aRow.Item("Clf"))) : CODG = ""
+                CON2 = Trim(aRow.Item("Clf")) : CODG = ""
         End Select
         sAtributos = " CON2=" & Chr(34) & ANSI_To_UTF8(CON2) & Chr(34) & _
                      " CODG=" & Chr(34) & Trim(CODG) & Chr(34)
