@@ -121,13 +121,13 @@ Module Mdl_Xml_CNC_MOTOR
 
 
         ' Jornada is the first index and idPruebaUnico the second. Index 0 is never filled. The
-        ' cleanup below blanks only columns 1 to 10, so columns 11 to 30 start as Nothing, which
+        ' cleanup below blanks only columns 1 to 10, so columns 11 to 99 start as Nothing, which
         ' Trim turns into "".
         ReDim T_COMPE_MOTOS_GANADOR(999, 3)
         ReDim T_COMPE_MOTOS_ID_GANADOR(999, 3)
-        ReDim T_COMPE_MOTOS_HORARIO(999, 30)
-        ReDim T_COMPE_MOTOS_FECHAS(999, 30)
-        ReDim T_COMPE_MOTOS_UTC(999, 30)
+        ReDim T_COMPE_MOTOS_HORARIO(999, 99)
+        ReDim T_COMPE_MOTOS_FECHAS(999, 99)
+        ReDim T_COMPE_MOTOS_UTC(999, 99)
 
         '-- Limpieza -------------------------------
         For iJor = 1 To 999
@@ -236,7 +236,7 @@ Module Mdl_Xml_CNC_MOTOR
 
 
             If tbClasificacion.Rows.Count > 0 Then
-                If GP_Son = "" Then
+                If iGP = 0 Then
                     GP_Son = Trim(tbClasificacion.Rows(0)("ncJugador"))
                     ID_GP_Son = Trim(tbClasificacion.Rows(0)("idJugador"))
                 Else
@@ -246,7 +246,7 @@ Module Mdl_Xml_CNC_MOTOR
             Else
                 ' "-" and "-1" hold the place of a competition with no result, so the n-th "#"
                 ' field always matches the n-th entry of T_COMPE_MOTOS.
-                If GP_Son = "" Then
+                If iGP = 0 Then
                     GP_Son = "-"
                     ID_GP_Son = "-1"
                 Else
