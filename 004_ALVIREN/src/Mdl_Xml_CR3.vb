@@ -155,6 +155,10 @@ Module Mdl_Xml_CR3
 
         Catch ex As Exception
             ' Any other exception returns -3000 with its full text.
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             CR3_Generar = -3000
             sMensaje = ex.ToString
             GoTo CERRAR
@@ -287,11 +291,10 @@ CERRAR:
                 dtAdapter.Dispose()
 
             Catch ex As Exception
-                ' A failed query is logged and the remaining passes are skipped. The function
-                ' still returns 0, so the file is closed, checked and sent with only the matches
-                ' written so far.
+                ' A failed query is logged and passed on to CR3_Generar, which returns -3000
+                ' and does not check or send the file.
                 WriteLog(ex.ToString)
-                Exit For
+                Throw
             End Try
             dtAdapter = Nothing
 
