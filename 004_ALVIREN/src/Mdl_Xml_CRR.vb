@@ -89,6 +89,9 @@ Module Mdl_Xml_CRR
             streamWriter.Flush()
             streamWriter.Close()
             streamWriter = Nothing
+            If s <> 0 Then
+                Return s
+            End If
             '--------------------------------------------------------------------------------------------
             sMensaje = Comprobar_Nodos_Xml(Datos_DLL.Unidad_Almacen & sSubDirectorio & sFichero_XML, "<CRR>,<DG,<RES>,<RE,<GOL,<TAR,<RCTOS>,<RC")
             ' A non-empty message from the node check stops the run with -9999 before anything is
@@ -155,9 +158,11 @@ Module Mdl_Xml_CRR
             End If
             '...Fin OK
         Catch ex As Exception
-            streamWriter.Flush()
-            streamWriter.Close()
-            streamWriter = Nothing
+            If streamWriter IsNot Nothing Then
+                streamWriter.Flush()
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             sMensaje = "Error CRR_Generar: " & ex.ToString
             Return -3000
         End Try
@@ -197,7 +202,8 @@ Module Mdl_Xml_CRR
         sLinea = sLinea & " TEQU=""" & Trim(Datos_Compe.idTipoEquipo) & """"
         sLinea = sLinea & " DIV=""" & Trim(Datos_Compe.Division) & """"
         ' The timestamp is local time in yyyy-MM-ddTHH:mm:ss form.
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & "-" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & "T" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dtAhora.Year) & "-" & String.Format("{0:00}", dtAhora.Month) & "-" & String.Format("{0:00}", dtAhora.Day) & "T" & String.Format("{0:00}", dtAhora.Hour) & ":" & String.Format("{0:00}", dtAhora.Minute) & ":" & String.Format("{0:00}", dtAhora.Second) & """"
         sLinea = sLinea & " WIDSEASON=""" & Trim(Datos_Compe.idSeasonElvitra) & """"
         sLinea = sLinea & " WIDCOMP=""" & Trim(Datos_Compe.idCompeElvitra) & """"
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
@@ -283,7 +289,9 @@ Module Mdl_Xml_CRR
                 myAdapterCAL.Dispose()
             Catch ex As Exception
                 WriteLog(ex.ToString)
-                ' A query failure is logged and ends both passes, leaving s at 0.
+                ' A query failure is logged and ends both passes with -2006.
+                sMensaje = String.Format("{0:00000}", Datos_Compe.idCompe) & "-CRR-Error. " & ex.Message
+                s = -2006
                 Exit For
             End Try
             myAdapterCAL = Nothing
@@ -957,6 +965,7 @@ Get_Hora_Fin_Partido_Salir:
                 If iMiniPrimero > iIncremento Then
                     iIncremento = iMiniPrimero + 1
                 End If
+                sMinuto = Trim(iIncremento)
                 If iIncremento > 45 Then
                     sMinuto = "45+" & Trim(iIncremento - 45)
                 End If
@@ -968,6 +977,7 @@ Get_Hora_Fin_Partido_Salir:
                 If iMiniPrimero > iIncremento Then
                     iIncremento = iMiniPrimero + 1
                 End If
+                sMinuto = Trim(iIncremento)
                 If iIncremento > 90 Then
                     sMinuto = "90+" & Trim(iIncremento - 90)
                 End If
