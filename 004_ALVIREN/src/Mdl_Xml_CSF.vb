@@ -163,8 +163,14 @@ Module Mdl_Xml_CSF
             Catch e As Exception
                 ' The writer is closed so the file is released, but the partial file stays in the
                 ' store folder.
-                streamWriter.Flush()
-                streamWriter.Close()
+                Try
+                    streamWriter.Flush()
+                Catch
+                End Try
+                Try
+                    streamWriter.Close()
+                Catch
+                End Try
 
                 streamWriter = Nothing
 
@@ -1610,6 +1616,7 @@ Salida:
 
                 Catch ex As Exception
                     Call WriteLog(ex.ToString)
+                    CSF_Sacar_datos_Jornada = -1
                     GoTo Salida
                 End Try
 
@@ -1640,6 +1647,7 @@ Salida:
 
                             Catch ex As Exception
                                 Call WriteLog(ex.ToString)
+                                CSF_Sacar_datos_Jornada = -1
                                 GoTo Salida
                             End Try
 
@@ -1677,6 +1685,7 @@ Salida:
 
                     Catch ex As Exception
                         Call WriteLog(ex.ToString)
+                        CSF_Sacar_datos_Jornada = -1
                         GoTo Salida
                     End Try
 
@@ -1707,6 +1716,7 @@ Salida:
 
                 Catch ex As Exception
                     Call WriteLog(ex.ToString)
+                    CSF_Sacar_datos_Jornada = -1
                     GoTo Salida
                 End Try
 
