@@ -316,6 +316,10 @@ Module Mdl_Xml_CSF_MOTOR
         da = Nothing
         For i As Integer = 0 To dt.Rows.Count - 1
             ARRAY_PUNTOS_JORNADA(dt.Rows(i)("Jornada"), 0) = dt.Rows(i)("Puntos")
+            If CInt(dt.Rows(i)("Jornada")) = iJor Then
+                Puntos = CInt(dt.Rows(i)("Puntos"))
+                existePuntos = True
+            End If
         Next
         dt = Nothing
 
