@@ -93,6 +93,10 @@ Module Mdl_Xml_DCG
             End If
         Catch ex As Exception
             Err_Codigo = -3000
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             ' Any earlier message is kept, and the exception text is appended after it.
             sMensaje = sMensaje & vbCr & vbCr & ex.ToString
         End Try
@@ -167,7 +171,7 @@ Module Mdl_Xml_DCG
         sql = sql & "   AND idEstado = 0"
         ' Carrusel rows with no player are left out of the ranking.
         sql = sql & "   AND CRR.idJugador > 0"
-        sql = sql & " GROUP BY JUG.idJugador, JUG.nbJugador, EQU.idEquipo, EQU.nbEquipo"
+        sql = sql & " GROUP BY CRR.idJugador, JUG.nbJugador, EQU.idEquipo, EQU.nbEquipo"
         ' Players with equal totals are ordered by name. Only the first 30 are kept.
         sql = sql & " ORDER BY Total DESC, nbJugador"
         sql = sql & " LIMIT 0, 30"
@@ -192,9 +196,9 @@ Module Mdl_Xml_DCG
             sLinea = sLinea & " NID=""" & Trim(CStr(datatableTemp.Rows(i).Item("idJugador"))) & """"
             ' With no matching player or team row, the outer join gives DBNull. CStr then raises,
             ' and DCG_Generar reports that as -3000.
-            sLinea = sLinea & " NB=""" & Trim(CStr(datatableTemp.Rows(i).Item("nbJugador"))) & """"
+            sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(CStr(datatableTemp.Rows(i).Item("nbJugador")))) & """"
             sLinea = sLinea & " CE=""" & Trim(CStr(datatableTemp.Rows(i).Item("idEquipo"))) & """"
-            sLinea = sLinea & " NE=""" & Trim(CStr(datatableTemp.Rows(i).Item("nbEquipo"))) & """"
+            sLinea = sLinea & " NE=""" & ANSI_To_UTF8(Trim(CStr(datatableTemp.Rows(i).Item("nbEquipo")))) & """"
             sLinea = sLinea & " TO=""" & Trim(CStr(datatableTemp.Rows(i).Item("Total"))) & """"
             ' This runs one extra query per player, so up to 30 per file.
             sLinea = sLinea & " GP=""" & Trim(Sacar_Atributo_Goles_Penalti(CLng(datatableTemp.Rows(i).Item("idJugador")))) & """"
