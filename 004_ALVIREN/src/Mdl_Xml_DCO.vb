@@ -125,6 +125,10 @@ Module Mdl_Xml_DCO
 
                 ' Any other exception while writing or checking the file ends up here, with the
                 ' full exception text as the message.
+                If streamWriter IsNot Nothing Then
+                    streamWriter.Close()
+                    streamWriter = Nothing
+                End If
                 DCO_Generar = -3000
                 sMensaje = Exc.ToString
                 Exit Function
@@ -239,7 +243,8 @@ salir:
 
         ' TS is the local time as yyyyMMddHHmmss, e.g. 5 March 2024 at 09:07:03 gives
         ' "20240305090703".
-        sLinea = sLinea & " TS=" & Chr(34) & Format(My.Computer.Clock.LocalTime.Year, "0000") & Format(My.Computer.Clock.LocalTime.Month, "00") & Format(My.Computer.Clock.LocalTime.Day, "00") & Format(My.Computer.Clock.LocalTime.Hour, "00") & Format(My.Computer.Clock.LocalTime.Minute, "00") & Format(My.Computer.Clock.LocalTime.Second, "00") & Chr(34)
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & Format(dAhora.Year, "0000") & Format(dAhora.Month, "00") & Format(dAhora.Day, "00") & Format(dAhora.Hour, "00") & Format(dAhora.Minute, "00") & Format(dAhora.Second, "00") & Chr(34)
 
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
 
@@ -306,6 +311,7 @@ salir:
             Catch exc As Exception
 
                 WriteLog(exc.ToString)
+                DCO_Sacar_datos_Jornada = -1
                 GoTo salir
 
             End Try
