@@ -9,7 +9,7 @@ Module Mdl_Xml_PB3
 
     ''' <summary>
     ''' Returns 0 on success, -2005 when the match is not in Calendario, -9999 when the node check
-    ''' fails, -2003 when the copy fails, -3000 for any exception while writing, or the code from
+    ''' fails, -2003 when the copy fails, -3000 for any exception while reading or writing, or the code from
     ''' SalvarFicheroAEnviar. sMensaje holds the matching text.
     ''' </summary>
     Public Function PB3_Generar(ByRef sMensaje As String) As Int16
@@ -47,6 +47,8 @@ Module Mdl_Xml_PB3
 
         Catch ex As Exception
             WriteLog(ex.ToString)
+            PB3_Generar = -3000
+            sMensaje = ex.ToString
             GoTo Salida
 
         End Try
@@ -235,6 +237,8 @@ Module Mdl_Xml_PB3
 
                 Catch ex As Exception
                     WriteLog(ex.ToString)
+                    PB3_Generar = -3000
+                    sMensaje = ex.ToString
                     GoTo Salida
 
                 End Try
@@ -285,9 +289,9 @@ Module Mdl_Xml_PB3
                 sql += " LEFT OUTER JOIN Jugadores JUG ON JUG.idJugador = EST.idJugador"
                 sql += " WHERE EST.idCompe  = " & Datos_Param.iCom.ToString
                 sql += "   AND EST.idCal    = " & Datos_Param.idCal.ToString
-                ' Takes idEquipo from the team statistics row, so it needs that row. With no row,
-                ' Rows(0) throws and the outer handler returns -3000.
-                sql += "   AND EST.idEquipo = " & Trim(RsMysqlDet.Rows(0)("idEquipo"))
+                ' Takes idEquipo from the match row, so a team with no statistics row still gets
+                ' its players.
+                sql += "   AND EST.idEquipo = " & Trim(If(i = 1, RsMysql.Rows(0)("idLoc"), RsMysql.Rows(0)("idVis")))
                 ' Rows with idJugador 0 or less are left out of the player list.
                 sql += "   AND EST.idJugador > 0 "
 
@@ -300,6 +304,8 @@ Module Mdl_Xml_PB3
 
                 Catch ex As Exception
                     WriteLog(ex.ToString)
+                    PB3_Generar = -3000
+                    sMensaje = ex.ToString
                     GoTo Salida
 
                 End Try
@@ -360,10 +366,14 @@ Module Mdl_Xml_PB3
                     sLinea = "<RCTOS>"
                     streamWriter.WriteLine(vbTab & sLinea)
 
+                    Dim nUltima As Short = 0
                     For i = 1 To 9
-                        ' Writes up to 9 periods and stops at the first where both scores are 0,
-                        ' so a 0-0 period ends the list even if later periods have scores.
-                        If RsMysql.Rows(0)("ResL" & Trim(i)) = 0 And RsMysql.Rows(0)("ResV" & Trim(i)) = 0 Then Exit For
+                        If RsMysql.Rows(0)("ResL" & Trim(i)) <> 0 Or RsMysql.Rows(0)("ResV" & Trim(i)) <> 0 Then nUltima = i
+                    Next i
+
+                    For i = 1 To 9
+                        ' Writes up to 9 periods, up to the last where either side scored.
+                        If i > nUltima Then Exit For
                         sLinea = "<RC ID=""" + Trim(i) + """"
                         sLinea += " MLC=""" + Trim(RsMysql.Rows(0)("ResL" & Trim(i))) + """"
                         sLinea += " MVC=""" + Trim(RsMysql.Rows(0)("ResV" & Trim(i))) + """"
@@ -443,6 +453,10 @@ Module Mdl_Xml_PB3
         End Try
 
 Salida:
+        If streamWriter IsNot Nothing Then
+            streamWriter.Close()
+            streamWriter = Nothing
+        End If
 
     End Function
 
@@ -480,15 +494,15 @@ Salida:
 
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
 
         End Try
 
         ' ---
         Dim i As Int16
         i = 0
-        ' With no rows the array is not reset and keeps what it held before. A failed query exits
-        ' the Sub and leaves the later lists unloaded as well.
+        ' With no rows the array is reset to empty. A failed query is
+        ' logged and rethrown, and the later lists are not loaded.
         If RsDetalle.Rows.Count > 0 Then
             ReDim t_Columnas_Equipos(99)
             For j = 0 To 99
@@ -502,6 +516,8 @@ Salida:
                 t_Columnas_Equipos(i).Columna = RsDetalle.Rows(iFila)("Columna")
                 t_Columnas_Equipos(i).attrPB3 = RsDetalle.Rows(iFila)("attrPB3")
             Next
+        Else
+            ReDim t_Columnas_Equipos(99)
         End If
 
         RsDetalle = Nothing
@@ -525,7 +541,7 @@ Salida:
 
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
 
         End Try
 
@@ -542,6 +558,8 @@ Salida:
                 t_Columnas_Jugadores(i).Columna = RsDetalle.Rows(iFila)("Columna")
                 t_Columnas_Jugadores(i).attrPB3 = RsDetalle.Rows(iFila)("attrPB3")
             Next
+        Else
+            ReDim t_Columnas_Jugadores(99)
         End If
 
         RsDetalle = Nothing
@@ -566,7 +584,7 @@ Salida:
 
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
 
         End Try
 
@@ -587,6 +605,8 @@ Salida:
 
             Next
 
+        Else
+            ReDim t_Columnas_Leyenda(99)
         End If
 
         RsDetalle = Nothing

@@ -56,6 +56,11 @@ Public Class GeneradorTiposTests
         Dim sFichero As String = Publicado("PB3_00100_01_01_00001_00002")
         Assert.Contains("Estadio Uno", sFichero)
         Assert.Contains("Jugador Diez", sFichero)
+        ' Baseball: a scoreless first inning does not hide the second.
+        EjecutarSql(cn, "UPDATE Competiciones SET idDeporte = 3 WHERE idCompe = 100")
+        EjecutarSql(cn, "UPDATE Calendario SET ResL2 = 1 WHERE idCompe = 100 AND idCal = 1")
+        Generar("PB3", "COM=100&IDCAL=1")
+        Assert.Contains("<RC ID=""2"" MLC=""1""", Publicado("PB3_00100_01_01_00001_00002"))
     End Sub
 
     <Fact>
