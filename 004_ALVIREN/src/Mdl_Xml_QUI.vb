@@ -223,6 +223,10 @@ Module Mdl_Xml_QUI
             ' iError.
             iError = -3000
             sMensaje = ex.ToString()
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
         End Try
 
         Return iError
@@ -253,13 +257,14 @@ Module Mdl_Xml_QUI
         sLinea = sLinea & " FN=" & Chr(34) & Trim(sFichero_XML) & Chr(34)
         sLinea = sLinea & " FG=" & Chr(34) & Trim(sFichero_XML_FG) & Chr(34)
         ' TS is local time as yyyyMMddHHmmss, e.g. 20240305143009.
+        Dim dAhora As DateTime = My.Computer.Clock.LocalTime
         sLinea = sLinea & " TS=" & Chr(34) _
-                                 & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) _
-                                 & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) _
-                                 & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) _
-                                 & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) _
-                                 & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) _
-                                 & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+                                 & String.Format("{0:0000}", dAhora.Year) _
+                                 & String.Format("{0:00}", dAhora.Month) _
+                                 & String.Format("{0:00}", dAhora.Day) _
+                                 & String.Format("{0:00}", dAhora.Hour) _
+                                 & String.Format("{0:00}", dAhora.Minute) _
+                                 & String.Format("{0:00}", dAhora.Second) & Chr(34)
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
         sLinea = sLinea & " TEMP=" & Chr(34) & Trim(Datos_Compe.Temporada) & Chr(34)
         sLinea = sLinea & " DEP=" & Chr(34) & Trim(Datos_Compe.idDeporte) & Chr(34)
@@ -388,9 +393,8 @@ Module Mdl_Xml_QUI
 
         Catch ex As Exception
             WriteLog(ex.ToString())
-            ' If the query fails, the function returns "" and the Jor element gets no A1 to P6
-            ' attributes at all.
-            Exit Function
+            ' If the query fails, the error is passed on to the caller.
+            Throw
         End Try
 
         For i = 0 To dtCantidades.Rows.Count - 1
@@ -447,7 +451,7 @@ Module Mdl_Xml_QUI
 
         Catch ex As Exception
             WriteLog(ex.ToString())
-            Exit Sub
+            Throw
         End Try
 
         For i = 0 To dtPartidos.Rows.Count - 1
@@ -534,7 +538,7 @@ Module Mdl_Xml_QUI
 
     ''' <summary>
     ''' Both jornada fields default to 1 and the dates to "", and these defaults remain if a query
-    ''' fails or finds nothing.
+    ''' finds nothing or the second query fails. A failed jornada lookup is passed on.
     ''' </summary>
     Public Sub Sacar_Datos_Competicion_Quiniela()
 
@@ -566,7 +570,7 @@ Module Mdl_Xml_QUI
 
         Catch ex As Exception
             WriteLog(ex.ToString())
-            Exit Sub
+            Throw
         End Try
 
         If dtDatos.Rows.Count > 0 Then
