@@ -110,7 +110,7 @@ Module Mdl_Xml_Ranking
             odaMysql.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Function
+            Throw
         End Try
         odaMysql = Nothing
 
@@ -250,7 +250,7 @@ Module Mdl_Xml_Ranking
             odaMysql.Dispose()
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Exit Sub
+            Throw
         End Try
         Datos_CLF_XML.sColumnas = ""
         Datos_CLF_XML.sSecciones = ""
@@ -262,8 +262,8 @@ Module Mdl_Xml_Ranking
             If Trim(Datos_CLF_XML.sColumnas) <> "" Then Datos_CLF_XML.sColumnas = Datos_CLF_XML.sColumnas + ","
             If Trim(Datos_CLF_XML.sSecciones) <> "" Then Datos_CLF_XML.sSecciones = Datos_CLF_XML.sSecciones + ","
             If Trim(Datos_CLF_XML.sWhere) <> "" Then Datos_CLF_XML.sWhere = Datos_CLF_XML.sWhere + ","
-            If Trim(Datos_CLF_XML.sMedias) <> "" Then Datos_CLF_XML.sMedias = Datos_CLF_XML.sMedias + ","
-            If Trim(Datos_CLF_XML.sChkFlow) <> "" Then Datos_CLF_XML.sChkFlow = Datos_CLF_XML.sChkFlow + ","
+            If iReg > 0 Then Datos_CLF_XML.sMedias = Datos_CLF_XML.sMedias + ","
+            If iReg > 0 Then Datos_CLF_XML.sChkFlow = Datos_CLF_XML.sChkFlow + ","
 
             Datos_CLF_XML.sColumnas = Datos_CLF_XML.sColumnas + Trim(odtMysql.Rows(iReg).Item("Columna"))
             Datos_CLF_XML.sSecciones = Datos_CLF_XML.sSecciones + Trim(odtMysql.Rows(iReg).Item("SeccionXml"))
