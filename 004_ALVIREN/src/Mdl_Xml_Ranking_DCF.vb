@@ -33,6 +33,8 @@ Module Mdl_Xml_Ranking_DCF
             odba.Dispose()
         Catch exc As Exception
             WriteLog(exc.ToString)
+            streamWriter.Close()
+            streamWriter = Nothing
             Exit Sub
         End Try
 
@@ -218,6 +220,8 @@ Module Mdl_Xml_Ranking_DCF
             odba.Dispose()
         Catch exc As Exception
             WriteLog(exc.ToString)
+            streamWriter.Close()
+            streamWriter = Nothing
             Exit Sub
         End Try
 
@@ -243,9 +247,9 @@ Module Mdl_Xml_Ranking_DCF
             DCF_Generar_Jugadores_Pie()
 
             iReg = iReg + 1
-            ' iReg restarts at 1 on every new page, so this limit is checked against the count
-            ' within the current file, not across the whole list.
-            If iReg > iNumRegEquipo Then GoTo SALIR
+            ' This limit is checked against the rows written across the whole list, not the count
+            ' within the current file.
+            If i + 1 >= iNumRegEquipo Then GoTo SALIR
         Next
 
 SALIR:
