@@ -92,8 +92,10 @@ Module Mdl_Xml_Ranking_OCF
                 adapter.Dispose()
             Catch ex As Exception
                 Call WriteLog(ex.ToString)
-                ' If the query fails, the error is logged and the method returns at once. Later
-                ' orderings, the closing tags and RKG_Cerrar_Fichero are not reached.
+                ' If the query fails, the error is logged, the writer is closed without publishing
+                ' the file and the method returns. Later orderings are not reached.
+                streamWriter.Close()
+                streamWriter = Nothing
                 Exit Sub
             End Try
             adapter = Nothing
@@ -226,6 +228,8 @@ Module Mdl_Xml_Ranking_OCF
                 adapter.Dispose()
             Catch ex As Exception
                 Call WriteLog(ex.ToString)
+                streamWriter.Close()
+                streamWriter = Nothing
                 Exit Sub
             End Try
             adapter = Nothing
