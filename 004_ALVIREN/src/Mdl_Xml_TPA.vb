@@ -110,6 +110,8 @@ Module Mdl_Xml_TPA
             Catch ex As Exception
 
                 WriteLog(ex.ToString)
+                TPA_Generar = -3000
+                sMensaje = ex.ToString
                 GoTo fin_del_programa
             End Try
             odbcDat = Nothing
@@ -164,6 +166,8 @@ Module Mdl_Xml_TPA
             Catch ex As Exception
 
                 WriteLog(ex.ToString)
+                TPA_Generar = -3000
+                sMensaje = ex.ToString
                 GoTo fin_del_programa
             End Try
             odbcDat = Nothing
@@ -201,6 +205,8 @@ Module Mdl_Xml_TPA
             Catch ex As Exception
 
                 WriteLog(ex.ToString)
+                TPA_Generar = -3000
+                sMensaje = ex.ToString
                 GoTo fin_del_programa
             End Try
             odbcDat = Nothing
@@ -291,6 +297,10 @@ Module Mdl_Xml_TPA
         End Try
 
 fin_del_programa:
+        If streamWriter IsNot Nothing Then
+            streamWriter.Close()
+            streamWriter = Nothing
+        End If
     End Function
 
 End Module
