@@ -182,6 +182,7 @@ Module Mdl_EnviarLogs
                                 strName = strFtpLog.ftpDirectorioLog & fileToCompress.Name & ".gz"
                                 intRet = objFTP.subirFichero((fileToCompress.FullName & ".gz"), strFtpLog.ftpAdd, strFtpLog.ftpUser, strFtpLog.ftpPassword, _
                                                                        strName, True, strRet)
+                                WriteLog("Compress, subirFichero " & strName & " ret: " & intRet & ", msg: " & strRet)
                             Catch ex As Exception
                                 WriteLog("Compress, Err: " & ex.ToString)
                             End Try
