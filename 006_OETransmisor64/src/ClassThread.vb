@@ -444,9 +444,9 @@ Public Class ClassThread
                         End If
                         WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         ' The Resultado column receives the send code. Transmitir treats 0 as
                         ' delivered and any other value as a failed attempt.
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.HTTP_COPA_SIMPLE, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
@@ -469,7 +469,7 @@ Public Class ClassThread
                         sHoraFin = sHoraFin & "T" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
                         sHoraFin = sHoraFin & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
                         sHoraFin = sHoraFin & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If iErrorWeb = 0 Then
                             arrTransmisiones(indiceCliente, indiceElemento).idEstadoTrs = EstadoTrs.TERMINADO
                         Else
@@ -503,9 +503,9 @@ Public Class ClassThread
 
                         End If
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 0, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 0, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.FTP_PUSH, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
 
                     Case TipoProto.SFTP
@@ -523,7 +523,7 @@ Public Class ClassThread
                         sHoraFin = sHoraFin & "T" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
                         sHoraFin = sHoraFin & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
                         sHoraFin = sHoraFin & ":" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If iErrorWeb = 0 Then
                             arrTransmisiones(indiceCliente, indiceElemento).idEstadoTrs = EstadoTrs.TERMINADO
                         Else
@@ -552,9 +552,9 @@ Public Class ClassThread
 
                         End If
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 0, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 0, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.SFTP, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
 
 
@@ -603,9 +603,9 @@ Public Class ClassThread
                         End If
                         WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.HTTP_EVTETIA_XML, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
 
 
@@ -651,9 +651,9 @@ Public Class ClassThread
                         End If
                         WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.HTTP_PRISA_XML, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
                     Case TipoProto.HTTP_EVTETIA_FILE
                         'Segun lo acordado con el cliente:
@@ -700,9 +700,9 @@ Public Class ClassThread
                         End If
                         WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         If arrTransmisiones(indiceCliente, indiceElemento).idServicio = -1 Then
-                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                            WriteLogThread(Me.FicheroLog, "Error en idServicio = -1: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         End If
-                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceTransmitir).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
+                        WriteLogThread(Me.FicheroLog, "Archivo transmitido, Resultado: " & sMensajeHttp & ". Datos transmision: " & Me.DirectorioTransmision & arrServicios(indiceElemento).nbServicio & " a " & arrClientes(indiceCliente).HttpData.Url, 1, NivelTrace)
                         Call ActualizarResultado(arrClientes(indiceCliente).idCliente, arrTransmisiones(indiceCliente, indiceElemento).idServicio, arrServicios(indiceElemento).nbServicio, arrServicios(indiceElemento).idCompe, arrServicios(indiceElemento).SiglasServicio, sHoraFin, sHoraInicio, 0, TipoTransmision.HTTP_EVTETIA_FILE, iErrorWeb, sMensajeHttp, Maquina, arrServicios(indiceElemento).ArchivoCopia, arrServicios(indiceElemento).ClaveArchivo, 0)
 
                 End Select
@@ -718,12 +718,15 @@ Public Class ClassThread
 
         Catch ex As Exception
             WriteLogThread(Me.FicheroLog, "ERROR Transmitir,  Cliente: " & arrClientes(indiceCliente).Cliente & ", Servicio: " & arrServicios(indiceElemento).nbServicio & ". Err: " & ex.ToString, 0, NivelTrace)
-            arrClientes(indiceCliente).Estado = Estado.BUSY
+            arrClientes(indiceCliente).Estado = ESTADO_TRS_LIBRE
             GuardarComoCorreo(odbcMySqlTH, "Oe_Transmisor_64Error Transmisor", "Maquina: " & Maquina & ", Cliente: " & arrClientes(indiceCliente).Cliente & ", Servicio: " & arrServicios(indiceElemento).nbServicio & ". Transmitir: " & ex.ToString)
-            ' An exception counts as one attempt and puts the item back in ERROR. The switch to
-            ' TERMINADO_ERROR only happens when a send returns an error code.
+            ' An exception counts as one attempt and puts the item back in ERROR, or in
+            ' TERMINADO_ERROR once the retry limit is passed.
             arrTransmisiones(indiceCliente, indiceElemento).idEstadoTrs = EstadoTrs.ERROR
             arrTransmisiones(indiceCliente, indiceElemento).nReintentos = arrTransmisiones(indiceCliente, indiceElemento).nReintentos + 1
+            If NumMaxReintentos > 0 And arrTransmisiones(indiceCliente, indiceElemento).nReintentos > NumMaxReintentos Then
+                arrTransmisiones(indiceCliente, indiceElemento).idEstadoTrs = EstadoTrs.TERMINADO_ERROR
+            End If
             Return False
         End Try
 
@@ -1114,7 +1117,7 @@ Public Class ClassThread
             sRespuesta = Replace(sRespuesta, Chr(9), " ")
             SqlSentence = SqlSentence & ",'" & EscaparSQL(sRespuesta) & "'"
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(Maquina)) & "'"
-            SqlSentence = SqlSentence & ",'a'"
+            SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(FicheroEnviado)) & "'"
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(idFicheroEnviado)) & "'"
             SqlSentence = SqlSentence & "," & Trim(idCompe)
             SqlSentence = SqlSentence & ",'" & EscaparSQL(Trim(siglasProducto)) & "'"
@@ -1206,10 +1209,11 @@ Public Class ClassThread
         Try
             reqFTP = CType(System.Net.FtpWebRequest.Create(New Uri(myUri)), System.Net.FtpWebRequest)
         Catch ex As Exception
-            reqFTP.Credentials = Nothing
+            If Not IsNothing(reqFTP) Then reqFTP.Credentials = Nothing
             WriteLogThread(Me.FicheroLog, ex.Message, 0, Me.NivelTrace)
             sMensaje = ex.Message & ". " & ex.ToString
             iErrorResp = 1
+            Return iErrorResp
 
         End Try
         Try
@@ -1300,6 +1304,7 @@ Public Class ClassThread
                     End If
 
                 End If
+                respFTP.Close()
             Catch ex As Exception
                 ' If the size query itself fails, the upload stays reported as OK.
                 WriteLogThread(Me.FicheroLog, ex.Message & ". " & ex.ToString, 0, Me.NivelTrace)
@@ -1309,6 +1314,7 @@ Public Class ClassThread
 
         Catch ex As Exception
             WriteLogThread(Me.FicheroLog, "Error: " & ex.Message & "FicheroDestino: " & myUri & ". ", 0, Me.NivelTrace)
+            fShortStream.Close()
             sMensaje = ex.Message & ". " & ex.ToString
             iErrorResp = 1
         End Try
@@ -1367,6 +1373,7 @@ Public Class ClassThread
         mistream = System.IO.File.OpenRead(RutaLocal("c:\drasara\srml-23-2016-results.xml"))
         sftp.UploadFile(mistream, "srml-23-2016-results.xml", True)
         mistream.Close()
+        mistreamwriter.Close()
         sftp.Disconnect()
         sftp.Dispose()
 
@@ -1465,6 +1472,7 @@ Public Class ClassThread
             Catch ex As Exception
                 WriteLogThread(Me.FicheroLog, ex.Message, 0, Me.NivelTrace)
                 sMensaje = "subirFicheroViaSFTP, sftp.Connect. " & ex.Message & ". " & ex.ToString
+                sftp.Dispose()
                 iErrResult = 1
                 Return iErrResult
             End Try
@@ -1476,6 +1484,8 @@ Public Class ClassThread
             Catch ex As Exception
                 WriteLogThread(Me.FicheroLog, ex.Message, 0, Me.NivelTrace)
                 sMensaje = "subirFicheroViaSFTP, sftp.UploadFile. " & ex.Message & ". " & ex.ToString
+                mistream.Close()
+                sftp.Dispose()
                 iErrResult = 1
                 Return iErrResult
             End Try
@@ -1545,9 +1555,12 @@ Public Class ClassThread
                         Catch ex As Exception
                             WriteLogThread(sLogfile, "No se puede actualizar el resultado guardado en el archivo " & sFicheroResultados & Err.ToString & " SentenciaSQL = " & vectorSentencia(i), 0, Me.NivelTrace)
                             bError = True
-                            ' The first failing statement stops the batch and leaves the file in
-                            ' place. Statements before it have already been executed and will run
-                            ' again on the next call.
+                            ' The first failing statement stops the batch. The file is rewritten
+                            ' with that statement and the ones after it, so statements already
+                            ' executed do not run again on the next call.
+                            Dim vectorPendiente(UBound(vectorSentencia) - i) As String
+                            Array.Copy(vectorSentencia, i, vectorPendiente, 0, vectorPendiente.Length)
+                            System.IO.File.WriteAllLines(RutaLocal(sFicheroResultados), vectorPendiente)
                             Exit Sub
                         End Try
                     Next
