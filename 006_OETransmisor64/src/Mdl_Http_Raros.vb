@@ -27,9 +27,10 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
 
         ' Gives "yyyyMMddTHHmmss,<offset>Z". At UTC+1 the tail is ",3600Z": the offset in seconds,
         ' followed by a literal Z.
-        sTS = Format(My.Computer.Clock.LocalTime.Year, "0000") & Format(My.Computer.Clock.LocalTime.Month, "00") & Format(My.Computer.Clock.LocalTime.Day, "00")
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sTS = Format(dtAhora.Year, "0000") & Format(dtAhora.Month, "00") & Format(dtAhora.Day, "00")
 
-        sTS = sTS & "T" & Format(My.Computer.Clock.LocalTime.Hour, "00") & Format(My.Computer.Clock.LocalTime.Minute, "00") & Format(My.Computer.Clock.LocalTime.Second, "00")
+        sTS = sTS & "T" & Format(dtAhora.Hour, "00") & Format(dtAhora.Minute, "00") & Format(dtAhora.Second, "00")
 
         sTS = sTS & "," & Trim(GetOffsetTime) & "Z"
 
@@ -106,25 +107,16 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
         strMultipart = strMultipart & vbCrLf & Trim(arrServicios(indiceElemento).idCompeUnico) & vbCrLf
 
         strMultipart = strMultipart & "--" & boundary & vbCrLf
-
-        strMultipart = strMultipart & "--" & boundary & vbCrLf
         strMultipart = strMultipart & "Content-Disposition: form-data; name=""ID_TEMP""" & vbCrLf
         strMultipart = strMultipart & vbCrLf & Trim(arrServicios(indiceElemento).idTemp) & vbCrLf
-
-        strMultipart = strMultipart & "--" & boundary & vbCrLf
 
         strMultipart = strMultipart & "--" & boundary & vbCrLf
         strMultipart = strMultipart & "Content-Disposition: form-data; name=""ID_DEP""" & vbCrLf
         strMultipart = strMultipart & vbCrLf & Trim(arrServicios(indiceElemento).idDep) & vbCrLf
 
         strMultipart = strMultipart & "--" & boundary & vbCrLf
-
-        strMultipart = strMultipart & "--" & boundary & vbCrLf
         strMultipart = strMultipart & "Content-Disposition: form-data; name=""TIPO_FICH""" & vbCrLf
         strMultipart = strMultipart & vbCrLf & arrServicios(indiceElemento).SiglasServicio & vbCrLf
-
-        strMultipart = strMultipart & "--" & boundary & vbCrLf
-
 
         strMultipart = strMultipart & "--" & boundary & vbCrLf
         strMultipart = strMultipart & "Content-Disposition: form-data; name=""ID_COMP_TEMP""" & vbCrLf
@@ -132,9 +124,7 @@ Module Mdl_Http_Raros 'en este modulo guardo las cosas raras que me mandan los c
 
         strMultipart = strMultipart & "--" & boundary & vbCrLf
 
-        strMultipart = strMultipart & "--" & boundary & vbCrLf
-
-        Dim ftype As String = "text/html; charset=\""UTF-8\"""
+        Dim ftype As String = "text/html; charset=""UTF-8"""
         Dim fname As String = "fn"
 
         If arrServicios(indiceElemento).SiglasServicio = "CGF" Then
