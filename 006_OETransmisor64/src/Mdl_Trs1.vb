@@ -157,6 +157,7 @@ Module Mdl_Trs1
             strArchivoEncontrado.SiglasServicioEnHeader = "POP"
         End If
 
+        Try
         Select Case UBound(strParametrosIni)
             ' Names with one to three parts add nothing beyond the header data.
             Case 0
@@ -196,7 +197,7 @@ Module Mdl_Trs1
 
                     Case Else
 
-                        strArchivoEncontrado.idTabla = strParametrosIni(3) 'posición 3 de la cabecera
+                        strArchivoEncontrado.idTabla = GetIdtabla(strParametrosIni(3)) 'posición 3 de la cabecera
                         strArchivoEncontrado.idLoc = strParametrosIni(4)  'posición 4 de la cabecera
 
                 End Select
@@ -207,6 +208,9 @@ Module Mdl_Trs1
                 strArchivoEncontrado.idVis = strParametrosIni(5)  'posición 5 de la cabecera
 
         End Select
+        Catch ex As Exception
+            WriteLog("ObtenerDatosArchivoGS, ERROR: nombre de archivo no válido: " & strArchivoEncontrado.nbServicio & ". ERROR: " & ex.ToString(), 0)
+        End Try
 
     End Sub
 
@@ -567,7 +571,7 @@ Module Mdl_Trs1
     End Sub
 
     ''' <summary>
-    ''' The result is always True. A failed save is only written to the log.
+    ''' The result is False when the save fails. A failed save is written to the log.
     ''' </summary>
     Public Function CopiarArchivoADirTrasmision(ByVal FicheroATransmitir As String, ByVal indiceServicio As Integer) As Boolean
 
@@ -592,14 +596,15 @@ Module Mdl_Trs1
         Try
 
             'Necesitamos un string que contenga Año, Mes, día, hora, minuto, segundo, milisegundo y Id maquina
-            strFechaAno = String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year)
-            strFechaAno = strFechaAno & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month)
-            strFechaAno = strFechaAno & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day)
+            Dim ahora As DateTime = My.Computer.Clock.LocalTime
+            strFechaAno = String.Format("{0:0000}", ahora.Year)
+            strFechaAno = strFechaAno & String.Format("{0:00}", ahora.Month)
+            strFechaAno = strFechaAno & String.Format("{0:00}", ahora.Day)
 
-            milisecondStr = String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
-            milisecondStr = milisecondStr & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
-            milisecondStr = milisecondStr & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
-            milisecondStr = milisecondStr & String.Format("{0:000}", My.Computer.Clock.LocalTime.Millisecond)
+            milisecondStr = String.Format("{0:00}", ahora.Hour)
+            milisecondStr = milisecondStr & String.Format("{0:00}", ahora.Minute)
+            milisecondStr = milisecondStr & String.Format("{0:00}", ahora.Second)
+            milisecondStr = milisecondStr & String.Format("{0:000}", ahora.Millisecond)
 
             ' The key is date (8 digits), time to the millisecond (9) and machine id padded to 3
             ' digits: 20 characters. A machine id above 999 makes it longer.
@@ -609,6 +614,7 @@ Module Mdl_Trs1
 
         Catch ex As Exception
             WriteLog("CopiarArchivoADirTrasmision, ERROR: No se puede guardar el archivo: " & FicheroATransmitir & " en la base de datos. ERROR: " & ex.ToString(), 0)
+            bRes = False
 
         End Try
 
