@@ -81,7 +81,9 @@ Module Mdl_Pruebas
         strFecha = GetFechaHoy_yyyy_mm_dd_hh_mm_ss("Z")
         errorTitle = Mid(Leer_Nombre_Maquina(), 1, 30)
 
-        AbrirBBDD("W", bX64)
+        If AbrirBBDD("W", bX64) = False Then
+            Exit Sub
+        End If
 
         'Standard
         idCompeticion(0) = 2192
