@@ -130,14 +130,18 @@ Module Mdl_Main
 
         Dim bCambioLog As Boolean
 
-        bCambioLog = ComprobarSiCambioDeLog()
+        Try
+            bCambioLog = ComprobarSiCambioDeLog()
 
-        If bCambioLog Then
-            ' These calls run outside the Try. An exception here skips the re-enable below and
-            ' the timer stays off.
-            BorrarRecorriendoDirectorios("c:\infofutbol\log", 20)
-            BorrarRecorriendoDirectorios("c:\infofutbol\Flash", 20)
-        End If
+            If bCambioLog Then
+                ' These calls have their own Try so a failure here is logged and the rest of
+                ' the tick still runs.
+                BorrarRecorriendoDirectorios("c:\infofutbol\log", 20)
+                BorrarRecorriendoDirectorios("c:\infofutbol\Flash", 20)
+            End If
+        Catch ex As Exception
+            WriteLog("ElapsedTimer, Err = " & ex.ToString)
+        End Try
 
         Try
 
