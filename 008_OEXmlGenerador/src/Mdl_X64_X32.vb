@@ -38,16 +38,17 @@ Module Mdl_X64_X32
         cmd = New OdbcCommand(sSql, odbcMySQL)
         cmd.Parameters.AddWithValue("?", UCase(sownName))
         Try
-            ' If the claim throws, iRet stays 0 and the method returns below without touching any
-            ' row.
+            ' If the claim throws, iRet is set to -1 and the method returns below without touching
+            ' any row.
             iRet = cmd.ExecuteNonQuery()
         Catch err As Exception
             WriteLog("ComprobarEnviosPendientes, " & err.ToString)
+            iRet = -1
         End Try
         cmd = Nothing
 
         WriteLog("ComprobarEnviosPendientes. Peticiones de generar archivos XML =  " & Trim(iRet))
-        If (iRet = 0) Then
+        If (iRet < 0) Then
             Return
         End If
 
@@ -61,9 +62,16 @@ Module Mdl_X64_X32
             adapter.Dispose()
         Catch err As Exception
             WriteLog("ComprobarEnviosPendientes, SQL sentence: " & sSql & ". ERR: " & err.ToString)
+            If adapter IsNot Nothing Then
+                adapter.SelectCommand.Dispose()
+                adapter.Dispose()
+            End If
             Return
         End Try
         adapter = Nothing
+        If (dt.Rows.Count = 0) Then
+            Return
+        End If
 
 
         bErr = False
@@ -208,8 +216,7 @@ Module Mdl_X64_X32
                     'abrimos la basse de datos MySql
                     If Not AbrirBBDD("W", bX64) Then
                         ' Leaving here keeps this run's rows at Enviado = 100 under this machine's
-                        ' name; they are read again only on a later run whose claim at the top
-                        ' updates at least one new row.
+                        ' name; they are read again on a later run.
                         Exit Sub
                     End If
                     bErr = False
