@@ -62,6 +62,10 @@ Public Class Form1
 
 
         RetVal = GeneradorXml.Generar_Xml(odbcMySQL, "TPA", "C:", "c:", "\Infofutbol\Flash\", "c:", "\infofutbol\OnLine\", Modelo, DirXml)
+        If RetVal <> 0 Then
+            MsgBox("ERROR!!. " & DirXml)
+            Exit Sub
+        End If
 
 
         DirXml = ""
@@ -70,7 +74,7 @@ Public Class Form1
 
 
 
-        ' The TPA result in RetVal is overwritten here, and DirXml was emptied just before, so the
+        ' TTV runs only after TPA succeeded, and DirXml was emptied just before, so the
         ' message reflects only the TTV run.
         RetVal = GeneradorXml.Generar_Xml(odbcMySQL, "TTV", "C:", "c:", "\Infofutbol\Flash\", "c:", "\Infofutbol\OnLine\", Modelo, DirXml)
         ' The connection reference is cleared after both calls, so a second click opens a new one
@@ -266,8 +270,12 @@ Public Class Form1
 
         End Select
 
+        If RetVal <> 0 Then
+            MsgBox("ERROR!!. " & DirXml)
+            Exit Sub
+        End If
 
-        ' The result of Generar_Clasificacion above is overwritten here, so only the TX1 call
+        ' A failed Generar_Clasificacion is reported above; otherwise only the TX1 call
         ' decides the message. DirXml is not cleared between the two calls, so this call receives
         ' whatever text the first one left in it.
         Select Case iModoTrabajo
@@ -842,9 +850,13 @@ Public Class Form1
         Modelo = "COM=1172" 'codigo competicion
 
         ' Two DCG runs for the same competition: the first writes to the OnLine folder, the second
-        ' passes "1" and "remoto". Only the second RetVal is checked, and DirXml carries over from
-        ' the first run into the second.
+        ' passes "1" and "remoto". The first RetVal is checked before the second run, and DirXml
+        ' carries over from the first run into the second.
         RetVal = GeneradorXml.Generar_Xml(odbcMySQL, "DCG", "C:", "C:", "\Infofutbol\Flash\", "c:", "\infofutbol\OnLine\", Modelo, DirXml)
+        If RetVal <> 0 Then
+            MsgBox("ERROR!!. " & DirXml)
+            Exit Sub
+        End If
 
 
         ' No iModoTrabajo branch in this handler, so this call always runs.
