@@ -148,8 +148,8 @@ Module Mdl_Funciones
     End Sub
     ''' <summary>
     ''' Stores the file text in Envios_Ficheros, then writes its queue row in Envios_Resultados. It
-    ''' returns 0, or -5300 with the exception text in sMensaje. A failure of either insert is
-    ''' ignored, and the success message is still set.
+    ''' returns 0, or -5300 with the exception text in sMensaje. A failure of either insert also
+    ''' returns -5300.
     ''' </summary>
     Public Function SalvarFicheroAEnviar(ByVal idMaquina As String, ByVal szFile As String, ByRef sMensaje As String) As Integer
         strDatosEnvio.Archivo = "c:\drasara\online\CNC_30457.Xml"
@@ -204,6 +204,7 @@ Module Mdl_Funciones
             Try
                 rs = db.ExecuteNonQuery
             Catch ex As Exception
+                Throw
             End Try
             ' Pairs of the form "key"="value", joined by ###. The start reads
             ' "SS"="CNC"###"SSH"="CNC"###"idC"="30457"...
@@ -276,6 +277,7 @@ Module Mdl_Funciones
             Try
                 rs = db.ExecuteNonQuery
             Catch ex As Exception
+                Throw
             End Try
             sMensaje = "FICHEROS GENERADOS Y GUARDADOS EN LA BASE DE DATOS PARA SU ENVIO"
         Catch ex As Exception
