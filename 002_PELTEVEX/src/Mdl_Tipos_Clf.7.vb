@@ -1,7 +1,7 @@
 Partial Module Mdl_Tipos_Clf
     ''' <summary>
     ''' Ranks each group by points per match, then points, goal difference, goals for and team id.
-    ''' The return value is always whatever ClasificacionGolAverage returns.
+    ''' The return value is whatever ClasificacionGolAverage returns, unless a group fails.
     ''' </summary>
     Function ClasificacionTipo43(szTabla As String) As Integer
         Dim DtResultados As DataTable = DsClasificacion.Tables(szTabla)
@@ -107,7 +107,7 @@ Partial Module Mdl_Tipos_Clf
         Next I
 
         PuestoCl = ClasificacionGolAverage(szTabla, 0) 'Comprobar clasificaciones desempatadas
-        ClasificacionTipo43 = PuestoCl
+        If ClasificacionTipo43 = 0 Then ClasificacionTipo43 = PuestoCl
 
     End Function
     ''' <summary>
@@ -268,8 +268,9 @@ Partial Module Mdl_Tipos_Clf
                 ClasificacionTipo45 = 10000
             End Try
         Next I
-        ' The return value is always whatever ClasificacionGolAverageSelecciones returns.
-        ClasificacionTipo45 = ClasificacionGolAverageSelecciones(szTabla, 0) 'Comprobar clasificaciones desempatadas
+        ' The return value is whatever ClasificacionGolAverageSelecciones returns, unless a group failed.
+        Dim ClfDesempatada As Integer = ClasificacionGolAverageSelecciones(szTabla, 0) 'Comprobar clasificaciones desempatadas
+        If ClasificacionTipo45 = 0 Then ClasificacionTipo45 = ClfDesempatada
 
     End Function
 
@@ -358,9 +359,9 @@ Partial Module Mdl_Tipos_Clf
         Next I
 
         ' The head-to-head tie-break only runs with home-and-away fixtures. Otherwise the function
-        ' returns 0.
+        ' returns 0, or 10000 if a group failed.
         If bIdaYVuelta Then ClfDesempatada = ClasificacionGolAverage(szTabla, 0) 'Comprobar clasificaciones desempatadas
-        ClasificacionTipo46 = ClfDesempatada
+        If ClasificacionTipo46 = 0 Then ClasificacionTipo46 = ClfDesempatada
 
     End Function
 End Module
