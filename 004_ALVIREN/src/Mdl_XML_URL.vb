@@ -123,7 +123,8 @@ Module Mdl_Xml_URL
         sLinea = sLinea & " DIV=""" & Trim(CStr(Datos_Compe.Division)) & """"
         ' The timestamp is 14 digits, yyyyMMddHHmmss, in local time. The clock is read once per
         ' part, so the parts can straddle a second boundary.
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dtAhora.Year) & String.Format("{0:00}", dtAhora.Month) & String.Format("{0:00}", dtAhora.Day) & String.Format("{0:00}", dtAhora.Hour) & String.Format("{0:00}", dtAhora.Minute) & String.Format("{0:00}", dtAhora.Second) & """"
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea & " TEMP=""" & Trim(CStr(Datos_Compe.Temporada)) & """"
 
@@ -188,7 +189,7 @@ Module Mdl_Xml_URL
 
             sLinea = "<URL ID=""" & Trim(CStr(tablaPrincipal.Rows(i)("idEquipo"))) & """"
             sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(CStr(tablaPrincipal.Rows(i)("nbEquipo")))) & """"
-            sLinea = sLinea & " DES=""" & Trim(CStr(tablaPrincipal.Rows(i)("nbAlias"))) & """"
+            sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(CStr(tablaPrincipal.Rows(i)("nbAlias")))) & """"
             sLinea = sLinea & "></URL>"
             streamWriter.WriteLine(vbTab & vbTab & sLinea)
 
@@ -234,7 +235,7 @@ Module Mdl_Xml_URL
             ' CE is the team recorded for the driver in that season.
             sLinea = sLinea & " CE=""" & Trim(CStr(tablaPrincipal.Rows(i)("idEquipo"))) & """"
             sLinea = sLinea & " NB=""" & ANSI_To_UTF8(Trim(CStr(tablaPrincipal.Rows(i)("nbJugador")))) & """"
-            sLinea = sLinea & " DES=""" & Trim(CStr(tablaPrincipal.Rows(i)("nbAlias"))) & """"
+            sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(CStr(tablaPrincipal.Rows(i)("nbAlias")))) & """"
             sLinea = sLinea & "></URL>"
             streamWriter.WriteLine(vbTab & vbTab & sLinea)
 
