@@ -46,14 +46,15 @@ Module Mdl_X64_X32
             iRet = Cmd.ExecuteNonQuery()
         Catch ex As Exception
             WriteLog("ComprobarEnviosPendientes, " & ex.ToString)
+            iRet = -1
         End Try
         Cmd = Nothing
 
         WriteLog("ComprobarEnviosPendientes. Peticiones de generar archivos XML =  " & Trim(iRet))
 
-        ' iRet is also 0 when the claim UPDATE throws. Rows left at 100 by an earlier early exit
-        ' are only picked up again when a new claim succeeds.
-        If iRet = 0 Then Exit Sub
+        ' iRet is -1 when the claim UPDATE throws. Rows left at 100 by an earlier early exit are
+        ' picked up again by the next run whose claim succeeds.
+        If iRet < 0 Then Exit Sub
 
         ' This also returns rows that this machine claimed earlier and never finished, so the
         ' count can exceed the rows just claimed.
@@ -71,6 +72,7 @@ Module Mdl_X64_X32
             DA.Dispose()
         Catch ex As Exception
             WriteLog("ComprobarEnviosPendientes, SQL sentence: " & MySQL & ". ERR: " & ex.ToString)
+            If DA IsNot Nothing Then DA.Dispose()
             Exit Sub
         End Try
         DA = Nothing
