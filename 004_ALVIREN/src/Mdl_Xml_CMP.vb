@@ -33,6 +33,7 @@ Module Mdl_Xml_CMP
         ' store folder must already exist. Nothing here catches the exception thrown when it does
         ' not, so it reaches the caller.
         streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirAlmacen & sFichero_XML), False, System.Text.Encoding.UTF8)
+        Try
 
         'Version
         streamWriter.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " standalone=" & Chr(34) & "yes" & Chr(34) & "?>")
@@ -78,6 +79,11 @@ Module Mdl_Xml_CMP
              streamWriter.WriteLine(vbTab & "</Equipaciones>")
 
         streamWriter.WriteLine("</Competicion>")
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
 
         ' The file must be flushed and closed before the node check and the copies below read it
         ' from disk.
@@ -191,12 +197,13 @@ CMP_Generar_Salir:
 
         sLinea = sLinea & " DIV=" & Chr(34) & Trim(Datos_Compe.Division) & Chr(34)
         ' TS is the local time as 14 digits, year first, seconds last.
-        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) &
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) &
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) &
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) &
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) &
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+        Dim dAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", dAhora.Year) &
+                                             String.Format("{0:00}", dAhora.Month) &
+                                             String.Format("{0:00}", dAhora.Day) &
+                                             String.Format("{0:00}", dAhora.Hour) &
+                                             String.Format("{0:00}", dAhora.Minute) &
+                                             String.Format("{0:00}", dAhora.Second) & Chr(34)
         sLinea = sLinea & " WIDSEASON=" & Chr(34) & Trim(Datos_Compe.idSeasonElvitra) & Chr(34)
         If Datos_Compe.idCompeElvitra = -1 Then
             sLinea = sLinea & " WIDCOMP=" & Chr(34) & "-1" & Chr(34)
