@@ -23,6 +23,7 @@ Module Mdl_Xml_URL
         ' False overwrites any earlier file of the same name. The competition folder must already
         ' exist, or StreamWriter throws.
         streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & sDirectorioFinal & sFichero_XML), False, System.Text.Encoding.UTF8)
+        Try
 
 
         ' The declared encoding matches the writer's UTF8 encoding.
@@ -47,6 +48,11 @@ Module Mdl_Xml_URL
         ' The file must be flushed and closed before validation and copying, because both read it
         ' back from disk.
         streamWriter.WriteLine("</" & "Competicion" & ">")
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
         streamWriter.Flush()
         streamWriter.Close()
         streamWriter = Nothing

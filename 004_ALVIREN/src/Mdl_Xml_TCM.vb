@@ -52,6 +52,7 @@ Module Mdl_Xml_TCM
         'Abrimos en archivo
         '------------------------------
         streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML), False, System.Text.Encoding.UTF8)
+        Try
 
         '------------------------------
         'Formamos la cabecera
@@ -99,6 +100,11 @@ Module Mdl_Xml_TCM
         'Fin del archivo
         '------------------------------
         streamWriter.WriteLine("</Competiciones>")
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
         '------------------------------
         streamWriter.Flush()
         streamWriter.Close()
@@ -172,6 +178,7 @@ Module Mdl_Xml_TCM
         'Abrimos en archivo
         '------------------------------
         streamWriter = New System.IO.StreamWriter(RutaLocal(Datos_DLL.Unidad_Almacen & Directorio & sFichero_XML), False, System.Text.Encoding.UTF8)
+        Try
 
         '------------------------------
         'Formamos la cabecera
@@ -202,6 +209,11 @@ Module Mdl_Xml_TCM
         'Fin del archivo
         '------------------------------
         streamWriter.WriteLine("</Competiciones>")
+        Catch
+            streamWriter.Close()
+            streamWriter = Nothing
+            Throw
+        End Try
         '------------------------------
         streamWriter.Flush()
         streamWriter.Close()
