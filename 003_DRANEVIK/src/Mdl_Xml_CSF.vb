@@ -913,12 +913,13 @@ CSF_FIN:
 
         ' TS has fourteen digits from local time: a four-digit year, then month, day, hour, minute
         ' and second at two digits each.
-        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & _
-                 String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & _
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year) & _
+                 String.Format("{0:00}", dtAhora.Month) & _
+                 String.Format("{0:00}", dtAhora.Day) & _
+                 String.Format("{0:00}", dtAhora.Hour) & _
+                 String.Format("{0:00}", dtAhora.Minute) & _
+                 String.Format("{0:00}", dtAhora.Second) & _
                  Chr(34)
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea & " TEMP=""" & Trim(CStr(Datos_Compe.Temporada)) & """"

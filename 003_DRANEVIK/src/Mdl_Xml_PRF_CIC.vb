@@ -163,9 +163,10 @@ Module Mdl_Xml_PRF_CIC
         sLinea = sLinea & " FN=""" & Trim(sFichero_XML) & """"
         sLinea = sLinea & " FG=""" & Trim(sFichero_XML) & """"
         ' TS is 14 digits in year, month, day, hour, minute, second order. For example, 09:07:05
-        ' ends the value with "090705". Each part reads the clock again.
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                                        String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        ' ends the value with "090705". All parts come from one clock read.
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dtAhora.Year) & String.Format("{0:00}", dtAhora.Month) & String.Format("{0:00}", dtAhora.Day) & _
+                                        String.Format("{0:00}", dtAhora.Hour) & String.Format("{0:00}", dtAhora.Minute) & String.Format("{0:00}", dtAhora.Second) & """"
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea & " TEMP=""" & Trim(Datos_Compe.Temporada) & """"
         sLinea = sLinea & "></DG>"

@@ -1592,9 +1592,10 @@ Module Mdl_Xml_PRF_MOTOR_MySql
 
         sLinea = sLinea & " FN=" & Chr(34) & Trim(sFichero_XML) & Chr(34)
         sLinea = sLinea & " FG=" & Chr(34) & Trim(sFichero_XML) & Chr(34)
-        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                        String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                        String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year) & String.Format("{0:00}", dtAhora.Month) & _
+                        String.Format("{0:00}", dtAhora.Day) & String.Format("{0:00}", dtAhora.Hour) & _
+                        String.Format("{0:00}", dtAhora.Minute) & String.Format("{0:00}", dtAhora.Second) & Chr(34)
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
         sLinea = sLinea & " TEMP=" & Chr(34) & Trim(CStr(Datos_Compe.Temporada)) & Chr(34)
 

@@ -131,12 +131,13 @@ Module Mdl_Xml_ALI
         '
         sLinea = Replace(sLinea, "ALIAS2=", "ALIAS=")
         ' Fourteen digits of local time, from the year down to the second.
-        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & _
-                                             String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & _
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year) & _
+                                             String.Format("{0:00}", dtAhora.Month) & _
+                                             String.Format("{0:00}", dtAhora.Day) & _
+                                             String.Format("{0:00}", dtAhora.Hour) & _
+                                             String.Format("{0:00}", dtAhora.Minute) & _
+                                             String.Format("{0:00}", dtAhora.Second) & _
                                 Chr(34)
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
         sLinea = sLinea & " TEMP=" & Chr(34) & Trim(Datos_Compe.Temporada) & Chr(34)

@@ -153,12 +153,13 @@ Module Mdl_Xml_CCO
         sLinea = sLinea & " FG=""" & sFichero_XML & """"
 
         ' TS is local time as yyyyMMddHHmmss, e.g. "20240305143007".
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year)
-        sLinea = sLinea & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month)
-        sLinea = sLinea & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day)
-        sLinea = sLinea & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour)
-        sLinea = sLinea & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute)
-        sLinea = sLinea & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second)
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dtAhora.Year)
+        sLinea = sLinea & String.Format("{0:00}", dtAhora.Month)
+        sLinea = sLinea & String.Format("{0:00}", dtAhora.Day)
+        sLinea = sLinea & String.Format("{0:00}", dtAhora.Hour)
+        sLinea = sLinea & String.Format("{0:00}", dtAhora.Minute)
+        sLinea = sLinea & String.Format("{0:00}", dtAhora.Second)
         sLinea = sLinea & """"
         sLinea = sLinea & " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea & " TEMP=""" & Trim(idTemporada) & """"

@@ -188,13 +188,14 @@ CERRAR:
         sLinea = sLinea & " FG=" & Chr(34) & Trim(sFichero_XML) & Chr(34)
         ' TS is the current local time as four-digit year, then month, day, hour, minute and
         ' second at two digits each, giving 14 digits in all.
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
         sLinea = sLinea & " TS=" & Chr(34) _
-                        & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) _
-                        & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) _
-                        & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) _
-                        & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) _
-                        & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) _
-                        & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) _
+                        & String.Format("{0:0000}", dtAhora.Year) _
+                        & String.Format("{0:00}", dtAhora.Month) _
+                        & String.Format("{0:00}", dtAhora.Day) _
+                        & String.Format("{0:00}", dtAhora.Hour) _
+                        & String.Format("{0:00}", dtAhora.Minute) _
+                        & String.Format("{0:00}", dtAhora.Second) _
                         & Chr(34)
         sLinea = sLinea & " WIDSEASON=" & Chr(34) & Trim(Datos_Compe.idSeasonElvitra) & Chr(34)
         sLinea = sLinea & " WIDCOMP=" & Chr(34) & Trim(Datos_Compe.idCompeElvitra) & Chr(34)

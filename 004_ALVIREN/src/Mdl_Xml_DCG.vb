@@ -109,22 +109,23 @@ Module Mdl_Xml_DCG
         ' Only the competition name goes through ANSI_To_UTF8. The other attributes are written as
         ' they are.
         sLinea = sLinea & " DES=""" & ANSI_To_UTF8(Trim(Datos_Compe.nbCompe)) & """"
-        ' FCH is yyyyMMdd and HOR is HHmm. TS is the 14-digit yyyyMMddHHmmss. Each part is a
-        ' separate clock read.
-        sLinea = sLinea & " FCH=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & """"
-        sLinea = sLinea & " HOR=""" & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & """"
+        ' FCH is yyyyMMdd and HOR is HHmm. TS is the 14-digit yyyyMMddHHmmss. All parts come from
+        ' one clock read.
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " FCH=""" & String.Format("{0:0000}", dtAhora.Year) & _
+                          String.Format("{0:00}", dtAhora.Month) & _
+                          String.Format("{0:00}", dtAhora.Day) & """"
+        sLinea = sLinea & " HOR=""" & String.Format("{0:00}", dtAhora.Hour) & _
+                          String.Format("{0:00}", dtAhora.Minute) & """"
         ' FN and FG both carry the file name.
         sLinea = sLinea & " FN=""" & Trim(sFichero_XML) & """"
         sLinea = sLinea & " FG=""" & Trim(sFichero_XML) & """"
-        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & _
-                          String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        sLinea = sLinea & " TS=""" & String.Format("{0:0000}", dtAhora.Year) & _
+                          String.Format("{0:00}", dtAhora.Month) & _
+                          String.Format("{0:00}", dtAhora.Day) & _
+                          String.Format("{0:00}", dtAhora.Hour) & _
+                          String.Format("{0:00}", dtAhora.Minute) & _
+                          String.Format("{0:00}", dtAhora.Second) & """"
         sLinea = sLinea & " DEP=""" & Trim(Datos_Compe.idDeporte) & """"
         sLinea = sLinea & " WIDSEASON=""" & Trim(Datos_Compe.idSeasonElvitra) & """"
         sLinea = sLinea & " WIDCOMP=""" & Trim(Datos_Compe.idCompeElvitra) & """"

@@ -151,14 +151,15 @@ Module Mdl_Xml_PB3
             sLinea += " CEnV=""" & Trim(str_Datos_Equipo_Vis.idEntrenador) & """"
             sLinea += " FN=""" & sFichero_XML & """"
             sLinea += " FG=""" & sFichero_XML & """"
-            ' Local generation time as yyyyMMddHHmmss. Today and TimeOfDay are read separately.
+            ' Local generation time as yyyyMMddHHmmss, from one clock read.
+            Dim dtAhora As Date = Now
             sLinea += " TS="""
-            sLinea += String.Format("{0:0000}", Year(Today))
-            sLinea += String.Format("{0:00}", Month(Today))
-            sLinea += String.Format("{0:00}", Day(Today))
-            sLinea += String.Format("{0:00}", Hour(TimeOfDay))
-            sLinea += String.Format("{0:00}", Minute(TimeOfDay))
-            sLinea += String.Format("{0:00}", Second(TimeOfDay))
+            sLinea += String.Format("{0:0000}", Year(dtAhora))
+            sLinea += String.Format("{0:00}", Month(dtAhora))
+            sLinea += String.Format("{0:00}", Day(dtAhora))
+            sLinea += String.Format("{0:00}", Hour(dtAhora))
+            sLinea += String.Format("{0:00}", Minute(dtAhora))
+            sLinea += String.Format("{0:00}", Second(dtAhora))
             sLinea += """"
 
             sLinea += "></DG>"

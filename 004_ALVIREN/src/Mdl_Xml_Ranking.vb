@@ -433,7 +433,8 @@ Module Mdl_Xml_Ranking
         sLinea = sLinea + Get_Atributos_CODF_JOR()
         sLinea = sLinea + Get_Atributos_CE_EQ()
         ' Local time as yyyyMMddHHmmss.
-        sLinea = sLinea + " TS=""" & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) & String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & """"
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea + " TS=""" & String.Format("{0:0000}", dtAhora.Year) & String.Format("{0:00}", dtAhora.Month) & String.Format("{0:00}", dtAhora.Day) & String.Format("{0:00}", dtAhora.Hour) & String.Format("{0:00}", dtAhora.Minute) & String.Format("{0:00}", dtAhora.Second) & """"
         sLinea = sLinea + " IDUNICO=""" & Trim(Datos_Compe.idCompeUnico) & """"
         sLinea = sLinea + " TEMP=""" & Trim(CStr(Datos_Compe.Temporada)) & """"
         sLinea = sLinea + "></DG>"

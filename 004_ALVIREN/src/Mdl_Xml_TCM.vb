@@ -263,12 +263,13 @@ Module Mdl_Xml_TCM
         sLinea = sLinea & " FG=" & Chr(34) & sFichero_XML & Chr(34)
         ' TS is local time as 14 digits: year, month, day, hour, minute and second with no
         ' separators.
-        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", My.Computer.Clock.LocalTime.Year) &
-                                              String.Format("{0:00}", My.Computer.Clock.LocalTime.Month) &
-                                              String.Format("{0:00}", My.Computer.Clock.LocalTime.Day) &
-                                              String.Format("{0:00}", My.Computer.Clock.LocalTime.Hour) &
-                                              String.Format("{0:00}", My.Computer.Clock.LocalTime.Minute) &
-                                              String.Format("{0:00}", My.Computer.Clock.LocalTime.Second) & Chr(34)
+        Dim dtAhora As Date = My.Computer.Clock.LocalTime
+        sLinea = sLinea & " TS=" & Chr(34) & String.Format("{0:0000}", dtAhora.Year) &
+                                              String.Format("{0:00}", dtAhora.Month) &
+                                              String.Format("{0:00}", dtAhora.Day) &
+                                              String.Format("{0:00}", dtAhora.Hour) &
+                                              String.Format("{0:00}", dtAhora.Minute) &
+                                              String.Format("{0:00}", dtAhora.Second) & Chr(34)
 
         sLinea = sLinea & " IDUNICO=" & Chr(34) & Trim(Datos_Compe.idCompeUnico) & Chr(34)
         sLinea = sLinea & " TEMP=" & Chr(34) & Trim(Datos_Compe.Temporada) & Chr(34)
