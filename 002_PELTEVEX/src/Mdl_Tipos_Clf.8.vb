@@ -1,3 +1,0 @@
-Partial Module Mdl_Tipos_Clf
-
-End Module
