@@ -268,10 +268,10 @@ Partial Module Mdl_Tipos_Clf
         '------------------------------------------------------
         'SEGUNDO ORDENACION: EN CASO DE QUE 2 EQUIPOS DEL MISMO GRUPO ESTÉN EMPATADOS ENTRE SÍ
         '------------------------------------------------------------
-        Dim noBorrar As Integer = ClasificacionGolAverageSelecciones(szTabla, 0)
+        Dim iGolAverage As Integer = ClasificacionGolAverageSelecciones(szTabla, 0)
         ' The return value comes from ClasificacionGolAverageSelecciones, unless a failing group
         ' set 10000.
-        If ClasificacionTipo41 = 0 Then ClasificacionTipo41 = noBorrar
+        If ClasificacionTipo41 = 0 Then ClasificacionTipo41 = iGolAverage
 
     End Function
 #End Region

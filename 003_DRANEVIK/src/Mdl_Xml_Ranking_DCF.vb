@@ -11,10 +11,10 @@ Module Mdl_Xml_Ranking_DCF
     '''''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Sub DCF_Generar_Equipos_OD()
         '/* INICIALIZA
-        Dim dfXXX As DataTable
+        Dim dtDatos As DataTable
         Dim rowXXX As DataRow
         Dim dataAdapter As odbc.OdbcDataAdapter
-        Dim rsXXX As Integer
+        Dim iFila As Integer
         Dim X1 As Short
         '/*
         Dim HOJ As Short
@@ -56,10 +56,10 @@ Module Mdl_Xml_Ranking_DCF
 
 
         ' INICIALIZA
-        dfXXX = New DataTable
+        dtDatos = New DataTable
         Try
             dataAdapter = New odbc.OdbcDataAdapter(sSQL, odbcMysql)
-            dataAdapter.Fill(dfXXX)
+            dataAdapter.Fill(dtDatos)
             dataAdapter.Dispose()
         Catch ex As System.Exception
             WriteLog(ex.ToString)
@@ -69,10 +69,10 @@ Module Mdl_Xml_Ranking_DCF
         End Try
         dataAdapter = Nothing
         '
-        For rsXXX = 0 To dfXXX.Rows.Count - 1
+        For iFila = 0 To dtDatos.Rows.Count - 1
             '** CABECERA
-            sLinea = "<EQU CE=" & Chr(34) & String.Format("{0:0000}", dfXXX.Rows(rsXXX).Item("idEquipo")) & Chr(34)
-            sLinea = sLinea & " NE=" & Chr(34) & ANSI_To_UTF8(Trim(dfXXX.Rows(rsXXX).Item("nbEquipo"))) & Chr(34)
+            sLinea = "<EQU CE=" & Chr(34) & String.Format("{0:0000}", dtDatos.Rows(iFila).Item("idEquipo")) & Chr(34)
+            sLinea = sLinea & " NE=" & Chr(34) & ANSI_To_UTF8(Trim(dtDatos.Rows(iFila).Item("nbEquipo"))) & Chr(34)
             sLinea = sLinea & ">"
             streamWriter.WriteLine(vbTab & vbTab & sLinea)
             '
@@ -80,12 +80,12 @@ Module Mdl_Xml_Ranking_DCF
             '// PASO 2: LEER LOS REGISTROS
             '//////////////////////////////////////////////////////////////////////////
             '
-            DCF_Generar_Equipos_Detalle(dfXXX.Rows(rsXXX), False, "0")
+            DCF_Generar_Equipos_Detalle(dtDatos.Rows(iFila), False, "0")
             '
             '** CIERRA
             streamWriter.WriteLine(vbTab & vbTab & "</EQU>")
-        Next rsXXX
-        dfXXX = Nothing
+        Next iFila
+        dtDatos = Nothing
         '
         streamWriter.WriteLine(vbTab & "</Equipos>")
         '
@@ -132,10 +132,10 @@ Module Mdl_Xml_Ranking_DCF
     '''''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Sub DCF_Preparar_Jugadores()
         '/* INICIALIZA
-        Dim dfXXX As DataTable
+        Dim dtDatos As DataTable
         Dim rowXXX As DataRow
         Dim dataAdapter As odbc.OdbcDataAdapter
-        Dim rsXXX As Integer
+        Dim iFila As Integer
         Dim sSQL As String
         Dim X1 As Int32
         Dim nFicheros As Int32
@@ -163,10 +163,10 @@ Module Mdl_Xml_Ranking_DCF
 
 
         ' INICIALIZA
-        dfXXX = New DataTable
+        dtDatos = New DataTable
         Try
             dataAdapter = New odbc.OdbcDataAdapter(sSQL, odbcMysql)
-            dataAdapter.Fill(dfXXX)
+            dataAdapter.Fill(dtDatos)
             dataAdapter.Dispose()
         Catch ex As System.Exception
             WriteLog(ex.ToString)
@@ -174,19 +174,19 @@ Module Mdl_Xml_Ranking_DCF
         End Try
         dataAdapter = Nothing
         '
-        For rsXXX = 0 To dfXXX.Rows.Count - 1
+        For iFila = 0 To dtDatos.Rows.Count - 1
             '************************************************
             '** PROCESA
             '************************************************
-            Datos_CLF_XML.idEquipo = dfXXX.Rows(rsXXX).Item("idEquipo")
+            Datos_CLF_XML.idEquipo = dtDatos.Rows(iFila).Item("idEquipo")
             Select Case Datos_Compe.idDeporte
                 '// APERTURA POR EQUIPO
                 Case 1, 101
                 Case Else
-                    Call DCF_Generar_Jugadores_OD(dfXXX.Rows(rsXXX).Item("idEquipo"))
+                    Call DCF_Generar_Jugadores_OD(dtDatos.Rows(iFila).Item("idEquipo"))
             End Select
-        Next rsXXX
-        dfXXX = Nothing
+        Next iFila
+        dtDatos = Nothing
         '
         If Datos_CLF_XML.idProta = 9 Then
             Call RKG_Cerrar_Fichero("") 'FICHERO UNICO
@@ -196,10 +196,10 @@ Module Mdl_Xml_Ranking_DCF
     End Sub
     Public Sub DCF_Generar_Jugadores_OD(iEqu As Int32)
         '/* INICIALIZA
-        Dim dfXXX As DataTable
+        Dim dtDatos As DataTable
         Dim rowXXX As DataRow
         Dim dataAdapter As odbc.OdbcDataAdapter
-        Dim rsXXX As Integer
+        Dim iFila As Integer
         Dim X1 As Short, X3 As Short, X2 As Short
         Dim nReg As Short, nFicheros As Short
         '/*
@@ -276,10 +276,10 @@ Module Mdl_Xml_Ranking_DCF
         End Select
         ' INICIALIZA
         nFicheros = 1
-        dfXXX = New DataTable
+        dtDatos = New DataTable
         Try
             dataAdapter = New odbc.OdbcDataAdapter(sSQL, odbcMysql)
-            dataAdapter.Fill(dfXXX)
+            dataAdapter.Fill(dtDatos)
             dataAdapter.Dispose()
         Catch ex As System.Exception
             WriteLog(ex.ToString)
@@ -288,9 +288,9 @@ Module Mdl_Xml_Ranking_DCF
             Exit Sub
         End Try
         dataAdapter = Nothing
-        If Datos_CLF_XML.iNroItems = 0 And nInicio = 0 Then nInicio = dfXXX.Rows.Count
+        If Datos_CLF_XML.iNroItems = 0 And nInicio = 0 Then nInicio = dtDatos.Rows.Count
         '
-        For rsXXX = 0 To dfXXX.Rows.Count - 1
+        For iFila = 0 To dtDatos.Rows.Count - 1
             ' After 100 players the current list is closed. The next file opens with nReg
             ' incremented (2, 3, ...) and nInicio as its first argument, while the first file was
             ' opened with -1.
@@ -306,12 +306,12 @@ Module Mdl_Xml_Ranking_DCF
             End If
             '
             '** CABECERA
-            Call DCF_Generar_Jugadores_Cabeceras(dfXXX.Rows(rsXXX), False)
+            Call DCF_Generar_Jugadores_Cabeceras(dtDatos.Rows(iFila), False)
             '
             '//////////////////////////////////////////////////////////////////////////
             '// PASO 2: LEER LOS REGISTROS
             '//////////////////////////////////////////////////////////////////////////
-            Call DCF_Generar_Jugadores_Detalle(dfXXX.Rows(rsXXX), "0", True)
+            Call DCF_Generar_Jugadores_Detalle(dtDatos.Rows(iFila), "0", True)
             '
             '//////////////////////////////////////////////////////////////////////////
             '// PASO 7: GENERAMOS EL PIE DE LOS JUGADORES
@@ -324,8 +324,8 @@ Module Mdl_Xml_Ranking_DCF
             ' 100 or less. With nInicio 30 the first 30 rows go to one file. With nInicio 250 and
             ' 250 rows nothing exits here, and the rows split into files of 100, 100 and 50.
             If nFicheros > nInicio Then Exit For
-        Next rsXXX
-        dfXXX = Nothing
+        Next iFila
+        dtDatos = Nothing
         '
         streamWriter.WriteLine(vbTab & "</Jugadores>")
         Call RKG_Cerrar_Fichero("") 'FICHERO UNICO
