@@ -173,6 +173,7 @@ Public Class ClassThread
             'alcanzado el numero de reintentos maximo
 
             arrClientes(indiceCliente).Estado = ESTADO_TRS_LIBRE
+            Dim bFinPorInactividad As Boolean = False
 
             Do
                 'El fichero de log se crea diariamente por si se pasa a la aplicacion nocturna.
@@ -256,6 +257,7 @@ Public Class ClassThread
                     Call InicializarArrayTransmisiones(Me.indiceCliente, Me.indiceCliente, 0, NumeroMaximoServicios - 1)
                     Call ResetElementoArrayClientes(Me.indiceCliente)
                     WriteLogThread(Me.FicheroLog, "Fin del bucle, nada que transmitir.", 0, NivelTrace)
+                    bFinPorInactividad = True
                     Me.bParar = True
                 Else
                     Me.TiempoSinTrabajo = Me.TiempoSinTrabajo + (Me.TimeToSleep \ 1000)
@@ -265,9 +267,9 @@ Public Class ClassThread
                     Thread.Sleep(Me.TimeToSleep)
                 End If
             Loop While Not Me.bParar
-            ' The idle counter is still at or below the limit only when bParar was set by Stopt,
-            ' so each exit path resets the arrays exactly once.
-            If Me.TiempoSinTrabajo <= Me.TIEMPO_VIDA_SIN_TRABAJO Then
+            ' The idle exit has already reset the arrays, so they are reset here only when bParar
+            ' was set by Stopt, even if the idle counter passed the limit during the last sleep.
+            If Not bFinPorInactividad Then
                 Call InicializarArrayTransmisiones(Me.indiceCliente, Me.indiceCliente, 0, NumeroMaximoServicios - 1)
                 Call ResetElementoArrayClientes(Me.indiceCliente)
                 WriteLogThread(Me.FicheroLog, "Fin del bucle, orden de parar.", 0, NivelTrace)
