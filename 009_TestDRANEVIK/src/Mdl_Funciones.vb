@@ -201,11 +201,7 @@ Module Mdl_Funciones
             db = New Odbc.OdbcCommand(sSql, odbcMySQL)
             db.Parameters.AddWithValue("@idFicheroEnviado", sFile)
             db.Parameters.AddWithValue("@FicheroEnviado", sXML)
-            Try
-                rs = db.ExecuteNonQuery
-            Catch ex As Exception
-                Throw
-            End Try
+            rs = db.ExecuteNonQuery
             ' Pairs of the form "key"="value", joined by ###. The start reads
             ' "SS"="CNC"###"SSH"="CNC"###"idC"="30457"...
             Clave = """SS""=""" & strDatosEnvio.SiglasServicio & """"
@@ -274,11 +270,7 @@ Module Mdl_Funciones
             For Each Parametro As String In Parametros
                 db.Parameters.AddWithValue("?", Parametro)
             Next
-            Try
-                rs = db.ExecuteNonQuery
-            Catch ex As Exception
-                Throw
-            End Try
+            rs = db.ExecuteNonQuery
             sMensaje = "FICHEROS GENERADOS Y GUARDADOS EN LA BASE DE DATOS PARA SU ENVIO"
         Catch ex As Exception
             sMensaje = ex.ToString
