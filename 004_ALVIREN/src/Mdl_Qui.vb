@@ -190,6 +190,14 @@ Module Mdl_Qui
 
     End Function
 
+    Private Sub LimpiarSignosQuiniela()
+        Signos_Quiniela.sSigno_FIN = ""
+        Signos_Quiniela.sSigno_PRO = ""
+        Signos_Quiniela.idEstado = 0
+        Signos_Quiniela.iResLoc = -1
+        Signos_Quiniela.iResVis = -1
+    End Sub
+
     '*************************************************
     '* ACTUALIZA_QUI_Sacar_Signo_Partido
     '*************************************************
@@ -210,11 +218,7 @@ Module Mdl_Qui
 
             ' The shared result is reset first, because the caller copies it into the row even
             ' when the read fails and this sub exits early.
-            Signos_Quiniela.sSigno_FIN = ""
-            Signos_Quiniela.sSigno_PRO = ""
-            Signos_Quiniela.idEstado = 0
-            Signos_Quiniela.iResLoc = -1
-            Signos_Quiniela.iResVis = -1
+            LimpiarSignosQuiniela()
 
             sql = "SELECT idEstado, ResLoc, ResVis FROM Calendario"
             sql = sql & " WHERE idCompe = " & Trim(iCom)
@@ -292,11 +296,7 @@ Module Mdl_Qui
 
         Catch ex As Exception
             WriteLog(ex.ToString)
-            Signos_Quiniela.sSigno_FIN = ""
-            Signos_Quiniela.sSigno_PRO = ""
-            Signos_Quiniela.idEstado = 0
-            Signos_Quiniela.iResLoc = -1
-            Signos_Quiniela.iResVis = -1
+            LimpiarSignosQuiniela()
         End Try
 
     End Sub
