@@ -640,8 +640,9 @@ Module Mdl_Clasificaciones_SDAPI
                 Valores = Valores & "," & ParamSql(Parametros, Trim(xmlItem(j).SelectSingleNode("@conferenceWon").Value))
                 Valores = Valores & "," & ParamSql(Parametros, Trim(xmlItem(j).SelectSingleNode("@conferenceLost").Value))
                 Valores = Valores & "," & ParamSql(Parametros, Trim(PuestoCHome))
-                ' GB is stored as an integer times 100, so "3" becomes 300.
-                Valores = Valores & "," & Trim(CInt(Trim(xmlItem(j).SelectSingleNode("@gamesBack").Value)) * 100)
+                ' GB is stored as an integer times 100, so "3" becomes 300 and "0.5" 50. CSng reads
+                ' it with the current culture, as winPercentage above.
+                Valores = Valores & "," & Trim(CInt(CSng(Trim(xmlItem(j).SelectSingleNode("@gamesBack").Value)) * 100))
 
 
                 sqlstmt = "INSERT INTO Clasificacion (" & Campos & ") VALUES (" & Valores & ")"

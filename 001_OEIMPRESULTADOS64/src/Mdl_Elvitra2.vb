@@ -801,16 +801,16 @@ Module Mdl_Elvitra2
             ' también puodemos tener que el alguno de los resultados, de equipo o penaltis, no se haya
             ' registrado nunca por causas de error y haya quedado a Null por lo que siempre se intentará
             ' actualizar el resultado. Para ello tendremos que pasar por esta tunción de 'Actualziar resultados' en si.
-            If strF1.home_score <> xmlDt.Rows(0).Item("ResLoc") Then
+            If IsDBNull(xmlDt.Rows(0).Item("ResLoc")) OrElse strF1.home_score <> xmlDt.Rows(0).Item("ResLoc") Then
                 strF1.usrModifResul = usrModifResult
             End If
-            If strF1.away_score <> xmlDt.Rows(0).Item("ResVis") Then
+            If IsDBNull(xmlDt.Rows(0).Item("ResVis")) OrElse strF1.away_score <> xmlDt.Rows(0).Item("ResVis") Then
                 strF1.usrModifResul = usrModifResult
             End If
-            If strF1.home_penalty_score <> xmlDt.Rows(0).Item("PenLoc") Then
+            If IsDBNull(xmlDt.Rows(0).Item("PenLoc")) OrElse strF1.home_penalty_score <> xmlDt.Rows(0).Item("PenLoc") Then
                 strF1.usrModifResul = usrModifResult
             End If
-            If strF1.away_penalty_score <> xmlDt.Rows(0).Item("PenVis") Then
+            If IsDBNull(xmlDt.Rows(0).Item("PenVis")) OrElse strF1.away_penalty_score <> xmlDt.Rows(0).Item("PenVis") Then
                 strF1.usrModifResul = usrModifResult
             End If
         Else
@@ -846,16 +846,16 @@ Module Mdl_Elvitra2
                 strF1.iEstadoPrevio = xmlDt.Rows(0).Item("idEstado")
                 strF1.opcQuiniela = xmlDt.Rows(0).Item("opcQuiniela")
                 strF1.szFecaUtcOld = xmlDt.Rows(0).Item("FechaUtc")
-                If strF1.home_score <> xmlDt.Rows(0).Item("ResLoc") Then
+                If IsDBNull(xmlDt.Rows(0).Item("ResLoc")) OrElse strF1.home_score <> xmlDt.Rows(0).Item("ResLoc") Then
                     strF1.usrModifResul = usrModifResult
                 End If
-                If strF1.away_score <> xmlDt.Rows(0).Item("ResVis") Then
+                If IsDBNull(xmlDt.Rows(0).Item("ResVis")) OrElse strF1.away_score <> xmlDt.Rows(0).Item("ResVis") Then
                     strF1.usrModifResul = usrModifResult
                 End If
-                If strF1.home_penalty_score <> xmlDt.Rows(0).Item("PenLoc") Then
+                If IsDBNull(xmlDt.Rows(0).Item("PenLoc")) OrElse strF1.home_penalty_score <> xmlDt.Rows(0).Item("PenLoc") Then
                     strF1.usrModifResul = usrModifResult
                 End If
-                If strF1.away_penalty_score <> xmlDt.Rows(0).Item("PenVis") Then
+                If IsDBNull(xmlDt.Rows(0).Item("PenVis")) OrElse strF1.away_penalty_score <> xmlDt.Rows(0).Item("PenVis") Then
                     strF1.usrModifResul = usrModifResult
                 End If
 

@@ -124,14 +124,17 @@ Module Mdl_Elvitra_F26
                     ' loop. Results already updated from this file stay written.
                     For x = 0 To XmlEvents.Count - 1
 
+                        ' Each result starts from clean match data, so nothing of the previous
+                        ' result (state, previous state, result user) is written to this fixture.
+                        ResetDatosPartido()
                         strF1.game_period = XmlEvents.Item(x).SelectSingleNode("@period").Value
                         ' Status is upper-cased so it matches in any case, but period is compared
                         ' exactly as sent.
                         strF1.match_status = UCase(XmlEvents.Item(x).SelectSingleNode("@match-status").Value)
                         ' States map as 0 pre-match, 1 first half, 2 half time, 3 second half, 4
                         ' extra time first part, 5 extra second half, 6 penalties, 7 finished, 8
-                        ' abandoned and 9 postponed. Any other value leaves estado as it was for
-                        ' the previous result.
+                        ' abandoned and 9 postponed. Any other value leaves estado at -1, and the
+                        ' fixture keeps its stored state.
                         Select Case strF1.match_status
                             Case "FULL"
                                 strF1.estado = 7
@@ -234,6 +237,7 @@ Module Mdl_Elvitra_F26
             ' Only a positive id means a fixture was matched. Exceptions here are swallowed
             ' without a log.
             If strF1.idPartidoGs > 0 Then
+                If strF1.estado = -1 Then strF1.estado = strF1.iEstadoPrevio
                 'Se actualiza resultado, las fases no necesitan actualización de resultado
                 ActualizarResultadoPartido(odbcMySqlTmp, bConexionMySql)
             Else

@@ -743,8 +743,8 @@ Module Mdl_SDAPI
 
                                             ' SDAPI_CompeticionesCambiadas is a comma-terminated
                                             ' text list of idCompe values. The InStr test skips
-                                            ' appending an id whose text is already present.
-                                            If InStr(SDAPI_CompeticionesCambiadas, CStr(Trim(strCompeSDAPI.idCompe))) = 0 Then
+                                            ' appending an id that is already in the list.
+                                            If InStr("," & SDAPI_CompeticionesCambiadas, "," & CStr(Trim(strCompeSDAPI.idCompe)) & ",") = 0 Then
                                                 SDAPI_CompeticionesCambiadas = SDAPI_CompeticionesCambiadas & CStr(Trim(strCompeSDAPI.idCompe)) & ","
                                             End If
 
@@ -753,7 +753,7 @@ Module Mdl_SDAPI
                                     End If
 
                                     If CompeticionesPartidosAnadidos = True Then
-                                        If InStr(SDAPI_CompeticionesPartidosAnadidos, CStr(Trim(strCompeSDAPI.idCompe))) = 0 Then
+                                        If InStr("," & SDAPI_CompeticionesPartidosAnadidos, "," & CStr(Trim(strCompeSDAPI.idCompe)) & ",") = 0 Then
                                             SDAPI_CompeticionesPartidosAnadidos = SDAPI_CompeticionesPartidosAnadidos & CStr(Trim(strCompeSDAPI.idCompe)) & ","
                                         End If
                                     End If
@@ -1196,7 +1196,7 @@ Module Mdl_SDAPI
             strCompeSDAPI.FechaDesde = ""
         Else
             strCompeSDAPI.FechaHasta = stFechaB
-            strCompeSDAPI.FechaDesde = stfechaD
+            strCompeSDAPI.FechaDesde = Mid(stfechaD, 1, 10)
         End If
 
         SDAPI_PartidosNoCasados = ""
@@ -1364,8 +1364,9 @@ Module Mdl_SDAPI
                         ' Unlike the calendar path, dateUTC here holds only "yyyy-MM-dd"; the time
                         ' read above is not appended. A bare date sorts before any
                         ' "yyyy-MM-ddT..." value of the same day, so today's matches pass the
-                        ' upper bound of now's hour and minute. With NDiasCalendario = 0 the lower
-                        ' bound is an empty string, which every value passes.
+                        ' upper bound of now's hour and minute, and the lower bound is a bare date
+                        ' too, so the first day's matches pass it. With NDiasCalendario = 0 the
+                        ' lower bound is an empty string, which every value passes.
                         If strCompeSDAPI.FechaDesde <= strParSDAPI.dateUTC And strParSDAPI.dateUTC <= strCompeSDAPI.FechaHasta Then
 
                             '---------------------------------------------  Capturo datos de los equipos del evento  ----------------------------
@@ -1459,7 +1460,7 @@ Module Mdl_SDAPI
                                 ' queues its standings import and file regeneration.
                                 If ActualizarResultadoPartido_SDAPI_Gs() = True Then
                                     bResult = True
-                                    If InStr(SDAPI_CompeticionesCambiadas, CStr(Trim(strCompeSDAPI.idCompe))) = 0 Then
+                                    If InStr("," & SDAPI_CompeticionesCambiadas, "," & CStr(Trim(strCompeSDAPI.idCompe)) & ",") = 0 Then
                                         SDAPI_CompeticionesCambiadas = SDAPI_CompeticionesCambiadas & CStr(Trim(strCompeSDAPI.idCompe)) & ","
                                     End If
                                 End If

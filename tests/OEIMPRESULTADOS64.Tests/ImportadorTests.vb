@@ -68,6 +68,10 @@ Public Class ImportadorTests
         Assert.Equal(1, CInt(dr("ResLoc")))
         Assert.Equal(2, CInt(Escalar(cn, "SELECT idEstado FROM Calendario WHERE idCompe = 100 AND idCal = 1")))
         Assert.Single(IO.Directory.GetFiles(RutaLocal("c:\Drasara\Elvitra\Procesados\F26\8")))
+        ' A period that is not in the list keeps the fixture's own state, not the one of the result before it.
+        IO.File.WriteAllText(IO.Path.Combine(Recibidos(), "football_results-8-20261215-120100.xml"), Replace(Replace(sF26, "HALF-TIME", "LIVE"), "Half Time", "Delayed"))
+        Mdl_Elvitra_F26.CargarArchivosF26()
+        Assert.Equal(2, CInt(Escalar(cn, "SELECT idEstado FROM Calendario WHERE idCompe = 100 AND idCal = 1")))
     End Sub
 
     <Fact>

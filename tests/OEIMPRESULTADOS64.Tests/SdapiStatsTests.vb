@@ -58,15 +58,24 @@ Public Class SdapiStatsTests
     Public Sub SDAPI_ResultadosActualizanMarcadorYEstado()
         Dim dGmt As Date = Date.UtcNow
         Dim dPartido As Date = dGmt.AddHours(-3)
+        Dim dPrimerDia As Date = dGmt.Date.AddDays(-3).AddHours(12)
         ' m1 ended after extra time and penalties; m2 is in its second half, and the competition
-        ' takes live results.
+        ' takes live results. m3 was played on the first day of the window.
         EjecutarSql(cn, "UPDATE Competiciones SET opcCarrusel = -1 WHERE idCompe = 100")
-        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalSDAPI, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (100, 1, 'm1', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0),(100, 2, 'm2', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalSDAPI, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (100, 1, 'm1', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0),(100, 2, 'm2', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0),(100, 3, 'm3', 1, 3, 1, 2, '" & dPrimerDia.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
         Dim sPagina As String = "<matches>" & Partido("m1", dPartido, "Played", "<scores><total home=""2"" away=""1""/><et home=""1"" away=""0""/><pen home=""4"" away=""3""/></scores><periods><period home=""1"" away=""0""/><period home=""1"" away=""1""/></periods>") &
-            Partido("m2", dPartido, "Playing"" period=""SecondHalf", "<scores><total home=""3"" away=""0""/></scores>") & "</matches>"
+            Partido("m2", dPartido, "Playing"" period=""SecondHalf", "<scores><total home=""3"" away=""0""/></scores>") &
+            Partido("m3", dPrimerDia, "Played", "<scores><total home=""1"" away=""0""/></scores>") & "</matches>"
+        ' Competition 10 is read after 100, whose id holds its digits, and its standings and files are still renewed.
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, nbCompe, Temporada, idDeporte, idTipoCompe, idEstado, opcResultados, idCompeSDAPI, opcCarrusel) VALUES (10, 'Copa', 2026, 101, 2, 0, 5, 'tm10', -1)")
+        EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (101, 34, 'soccerdata')")
+        EjecutarSql(cn, "INSERT INTO Geca_Gsm (idCompe, CodFase, idCompeGsm, idCompeSDAPI, stageSDAPI, nbRoundGsm) VALUES (10, 1, 99999, 'tm10', 'stg1', 'Regular Season')")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, idCalSDAPI, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (10, 1, 'm9', 1, 3, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
         For iMinuto As Integer = 0 To 2
             Dim dHasta As Date = dGmt.AddMinutes(iMinuto)
             PonerFeedUrl(sUrlPartidos & "&stg=stg1&_pgNm=1&_ordSrt=asc&mt.mDt=[" & dGmt.Date.AddDays(-3).ToString("yyyy-MM-dd") & "T00:00:00Z TO " & dHasta.ToString("yyyy-MM-ddTHH:mm") & ":00Z]", sPagina)
+            PonerFeedUrl(Replace(sUrlPartidos, "tm1&", "tm10&") & "&stg=stg1&_pgNm=1&_ordSrt=asc&mt.mDt=[" & dGmt.Date.AddDays(-3).ToString("yyyy-MM-dd") & "T00:00:00Z TO " & dHasta.ToString("yyyy-MM-ddTHH:mm") & ":00Z]",
+                         "<matches>" & Partido("m9", dPartido, "Played", "<scores><total home=""1"" away=""1""/></scores>") & "</matches>")
         Next
         Mdl_Globales.Proveedor = 101
         Mdl_SDAPI.CargarResultadosSDAPI(3, 1)
@@ -80,6 +89,9 @@ Public Class SdapiStatsTests
         dr = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 2")
         Assert.Equal(3, CInt(dr("idEstado")))
         Assert.Equal(3, CInt(dr("ResLoc")))
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT ResLoc FROM Calendario WHERE idCompe = 100 AND idCal = 3")))
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT ResLoc FROM Calendario WHERE idCompe = 10 AND idCal = 1")))
+        Assert.True(CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE idCompe = 10 AND Siglas = 'CAL'")) >= 1)
     End Sub
 
     <Fact>
@@ -108,7 +120,7 @@ Public Class SdapiStatsTests
                      "<teamStandings><stages><stage id=""stg1""><league/>" &
                      "<divisions><division title=""Atlantic"" type=""total"">" &
                      "<ranking contestantId=""tB"" rank=""1"" winPercentage=""1"" matchesPlayed=""1"" matchesWon=""1"" matchesLost=""0"" " & sRanking & "/>" &
-                     "<ranking contestantId=""tA"" rank=""2"" winPercentage=""0"" matchesPlayed=""1"" matchesWon=""0"" matchesLost=""1"" " & sRanking & "/>" &
+                     "<ranking contestantId=""tA"" rank=""2"" winPercentage=""0"" matchesPlayed=""1"" matchesWon=""0"" matchesLost=""1"" " & Replace(sRanking, "gamesBack=""0""", "gamesBack=""" & (0.5).ToString() & """") & "/>" &
                      "</division></divisions>" &
                      "<conferences><conference><ranking contestantId=""tA"" rank=""7""/><ranking contestantId=""tB"" rank=""4""/></conference></conferences>" &
                      "</stage></stages></teamStandings>")
@@ -116,6 +128,8 @@ Public Class SdapiStatsTests
         Assert.Equal(2, CInt(Escalar(cn, "SELECT COUNT(*) FROM Clasificacion WHERE idCompe = 100 AND idEquipo IN (1,2)")))
         Assert.Equal(7, CInt(Escalar(cn, "SELECT PuestoC FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 1")))
         Assert.Equal(4, CInt(Escalar(cn, "SELECT PuestoC FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 2")))
+        ' Half a game back, written as the current culture writes it (as winPercentage is read).
+        Assert.Equal(50, CInt(Escalar(cn, "SELECT GB FROM Clasificacion WHERE idCompe = 100 AND idEquipo = 1")))
     End Sub
 
     Private Function EventoStats(ByVal dPartido As Date, ByVal iGolesLocal As Integer) As String
