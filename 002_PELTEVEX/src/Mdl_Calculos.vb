@@ -7,8 +7,8 @@ Partial Module Mdl_Calculos
     Public Function BuscarFaseJornada() As Integer
 
         ' Returns 0 when the phase and last round are settled, and 100 when the phase is not of
-        ' type 3 or the start round is past the end round. A failed query also returns 0, after
-        ' logging, and leaves strClf with its previous values.
+        ' type 3 or the start round is past the end round. A failed query returns -10000, after
+        ' logging.
         Dim szClf As String
         Dim DtClf As DataTable
         Dim daFaseJord As Odbc.OdbcDataAdapter
@@ -41,7 +41,7 @@ Partial Module Mdl_Calculos
                     daFaseJord.Fill(DtClf)
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Return -10000
                 End Try
 
                 If DtClf.Rows.Count > 0 Then
@@ -90,7 +90,7 @@ Partial Module Mdl_Calculos
                     daFaseJord.Fill(DtClf)
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Return -10000
                 End Try
 
                 If DtClf.Rows.Count > 0 Then
@@ -125,7 +125,7 @@ Partial Module Mdl_Calculos
                     daFaseJord.Fill(DtClf)
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Return -10000
                 End Try
 
                 If DtClf.Rows.Count > 0 Then
@@ -166,7 +166,7 @@ Partial Module Mdl_Calculos
                     daFaseJord.Fill(DtClf)
                 Catch ex As Exception
                     WriteLog(ex.ToString)
-                    Exit Function
+                    Return -10000
                 End Try
 
                 If DtClf.Rows.Count > 0 Then

@@ -26,12 +26,13 @@ Module Mdl_Calculos_Ds
         ' Existing rows are dropped, so the table holds only teams from this call.
         dtWrk.Rows.Clear()
 
-        ' For competition type 2, CodFase 0 is replaced by the highest fase. For other types,
-        ' CodFase 0 is queried as it stands.
+        ' For competition type 2, CodFase 0 is replaced by the highest fase, and every later step
+        ' reads that fase from strClf. For other types, CodFase 0 is queried as it stands.
         If DatosGenerales.strCompe.idTipoCompe = 2 Then
             'Comprobar si Fase > fase truncada
             If DatosGenerales.strClf.iCodFase = 0 Then
                 iCodFase = GetFaseMasAlta()
+                DatosGenerales.strClf.iCodFase = iCodFase
             Else
                 iCodFase = DatosGenerales.strClf.iCodFase
             End If

@@ -51,7 +51,8 @@ Module Modulos_Generales
                 adoCompe.Fill(dtCompe)
             Catch ex As Exception
                 WriteLog(ex.ToString)
-                Exit Function
+                szMensaje = "ERROR: " & ex.ToString
+                Return 2001
             End Try
 
 

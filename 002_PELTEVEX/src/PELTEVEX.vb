@@ -148,9 +148,17 @@ Public Class PELTEVEX
 
         End Try
 
-        ' Fills strCompe and strClf, which every step below reads; its return value is not
-        ' checked.
-        ObtenerDatosGeneralesCompeticion(sMensaje)
+        ' Fills strCompe and strClf, which every step below reads, so a missing competition or a
+        ' failed read ends the call with its code.
+        iResultado = ObtenerDatosGeneralesCompeticion(sMensaje)
+
+        If iResultado <> 0 Then
+
+            Generar_Clasificacion = iResultado
+
+            Exit Function
+
+        End If
 
         ' When this flag is set no table is computed or saved here; the call only runs the XML
         ' export and returns.

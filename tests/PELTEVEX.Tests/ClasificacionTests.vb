@@ -65,6 +65,12 @@ Public Class ClasificacionTests
         Assert.Equal(5, CInt(dr("NGolesAFavor")))
         Assert.Equal(1, CInt(dr("NGolesEnContra")))
         Assert.Equal(2, CInt(dr("Jornada")))
+        ' A type-2 competition asked for phase 0 counts the phase its teams come from, the highest.
+        Competicion(112, 1)
+        EjecutarSql(cn, "UPDATE Competiciones SET idTipoCompe = 2 WHERE idCompe = 112")
+        Partido(112, 1, 1, 2, 2, 0, 7, 0) : Partido(112, 1, 3, 4, 1, 0, 7, 2)
+        Assert.Equal(0, Generar("COM=112&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0"))
+        Assert.Equal(3, CInt(Escalar(cn, "SELECT NPuntos FROM Clasificacion WHERE idCompe = 112 AND idEquipo = 3")))
     End Sub
 
     <Fact>
@@ -185,6 +191,7 @@ Public Class ClasificacionTests
         LigaDeCuatro(107, 999)
         Assert.Equal(10000, Generar("COM=107&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0", sMensaje))
         Assert.Equal(0, CInt(Escalar(cn, "SELECT COUNT(*) FROM Clasificacion")))
+        Assert.Equal(2001, Generar("COM=999&FAS=0&JORINI=0&JORFIN=0&XML=0&CLFFIN=0", sMensaje))
     End Sub
 
     <Fact>
