@@ -207,7 +207,8 @@ Module Mdl_Xml_PRF_MOTOR_MySql
         Dim oDtsTabla As DataTable
         Dim i_jug As Integer
         Dim AdapterBDLocal As OdbcDataAdapter, ex_bd As Exception
-        Dim hayrestopilotos As Boolean
+        ' The drivers without a result in this competition are always listed after the others.
+        Dim hayrestopilotos As Boolean = True
 
         ' DISTINCT includes idEquipo, so a driver with two teams in the season appears as two JUG
         ' elements. WHERE JUG.idJugador > 0 turns the outer join into an inner one, dropping

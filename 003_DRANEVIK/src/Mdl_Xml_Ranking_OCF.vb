@@ -177,6 +177,7 @@ Module Mdl_Xml_Ranking_OCF
             sSql = sSql & ", EST.idTipoJugador"
             sSql = sSql & ", " & T_COL(k) & " as Total"
             sSql = sSql & ", C001 as PJ"
+            sSql = sSql & ", MJ"
 
             '   Agrega atributos extras
             If Datos_CLF_XML.idListaAttr > 0 Then

@@ -154,7 +154,7 @@ Module Mdl_Xml_URL
 
         Dim MiComandoAdaptador As Odbc.OdbcDataAdapter
 
-        sSQL = "SELECT EQU.idEquipo as idEquipo"
+        sSQL = "SELECT TEM.idEquipo as idEquipo"
         sSQL = sSQL + ", IFNULL(EQU.nbEquipo,'') as nbEquipo"
         sSQL = sSQL + ", IFNULL(ALI.nbAlias,'') as nbAlias"
         sSQL = sSQL + " FROM EquiposTemporadas TEM"

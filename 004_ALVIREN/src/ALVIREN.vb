@@ -17,7 +17,8 @@ Public Class ALVIREN
 
     ''' <summary>
     ''' Returns 0 on success or a status code, with the text in sMensaje: -2000 no COM, -2007 no
-    ''' pool competition id, -2001 unknown type, -1000 any exception, 999 when a generator
+    ''' pool competition id, -4000 a storage or online folder missing or not created, -2001
+    ''' unknown type, -1000 any exception, 999 when a generator
     ''' returns 0 but the error flag is still set. The inputs go into module-level state, so
     ''' each call overwrites the values from the previous one.
     ''' </summary>
@@ -167,6 +168,7 @@ Public Class ALVIREN
             ' A non-empty result is the error text from folder creation.
             If sResultadoDirectorios <> "" Then 'Error
                 sMensaje = sResultadoDirectorios
+                Generar_Xml = -4000
                 Exit Function
             End If
 
@@ -178,6 +180,7 @@ Public Class ALVIREN
 
                     If sResultadoDirectorios <> "" Then 'Error
                         sMensaje = sResultadoDirectorios
+                        Generar_Xml = -4000
                         Exit Function
                     End If
                 End If

@@ -90,6 +90,10 @@ Module Mdl_Txt
 
             ' Any failure while writing the sections ends here with the exception text in
             ' sMensaje.
+            If streamWriter IsNot Nothing Then
+                streamWriter.Close()
+                streamWriter = Nothing
+            End If
             iError = -3000
             sMensaje = ex.ToString
 

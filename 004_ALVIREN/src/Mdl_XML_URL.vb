@@ -162,7 +162,7 @@ Module Mdl_Xml_URL
         ' The left joins keep every team-season row even when the team or alias is missing, and
         ' IFNULL turns those names into "". A team with several matching alias rows produces one
         ' URL line per row.
-        sql = "SELECT EQU.idEquipo as idEquipo"
+        sql = "SELECT TEM.idEquipo as idEquipo"
         sql = sql & ", IFNULL(EQU.nbEquipo,'') as nbEquipo"
         sql = sql & ", IFNULL(ALI.nbAlias,'') as nbAlias"
         sql = sql & " FROM EquiposTemporadas TEM"

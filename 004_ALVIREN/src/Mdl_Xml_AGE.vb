@@ -223,6 +223,8 @@ Partial Module Mdl_Xml_AGE
 
         Catch ex As Exception
             x = ex
+            sMensaje = x.ToString
+            AGE_Generar_Todos_De_Servicios = -100
         End Try
 
 NO_SE:

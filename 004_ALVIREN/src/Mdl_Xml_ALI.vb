@@ -195,7 +195,7 @@ Module Mdl_Xml_ALI
                 ' NO Quinielas
                 '----------------------------------------------------------------------------------
                 '
-                sql = "SELECT EQU.idEquipo as idEquipo"
+                sql = "SELECT TEM.idEquipo as idEquipo"
                 sql = sql & ", IFNULL(EQU.nbEquipo,'') as nbEquipo"
                 sql = sql & " FROM EquiposTemporadas TEM"
                 sql = sql & " LEFT OUTER JOIN Equipos   EQU  ON TEM.idEquipo = EQU.idEquipo"

@@ -41,6 +41,9 @@ Public Class GeneradorTests
         Assert.Contains("COM", sMensaje)
         Liga(100)
         Assert.Equal(-2001, GenerarDranevik("XYZ", "COM=100", sMensaje))
+        ' A file stands where the competition's folder goes, so the folder cannot be created.
+        IO.File.WriteAllText(RutaLocal("c:\Drasara\Flash\00200"), "")
+        Assert.Equal(-4000, GenerarDranevik("CAL", "COM=200", sMensaje))
     End Sub
 
     <Fact>

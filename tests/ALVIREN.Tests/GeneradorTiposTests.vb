@@ -85,17 +85,23 @@ Public Class GeneradorTiposTests
     Public Sub ALI_AliasDeCompeticionYEquipos()
         EjecutarSql(cn, "INSERT INTO AliasConfig (idDeporte, lstAlias) VALUES (1, '4')")
         EjecutarSql(cn, "INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (1,100,4,'LaLiga'),(2,1,4,'El Alfa')")
+        ' Team 3 of the season has no row in Equipos.
+        EjecutarSql(cn, "INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (100,3)")
         Generar("ALI", "COM=100")
         Dim s As String = Publicado("ALI_00100")
         Assert.Contains("LaLiga", s)
         Assert.Contains("El Alfa", s)
+        Assert.Contains("<Eq ID=""3""", s)
     End Sub
 
     <Fact>
     Public Sub U01_UrlsDeLosEquipos()
-        EjecutarSql(cn, "INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (6,1,3,'http://alfa.example/')")
+        EjecutarSql(cn, "INSERT INTO Alias (idTipoItem, idItem, idAlias, nbAlias) VALUES (6,1,3,'http://alfa.example/'),(6,3,3,'http://tres.example/')")
+        ' Team 3 of the season has no row in Equipos.
+        EjecutarSql(cn, "INSERT INTO EquiposTemporadas (idCompe, idEquipo) VALUES (100,3)")
         Generar("U01", "COM=100&URL=3&ITEM=6")
         Assert.Contains("http://alfa.example/", Publicado("U01_00100_03"))
+        Assert.Contains("http://tres.example/", Publicado("U01_00100_03"))
     End Sub
 
     Private Sub Quiniela()
@@ -188,7 +194,8 @@ Public Class GeneradorTiposTests
     <Fact>
     Public Sub PRF_PreviaDeMotorYDeCiclismo()
         EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, Division, NJornadas) VALUES (600, 7300, 'Mundial', 2026, 11, 7, 1, 2)")
-        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, idEquipo, idDeporte, Pais) VALUES (30,'Piloto','Piloto Treinta',1,11,'ESP')")
+        ' Driver 31 has no result in this competition and is listed after the others.
+        EjecutarSql(cn, "INSERT INTO Jugadores (idJugador, nbJugador, ncJugador, idEquipo, idDeporte, Pais, idDemarcacion) VALUES (30,'Piloto','Piloto Treinta',1,11,'ESP',0),(31,'Reserva','Reserva Treintayuno',1,11,'ESP',100)")
         EjecutarSql(cn, "INSERT INTO JugadoresTemporadas (idCompe, idJugador, idEquipo, Dorsal) VALUES (600,30,1,5)")
         EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado, idEstadio) VALUES (600,1,0,1,1,'Gran Premio Uno','20261201','1400',7,1),(600,2,0,2,1,'Gran Premio Dos','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1400',0,1)")
         EjecutarSql(cn, "INSERT INTO ClasificacionPruebas (idCompe, idClf, Jornada, Puesto, idJugador, idEquipo, Puntos) VALUES (600,1,1,1,30,1,250),(600,99,1,1,30,1,250)")
@@ -198,6 +205,7 @@ Public Class GeneradorTiposTests
         Generar("PRF", "COM=600&JOR=2")
         Assert.Contains("Piloto", Publicado("PRF_00600"))
         Assert.Contains("ENT=""Jefe Cinco""", Publicado("PRF_00600"))
+        Assert.Contains("Reserva Treintayuno", Publicado("PRF_00600"))
         EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, idCompeUnico, nbCompe, Temporada, idDeporte, idTipoCompe, NJornadas) VALUES (700, 7700, 'Vuelta', 2026, 9, 7, 21)")
         EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, nbLoc, Fecha, Hora, idEstado) VALUES (700,1,0,1,0,'Etapa Uno','" & Now.AddDays(5).ToString("yyyyMMdd") & "','1200',0)")
         Generar("PRF", "COM=700")
