@@ -979,8 +979,8 @@ Module Mdl_SDAPI
 
                 ' Rows are sorted by idCompeSDAPI, so only the first row of each feed competition
                 ' triggers a download. Following rows with the same feed id only add their idCompe
-                ' to SDAPI_CompeticionesCambiadas, so their standings and files are still
-                ' regenerated.
+                ' to SDAPI_CompeticionesCambiadas, and to the carousel list when they have one, so
+                ' their standings and files are still regenerated.
                 If resultado <> Trim(dt.Rows(iRow).Item("idCompeSDAPI")) Then
                     'Sólo cargamos ese resultado para esa temporada
 
@@ -1035,6 +1035,9 @@ Module Mdl_SDAPI
                 Else
                     '-------------------------- Importando las clasificaciones  ---------
                     SDAPI_CompeticionesCambiadas = SDAPI_CompeticionesCambiadas & Trim(dt.Rows(iRow).Item("idCompe")) & ","
+                    If dt.Rows(iRow).Item("Carrusel") = 1 And dt.Rows(iRow).Item("Directo") = -1 Then
+                        sCompeticionesQueCarganResultadoyNoEmiten = sCompeticionesQueCarganResultadoyNoEmiten & "," & Trim(dt.Rows(iRow).Item("idCompe"))
+                    End If
                     stCargar = stCargar & "Fase = " & Trim(dt.Rows(iRow).Item("CodFase")) & " - " & Trim(dt.Rows(iRow).Item("idCompe")) & "- " & Trim(dt.Rows(iRow).Item("nbCompe")) & ","
                 End If
 

@@ -374,6 +374,7 @@ Partial Module Mdl_Calculos
 
             Catch ex As Exception
                 WriteLog(ex.ToString)
+                GetEquiposFromCalendario = -1000
                 Exit Function
             End Try
 
@@ -391,8 +392,8 @@ Partial Module Mdl_Calculos
                 InicializarRow(drClasif)        ' Valores a 0
                 drClasif("idCompe") = strCompe.idCompe
                 ' A nonzero idDobles means a doubles pair, and its id then replaces the player id
-                ' in idEquipo.
-                If dt_Clf.Rows(iR).Item("idDobles") = 0 Then
+                ' in idEquipo. A null one, a pair not filled in, counts as 0.
+                If IsDBNull(dt_Clf.Rows(iR).Item("idDobles")) OrElse dt_Clf.Rows(iR).Item("idDobles") = 0 Then
                     drClasif("idEquipo") = dt_Clf.Rows(iR).Item("idEq")
                     ' Team names are looked up only in debug mode. Otherwise nbEquipo keeps what
                     ' InicializarRow set.

@@ -152,9 +152,10 @@ Module Mdl_Calculos_Ds
                 DatosGenerales.odbcAdapter.Dispose()
 
             Catch exOdbc As Exception
-                ' A failed query is logged and the function returns 0 with the table left empty.
-                ' The debug dump is skipped.
+                ' A failed query is logged and the function returns -1000 with the table left
+                ' empty. The debug dump is skipped.
                 WriteLog(exOdbc.ToString)
+                iRdo = -1000
                 GoTo salir
             End Try
             DatosGenerales.odbcAdapter = Nothing
@@ -166,8 +167,8 @@ Module Mdl_Calculos_Ds
                 drwNew("idCompe") = DatosGenerales.strCompe.idCompe
                 ' Only the table-tennis query returns a non-zero idDobles. When it does, that
                 ' value becomes idEquipo instead of idEq, so each idEq/idDobles pair gives its own
-                ' row.
-                If dtRdo.Rows(iNumEquipos).Item("idDobles") = 0 Then
+                ' row. A null idDobles, a pair not filled in, counts as 0.
+                If IsDBNull(dtRdo.Rows(iNumEquipos).Item("idDobles")) OrElse dtRdo.Rows(iNumEquipos).Item("idDobles") = 0 Then
                     drwNew("idEquipo") = dtRdo.Rows(iNumEquipos).Item("idEq")
                     ' nbEquipo is only filled in debug mode, so otherwise it is not set here.
                     If DatosGenerales.Datos_Param.idDebug = 1 Then
@@ -408,6 +409,7 @@ salir:
 
                 Catch exOdbc As Exception
                     WriteLog(exOdbc.ToString)
+                    iReturn = -10000
                     GoTo salir
                 End Try
                 DatosGenerales.odbcAdapter = Nothing
@@ -565,9 +567,10 @@ salir:
                             DatosGenerales.odbcAdapter.Dispose()
 
                         Catch exOdbc As Exception
-                            ' A failed query jumps to salir with iReturn still 0. Teams not yet
-                            ' processed keep their zero counters, and the debug dump is skipped.
+                            ' A failed query jumps to salir with -10000, as a failed totals
+                            ' query does, and the debug dump is skipped.
                             WriteLog(exOdbc.ToString)
+                            iReturn = -10000
                             GoTo salir
                         End Try
                         DatosGenerales.odbcAdapter = Nothing

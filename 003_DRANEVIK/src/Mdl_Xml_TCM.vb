@@ -503,6 +503,7 @@ Fin:
             sLinea = "</Competicion>"
             streamWriter.WriteLine("" & vbTab & vbTab & sLinea)
         Catch ex
+            WriteLog(ex.ToString)
             Exit Sub
         End Try
 

@@ -260,11 +260,11 @@ Module Mdl_Xml_CCO
                     sLinea = sLinea & " FFIN="""""
                 End If
 
-                sLinea = sLinea & " DIV=""" & Trim(Tabla_datos.Rows(j).Item("Division")) & """"
-                sLinea = sLinea & " WIDCOMP=""" & Trim(Tabla_datos.Rows(j).Item("idCompeElvitra")) & """"
-                sLinea = sLinea & " WIDSEASON=""" & Trim(Tabla_datos.Rows(j).Item("idSeasonElvitra")) & """"
+                sLinea = sLinea & " DIV=""" & Trim(Convert.ToString(Tabla_datos.Rows(j).Item("Division"))) & """"
+                sLinea = sLinea & " WIDCOMP=""" & Trim(Convert.ToString(Tabla_datos.Rows(j).Item("idCompeElvitra"))) & """"
+                sLinea = sLinea & " WIDSEASON=""" & Trim(Convert.ToString(Tabla_datos.Rows(j).Item("idSeasonElvitra"))) & """"
                 sLinea = sLinea & " PACOI=""" & ANSI_To_UTF8(Trim(Tabla_datos.Rows(j).Item("PaisINT"))) & """"
-                sLinea = sLinea & " IDPAISISO=""" & Trim(Tabla_datos.Rows(j).Item("idPaisIso")) & """"
+                sLinea = sLinea & " IDPAISISO=""" & Trim(Convert.ToString(Tabla_datos.Rows(j).Item("idPaisIso"))) & """"
                 sLinea = sLinea & " IDESTADO=""" & Trim(Tabla_datos.Rows(j).Item("idEstado")) & """"
                 sLinea = sLinea & ">"
                 ' Each Competicion is written as an opening and a closing tag with no child nodes.

@@ -601,7 +601,7 @@ Module Mdl_Xml_TCM
             streamWriter.WriteLine(Chr(9) & Chr(9) & sLinea)
 
         Catch ex As Exception
-
+            WriteLog(ex.ToString)
         End Try
     End Sub
 
@@ -625,7 +625,7 @@ Module Mdl_Xml_TCM
 
                 sql = sql & " LEFT OUTER JOIN Conceptos CON     ON CON.idConcepto  = FAS.CodFase"
                 ' Concept type 22 holds the phase names; a CodFase with no matching concept leaves
-                ' nbFase null.
+                ' nbFase null, and NFASE is written empty.
                 sql = sql & "                                  AND CON.idTipo      = 22"
 
                 sql = sql & " WHERE idCompe = " & Trim(aRow.Item("idCompe"))
@@ -657,7 +657,7 @@ Module Mdl_Xml_TCM
                     sLinea = sLinea & " NCLF=" & Chr(34) & Trim(Tabla.Rows(i).Item("NClasificados")) & Chr(34)
                     sLinea = sLinea & " NSETS=" & Chr(34) & Trim(Tabla.Rows(i).Item("Sets")) & Chr(34)
                     sLinea = sLinea & " DULTSET=" & Chr(34) & Trim(Tabla.Rows(i).Item("DifUltSet")) & Chr(34)
-                    sLinea = sLinea & " NFASE=" & Chr(34) & ANSI_To_UTF8(Tabla.Rows(i).Item("nbFase")) & Chr(34)
+                    sLinea = sLinea & " NFASE=" & Chr(34) & ANSI_To_UTF8(Convert.ToString(Tabla.Rows(i).Item("nbFase"))) & Chr(34)
 
                     sLinea = sLinea & "></FASE>" ' End tag
                     streamWriter.WriteLine(Chr(9) & Chr(9) & Chr(9) & sLinea)

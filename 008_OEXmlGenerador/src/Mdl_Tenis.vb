@@ -500,14 +500,14 @@ Module Mdl_Tenis
 
     ''' <summary>
     ''' Keeps a comma-separated list of competition ids, each followed by a comma. An id is added
-    ''' only when its text does not already appear anywhere in the list.
+    ''' only when the list does not already hold that whole id.
     ''' </summary>
     Public Sub AnadirCompeticionGenerarCalendario(ByVal lCodC As Integer)
         Dim sz As String
 
         sz = Trim(CStr(lCodC))
 
-        If InStr(sGenerarCalendario, sz) = 0 Then
+        If InStr("," & sGenerarCalendario, "," & sz & ",") = 0 Then
             sGenerarCalendario = sGenerarCalendario + sz + ","
         End If
     End Sub
@@ -520,7 +520,7 @@ Module Mdl_Tenis
 
         sz = Trim(CStr(lCodC))
 
-        If InStr(sGenerarCalendarioDirecto, sz) = 0 Then
+        If InStr("," & sGenerarCalendarioDirecto, "," & sz & ",") = 0 Then
             sGenerarCalendarioDirecto = sGenerarCalendarioDirecto + sz + ","
         End If
     End Sub

@@ -150,8 +150,11 @@ Public Class GeneradorTiposTests
         EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (1,4,'Fútbol'),(1,9,'Español'),(1,22,'Fase regular')")
         EjecutarSql(cn, "INSERT INTO CompeticionesUID (idCompeUnico, nbCompe, idDeporte) VALUES (77,'Liga',1)")
         EjecutarSql(cn, "INSERT INTO CompeticionesUID_Detalle (idCompeUnico, idCompe, Temporada, nbCompe) VALUES (77,90,2025,'Liga 2025')")
+        ' Phase 2 has no name in Conceptos.
+        EjecutarSql(cn, "INSERT INTO CompeticionesFases (idCompe, CodFase, TFases, NJornadas) VALUES (100, 2, 3, 2)")
         Generar("TCM", "COM=9999")
         Assert.Contains("NFASE=""Fase regular""", Publicado("TCM_09999"))
+        Assert.Contains("NFASE=""""", Publicado("TCM_09999"))
         Assert.Contains("Liga 2025", Publicado("TCMF_09999"))
         Assert.Contains("Liga 2025", Publicado("TCMT_09999"))
         EjecutarSql(cn, "INSERT INTO ClientesMaster (idClienteMaster, nbClienteMaster) VALUES (3,'Diario')")
@@ -159,9 +162,12 @@ Public Class GeneradorTiposTests
         EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (30,'CNC',100)")
         Generar("TC1", "COM=9999&CLI=3")
         Assert.Contains("NFASE=""Fase regular""", Publicado("TC1_09999_00003"))
-        EjecutarSql(cn, "INSERT INTO Listas_Items (idLista, idItem) VALUES (4, 100)")
+        ' Competition 101's country has no Paises row.
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, nbCompe, Temporada, Pais) VALUES (101, 'Ligue', 2026, 'FRA')")
+        EjecutarSql(cn, "INSERT INTO Listas_Items (idLista, idItem) VALUES (4, 100),(4, 101)")
         Generar("CCO", "COM=9999&LISTA=4&DES=1")
         Assert.Contains("Liga", Publicado("CCO_09999"))
+        Assert.Contains("Ligue", Publicado("CCO_09999"))
         Assert.Equal(1, IO.Directory.GetFiles(RutaLocal("c:\Drasara\OnLine")).Count(Function(f) IO.Path.GetFileName(f).StartsWith("CCO_09999")))
     End Sub
 

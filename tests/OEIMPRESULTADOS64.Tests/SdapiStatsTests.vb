@@ -77,8 +77,15 @@ Public Class SdapiStatsTests
             PonerFeedUrl(Replace(sUrlPartidos, "tm1&", "tm10&") & "&stg=stg1&_pgNm=1&_ordSrt=asc&mt.mDt=[" & dGmt.Date.AddDays(-3).ToString("yyyy-MM-dd") & "T00:00:00Z TO " & dHasta.ToString("yyyy-MM-ddTHH:mm") & ":00Z]",
                          "<matches>" & Partido("m9", dPartido, "Played", "<scores><total home=""1"" away=""1""/></scores>") & "</matches>")
         Next
+        ' Basketball 200 and 201 share one feed competition, and both have a carousel.
+        EjecutarSql(cn, "INSERT INTO Competiciones (idCompe, nbCompe, Temporada, idDeporte, idTipoCompe, idEstado, opcResultados, idCompeSDAPI, opcCarrusel) VALUES (200, 'Liga A', 2026, 2, 2, 0, 5, 'tmB', -1),(201, 'Liga B', 2026, 2, 2, 0, 5, 'tmB', -1)")
+        EjecutarSql(cn, "INSERT INTO Conceptos (idConcepto, idTipo, nbConcepto) VALUES (2, 34, 'basketball')")
+        EjecutarSql(cn, "INSERT INTO Geca_Gsm (idCompe, CodFase, idCompeGsm, idCompeSDAPI) VALUES (200, 1, 99999, 'tmB'),(201, 1, 99999, 'tmB')")
+        EjecutarSql(cn, "INSERT INTO Calendario (idCompe, idCal, CodFase, Jornada, idLoc, idVis, FechaUTC, idEstado) VALUES (200, 1, 1, 1, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0),(201, 1, 1, 1, 1, 2, '" & dPartido.ToString("yyyy-MM-ddTHH:mm:ss") & "', 0)")
+        EjecutarSql(cn, "INSERT INTO Servicios (idCliente, SiglasProducto, idCompe) VALUES (1, 'CRF', 200),(1, 'CRF', 201)")
         Mdl_Globales.Proveedor = 101
         Mdl_SDAPI.CargarResultadosSDAPI(3, 1)
+        Assert.Equal(1, CInt(Escalar(cn, "SELECT COUNT(*) FROM EnviosPendientes WHERE idCompe = 201 AND Siglas = 'CRF'")))
         Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 100 AND idCal = 1")
         Assert.Equal(7, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(dr("ResLoc")))

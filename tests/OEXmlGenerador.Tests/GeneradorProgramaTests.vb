@@ -110,7 +110,12 @@ Public Class GeneradorProgramaTests
                   "<set number=""1"" winning_entry_id=""101"" first_entry_games=""6"" second_entry_games=""4"" first_entry_tie_break_score="""" second_entry_tie_break_score=""""/>" &
                   "<set number=""2"" winning_entry_id=""101"" first_entry_games=""7"" second_entry_games=""6"" first_entry_tie_break_score=""7"" second_entry_tie_break_score=""3""/>" &
                   "</score></match></round></competition></tournament></abelsoninfo_feed>")
+        ' Competition 1300 is already queued; 300 is queued after it all the same.
+        Mdl_Globales.sGenerarCalendario = "1300,"
+        Mdl_Globales.sGenerarCalendarioDirecto = "1300,"
         Mdl_OMO_Tenis.DescargarResultadosTenis()
+        Assert.Equal("1300,300,", Mdl_Globales.sGenerarCalendario)
+        Assert.Equal("1300,300,", Mdl_Globales.sGenerarCalendarioDirecto)
         Dim dr As DataRow = Fila(cn, "SELECT * FROM Calendario WHERE idCompe = 300 AND idCal = 1")
         Assert.Equal(7, CInt(dr("idEstado")))
         Assert.Equal(2, CInt(dr("ResLoc")))
